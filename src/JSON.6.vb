@@ -430,6 +430,33 @@ Partial Public Class JSON
     End Function
 
     ''' <summary>
+    ''' Updates the person and the role of Data.RoleID with the fields that Data holds; a field left
+    ''' out is not changed. Only the person's own login or security group 3 may do this.
+    ''' </summary>
+    Private Sub UpdProfile(ByVal Data As Object)
+        Dim strError As String = ""
+        Dim Fld = Function(Name As String) As String
+                      Return If(HasProperty(Data, Name), modData.NZStr(GetProperty(Data, Name, False), ""), Nothing)
+                  End Function
+        Dim RoleID As Integer = modData.NZInt(Fld("RoleID"), 0)
+
+        If Not HasPersonPermission(_GetPersonID(RoleID, strError)) Then
+            SendJSON(modJSON.ResultCodes.NoAccess, "You do not have permission to update this profile.", "", False, True)
+            Exit Sub
+        End If
+
+        If UpdatePersonRoleContact3(RoleID, Fld("Title"), Fld("FirstName"), Fld("MiddleName"), Fld("LastName"), Fld("Suffix"), Fld("DisplayName"), Fld("Sex"),
+                                    Fld("BirthdayDD"), Fld("BirthdayMM"), Fld("BirthdayYY"), Fld("Remarks"), Fld("LoginID"), Fld("TemplateID"),
+                                    Fld("Organisation"), Fld("Designation"), Fld("Department"), Fld("AddrP1"), Fld("AddrP2"), Fld("AddrP3"), Fld("AddrP4"), Fld("AddrP5"),
+                                    Fld("City"), Fld("State"), Fld("Country"), Fld("PostalCode"), Fld("Tel1"), Fld("Tel2"), Fld("Fax"), Fld("Mobile"),
+                                    Fld("Email1"), Fld("Email2"), Fld("Website1"), Fld("Website2"), Fld("InfoID"), strError) > 0 Then
+            SendJSON(modJSON.ResultCodes.Success, "The profile was updated successfully.", "", False, True)
+        Else
+            SendJSON(modJSON.ResultCodes.Custom, "The profile was not updated. " & strError, "", False, True)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Passes every argument straight through. Any argument left out reaches the updates as
     ''' Nothing, and strError returns the error text to the caller.
     ''' </summary>
@@ -572,11 +599,11 @@ Partial Public Class JSON
                                     strError)
 
         iRet += _UpdateRoleContact(RoleID, _
-                                   , _
+                                   Nothing, _
                                    Organisation, _
                                    Designation, _
                                    Department, _
-                                   , _
+                                   Nothing, _
                                    AddrP1, _
                                    AddrP2, _
                                    AddrP3, _

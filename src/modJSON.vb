@@ -74,9 +74,22 @@ Module modJSON
         NoAccess_NoLogin = 2
 
         Custom = 10000
+        ' Error replies; where the code names a number for one, it has that number.
+        ServiceSettingsNotFound = 10001
+        FileDeleteFailed_FileDoesNotExists = 10002
+        Error_Permissions = 10002
+        Error_Parameters = 10003
+        DirectoryRefreshFailed = 10004
+        DirectoryRefreshDelayed = 10005
+        EditPermissionFailed_DirectoryDoesNotExistInDB = 10001
+        EditPermissionFailed_NoPermission = 10002
+        EditPermissionFailed_Undefined = 10003
+        EditPermissionFailed_ErrorWithUnderlyingOS = 10004
+        DirectoryNotFound = 10098
+        Err_GeneralError = 10099
     End Enum
 
-    Friend Sub SendJSON(ByVal RetVal As ResultCodes, ByVal RetMsg As String, ByVal RetData As String, Optional ByVal ClearContentAndEnd As Boolean = False, Optional ByVal LogJSONErr As Boolean = True)
+    Friend Sub SendJSON(ByVal RetVal As ResultCodes, ByVal RetMsg As String, Optional ByVal RetData As String = "", Optional ByVal ClearContentAndEnd As Boolean = False, Optional ByVal LogJSONErr As Boolean = True)
         ' Clearing drops anything already buffered so the JSON is the whole body; Response.End
         ' then stops the request by raising ThreadAbortException.
         If ClearContentAndEnd Then HttpContext.Current.Response.ClearContent()
