@@ -42,7 +42,7 @@ Public Class FM_viewFolder
 
 #End Region
 
-    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load, Me.Load
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim ViewDenied As Boolean = False
         Dim DeleteAccess As Boolean = False
         Dim WriteAccess As Boolean = False
@@ -162,7 +162,7 @@ Public Class FM_viewFolder
         If PermsAccess = True Then
             Me.tb_Settings.Visible = True
             Me.btnSettings.Visible = True
-            Me.btnSettings.URL = "editFolderPermissions.aspx?RootID=" & Me.hRoot.Value & "&DirectoryPath=" & encodeForUrl(Me.hDir.Value)
+            Me.btnSettings.URL = "FM_editFolderPermissions.aspx?RootID=" & Me.hRoot.Value & "&DirectoryPath=" & encodeForUrl(Me.hDir.Value)
         Else
             Me.tb_Settings.Visible = False
             Me.btnSettings.Visible = False

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Web
 
-Public Class FileUpload : Implements System.Web.IHttpHandler
+Public Class FileUpload : Implements System.Web.IHttpHandler, System.Web.SessionState.IRequiresSessionState
 
     Public errMsg As String
     Private Class JSONResult

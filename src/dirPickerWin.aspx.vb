@@ -93,7 +93,6 @@ Partial Public Class dirPickerWin
 
     Private Sub initialiseTree()
         If listRoots.SelectedValue <> "-1" Then
-            hPath.Value = ""
             FMTreeView.InitTreeView(FolderTree)
             FMTreeView.GenRoot(FolderTree, listRoots.SelectedValue)
             ' The root node's value is the root id followed by "|"; only its first level is loaded
@@ -114,6 +113,7 @@ Partial Public Class dirPickerWin
     Private Sub loadRoot()
         'load tree
         initialiseTree()
+        hPath.Value = ""
         hRoot.Value = listRoots.SelectedValue
         hRootName.Value = listRoots.SelectedItem.Text
     End Sub

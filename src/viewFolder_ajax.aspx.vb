@@ -141,12 +141,12 @@ Public Class viewFolder_ajax
                 If NZStr(r2("e"), "") = "Y" Then
                     r("RLink") = "renameFolder.aspx?RootID=" & RootID & "&Folder=" & encodeForUrl(r2("Name")) & "&DirectoryPath=" & encodeForUrl(r2("Parent"))
                     r("MLink") = "moveFolder.aspx?RootID=" & RootID & "&Folder=" & encodeForUrl(r2("Name")) & "&DirectoryPath=" & encodeForUrl(r2("Parent"))
-                    r("DLink") = "deleteFolder.aspx?RootID=" & RootID & "&Folder=" & encodeForUrl(r2("Name")) & "&DirectoryPath=" & encodeForUrl(r2("Parent"))
+                    r("DLink") = "FM_deleteFolder.aspx?RootID=" & RootID & "&Folder=" & encodeForUrl(r2("Name")) & "&DirectoryPath=" & encodeForUrl(r2("Parent"))
                 End If
 
                 'Manage (Security)
                 If NZStr(r2("s"), "") = "Y" Then
-                    r("SLink") = "editFolderPermissions.aspx?RootID=" & RootID & "&DirectoryPath=" & encodeForUrl(r2("DirectoryPath"))
+                    r("SLink") = "FM_editFolderPermissions.aspx?RootID=" & RootID & "&DirectoryPath=" & encodeForUrl(r2("DirectoryPath"))
                     r("LLink") = "viewFolderLog.aspx?RootID=" & RootID & "&Path=" & encodeForUrl(r2("DirectoryPath"))
                 End If
 
@@ -198,7 +198,7 @@ Public Class viewFolder_ajax
             r = dt.NewRow
             r("Type") = "file"
             r("Name") = NZStr(File.Name, "")
-            r("Link") = "<a href='getFile.aspx?RootID=" & RootID & "&relpath=" & encodeForUrl(currDir) & "&file=" & encodeForUrl(File.Name) & "'>" & File.Name & "</a>"
+            r("Link") = "<a href='FileUpload.ashx?Action=DownloadFile&RID=" & RootID & "&FID=" & encodeForUrl(currDir) & "&FN=" & encodeForUrl(File.Name) & "'>" & File.Name & "</a>"
             r("Size") = formatFileSize(File.Length)
             r("Desc") = getFriendlyFileTypeDesc(File.Extension)
             r("Icon") = getFileIcon(File.Extension, True)
