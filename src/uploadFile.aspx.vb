@@ -159,7 +159,7 @@ ErrHandler:
 
         Dim absPathROOT As String = Replace(ViewState("AbsPath"), modFMCore.GetRootDir(ViewState("RootID")), "", 1, 1)
         slashPos = absPathROOT.LastIndexOf("\")
-        partFileName = absPathROOT.Substring(slashPos)
+        partFileName = absPathROOT.Substring(slashPos + 1)
         partPath = absPathROOT.Substring(0, slashPos)
 
         ' replace
@@ -187,15 +187,15 @@ ErrHandler:
     End Sub
     Private Sub btnBack_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBack.Click    'Cancel button
         ' does the same thing
-        Response.Redirect("viewFolder.aspx?path=" & Server.UrlEncode(ViewState("currDir")))
+        Response.Redirect("FM_viewFolder.aspx?RootID=" & RootID & "&path=" & Server.UrlEncode(ViewState("currDir")))
     End Sub
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click    ' Cancel button at the bottom
         ' does the same thing
-        Response.Redirect("viewFolder.aspx?path=" & Server.UrlEncode(ViewState("currDir")))
+        Response.Redirect("FM_viewFolder.aspx?RootID=" & RootID & "&path=" & Server.UrlEncode(ViewState("currDir")))
     End Sub
     Private Sub btnBack2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBack2.Click    'Back button in Cancelled Div
         ' does the same thing
-        Response.Redirect("viewFolder.aspx?path=" & Server.UrlEncode(ViewState("currDir")))
+        Response.Redirect("FM_viewFolder.aspx?RootID=" & RootID & "&path=" & Server.UrlEncode(ViewState("currDir")))
     End Sub
 
     Private Sub btnAnotherFile2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAnotherFile2.Click
@@ -209,7 +209,7 @@ ErrHandler:
     End Property
 
     ' cancel
-    Private Sub btnCfmDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCfmDelete.Click
+    Private Sub btnCfmDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCfmDelete.Click, btnCfmDelete2.Click
         If File.Exists(UploadedFilePath) Then File.Delete(UploadedFilePath)
         showLayer(dvCancelled)
     End Sub

@@ -15,9 +15,11 @@ Namespace iControls
         End Property
 
         Protected Overrides Sub OnPreRender(e As EventArgs)
-            MyBase.OnPreRender(e)
+            ' Posts through __doPostBack (set before the base registers the postback script), so
+            ' the button can be disabled after the first click and still post.
             UseSubmitBehavior = False
             OnClientClick = "if (!confirm('" & HttpUtility.JavaScriptStringEncode(ConfirmText) & "')) return false; this.disabled = true;"
+            MyBase.OnPreRender(e)
         End Sub
     End Class
 
