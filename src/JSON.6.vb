@@ -49,6 +49,7 @@ Partial Public Class JSON
         If Not Directory.Exists(Path.Combine(rootPath, dirPath)) Then
             'folder does not exists physically.
             modJSON.SendJSON(modJSON.ResultCodes.DirectoryNotFound, "Folder does not exists physically.")
+            Exit Sub
         End If
         ' Folder rows and file rows share this column set, so a new column has to be filled in
         ' both loops below.
@@ -299,7 +300,7 @@ Partial Public Class JSON
         For Each pathPart As String In p
             newFolderName = pathPart
             pathRemoved = IIf(String.IsNullOrEmpty(pathIncrement), pathIncrement, "\" & pathIncrement)
-            pathIncrement = Path.Combine(pathIncrement, pathPart)
+            pathIncrement = If(String.IsNullOrEmpty(pathIncrement), pathPart, pathIncrement & "\" & pathPart)
 
             Dim result As New modFMCore.folderExistsInfo
             If Not (modFMCore.folderExists(rootID, pathIncrement, True, 4, True, result, errMsg)) Then

@@ -333,6 +333,7 @@ Err:
         If NewFoldername.IndexOfAny("\/:*?""<>|".ToCharArray) >= 0 Then
             'This may cause invalid operation errors if creating folder into future database records
             SendJSON(10002, "A folder name cannot contain any of the following characters: \/:*?""<>|", "", False, True)
+            Exit Sub
         End If
 
         RelPath = DirectoryPath
