@@ -91,9 +91,9 @@ Public Class FMSettings_icons
     End Function
 
     Private Sub btnUpdate_Click(sender As Object, e As EventArgs) Handles btnUpdate.Click
-        ' Adding, editing and deleting never touch the session list. Only this button clears and
+        ' Adding, editing and deleting never touch the cached lookup. Only this button clears and
         ' rebuilds it.
-        HttpContext.Current.Session("FMFileTypes") = Nothing
+        HttpRuntime.Cache.Remove("FMFileTypes")
         modFMCore.initFileTypesLookup()
     End Sub
     Private Sub dgFileTypes_EditCommand(source As Object, e As DataGridCommandEventArgs) Handles dgFileTypes.EditCommand

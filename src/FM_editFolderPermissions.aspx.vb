@@ -110,6 +110,8 @@ Partial Public Class FM_editFolderPermissions
                     txtAddOnlyTarget.Text = NZStr(dr("Target"), "")
                 ElseIf NZStr(dr("Permission"), "") = "4" Then
                     txtViewTarget.Text = NZStr(dr("Target"), "")
+                ElseIf NZStr(dr("Permission"), "") = "5" Then
+                    ViewState("ShareTarget") = NZStr(dr("Target"), "")
                 End If
             Next
         End If
@@ -141,6 +143,7 @@ Partial Public Class FM_editFolderPermissions
         permissionsHash.Add("2", txtEditTarget.Text)
         permissionsHash.Add("3", txtAddOnlyTarget.Text)
         permissionsHash.Add("4", txtViewTarget.Text)
+        permissionsHash.Add("5", NZStr(ViewState("ShareTarget"), ""))
 
         Dim retUpdate As updateDirectoryPermissionInfo = Nothing
 

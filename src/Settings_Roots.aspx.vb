@@ -116,8 +116,8 @@ Public Class FMSettings_Roots
     End Function
 
     Private Sub btnUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
-        ' Drops the session copy first so the lookup is rebuilt rather than reused.
-        HttpContext.Current.Session.Item("FMFileTypes") = Nothing
+        ' Drops the cached copy first so the lookup is rebuilt rather than reused.
+        HttpRuntime.Cache.Remove("FMFileTypes")
         modFMCore.initFileTypesLookup()
     End Sub
 
@@ -166,7 +166,7 @@ Public Class FMSettings_Roots
         If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
             ' The button sits in the second-to-last column. An empty DirectoryPath targets the
             ' root level, matching the placeholder rows.
-            CType(e.Item.Cells(e.Item.Cells.Count - 2).FindControl("btnPermissions"), RedirectButton).URL = "../editFolderPermissions.aspx?RootID=" & modData.NZStr(dgRoots.DataKeys(e.Item.ItemIndex), "") & "&DirectoryPath="
+            CType(e.Item.Cells(e.Item.Cells.Count - 2).FindControl("btnPermissions"), RedirectButton).URL = "FM_editFolderPermissions.aspx?RootID=" & modData.NZStr(dgRoots.DataKeys(e.Item.ItemIndex), "") & "&DirectoryPath="
         End If
     End Sub
 

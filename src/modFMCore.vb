@@ -2061,7 +2061,7 @@ L0:
         If UpdateSubFolders Then
             Dim diRoot As New System.IO.DirectoryInfo(RootDir & DirPathFrRoot)
             For Each di As System.IO.DirectoryInfo In diRoot.GetDirectories()
-                _UpdateFolderBC_FrDB(RootID, RootDir, Replace(di.FullName, RootDir, "", 1, 1, CompareMethod.Text), True, _AdminTgt)
+                _UpdateFolderBC_FrDB(RootID, RootDir, DirPathFrRoot & "\" & di.Name, True, _AdminTgt)
             Next
         End If
 

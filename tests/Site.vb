@@ -44,9 +44,9 @@ Public Class WebPage
         Return result
     End Function
 
-    ''' <summary>The name attribute of the element whose id ends with this id (ASP.NET prefixes ids in grids).</summary>
+    ''' <summary>The name attribute of the element whose id ends with this id (ASP.NET prefixes ids in grids; Mono also adds a row suffix "_N").</summary>
     Public Function NameFor(ByVal id As String) As String
-        Dim m As Match = Regex.Match(Body, "<(input|select|textarea|a)\b[^>]*\bid=""[^""]*" & Regex.Escape(id) & """[^>]*>", RegexOptions.IgnoreCase)
+        Dim m As Match = Regex.Match(Body, "<(input|select|textarea|a)\b[^>]*\bid=""[^""]*" & Regex.Escape(id) & "(_\d+)?""[^>]*>", RegexOptions.IgnoreCase)
         Return If(m.Success, Attr(m.Value, "name"), Nothing)
     End Function
 
@@ -61,9 +61,10 @@ End Class
 Public Class Browser
     Public Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("SITE_URL"), "http://127.0.0.1:8080/")
     Public ReadOnly Client As HttpClient
+    Public ReadOnly Cookies As New CookieContainer()
 
     Public Sub New(ByVal user As String)
-        Dim handler As New HttpClientHandler With {.AllowAutoRedirect = False, .CookieContainer = New CookieContainer()}
+        Dim handler As New HttpClientHandler With {.AllowAutoRedirect = False, .CookieContainer = Cookies}
         Client = New HttpClient(handler) With {.BaseAddress = New Uri(BaseUrl), .Timeout = TimeSpan.FromSeconds(120)}
         If user IsNot Nothing Then
             Client.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(user & ":x")))

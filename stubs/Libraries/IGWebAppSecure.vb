@@ -89,8 +89,9 @@ Namespace IGWebAppSecure
         End Sub
 
         ''' <summary>
-        ''' SQL condition on the column Target matching the {Name}; tokens of the user and of the
-        ''' user's groups, e.g. (Target LIKE N'%{jdoe};%' OR Target LIKE N'%{Staff};%').
+        ''' SQL condition on the column Target matching the {Name} tokens of the user and of the
+        ''' user's groups, e.g. (Target LIKE N'%{jdoe}%' OR Target LIKE N'%{Staff}%'). Targets join
+        ''' tokens with ";" (the last one may have none), so the pattern does not include it.
         ''' </summary>
         Private Shared Function RecipientString(ByVal loginID As Integer, ByVal userName As String) As String
             Dim names As New List(Of String) From {userName}
@@ -105,7 +106,7 @@ Namespace IGWebAppSecure
                     End Using
                 End Using
             End Using
-            Return "(" & String.Join(" OR ", names.Select(Function(n) "Target LIKE N'%{" & n.Replace("'", "''").Replace("[", "[[]") & "};%'")) & ")"
+            Return "(" & String.Join(" OR ", names.Select(Function(n) "Target LIKE N'%{" & n.Replace("'", "''").Replace("[", "[[]") & "}%'")) & ")"
         End Function
 
         Public Sub Dispose() Implements IHttpModule.Dispose
@@ -129,6 +130,12 @@ Namespace IGWebAppSecure
             MyBase.OnPreRender(e)
             OnClientClick = "window.location.href='" & HttpUtility.JavaScriptStringEncode(URL) & "'; return false;"
         End Sub
+
+        ''' <summary>A click that posts back (no script) is sent on to the URL by the server.</summary>
+        Protected Overrides Sub OnClick(e As EventArgs)
+            MyBase.OnClick(e)
+            If Not String.IsNullOrEmpty(URL) Then Page.Response.Redirect(URL)
+        End Sub
     End Class
 
     ''' <summary>A link that takes the browser to its URL.</summary>
@@ -151,9 +158,13 @@ Namespace IGWebAppSecure
 
         ''' <summary>Adds the {Name}; tokens of the given list that this box lacks.</summary>
         Public Sub AppendTarget(ByVal Targets As String)
+            Dim current As String = Text.Trim()
+            If current <> "" AndAlso Not current.EndsWith(";") Then current &= ";"
             For Each token As String In (If(Targets, "")).Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
-                If Not (";" & Text).Contains(";" & token.Trim() & ";") Then Text &= token.Trim() & ";"
+                Dim t As String = token.Trim()
+                If t <> "" AndAlso (";" & current).IndexOf(";" & t & ";", StringComparison.OrdinalIgnoreCase) < 0 Then current &= t & ";"
             Next
+            Text = current
         End Sub
     End Class
 
