@@ -158,11 +158,11 @@ FileUploadError:
         End If
 
         If IsInline Then
-            If SharedMain.LogDownload Then modFMCore.LogAction(RootID, FID, FN, "D", "Inline")
+            If SharedMain.LogDownload Then modFMCore.LogAction(RootID, If(FID = "", "", "\" & FID), FN, "D", "Inline")
             HttpContext.Current.Response.ContentType = GetMimeType(FN)
             HttpContext.Current.Response.AddHeader("Content-Disposition", "inline; filename*=UTF-8''" + HttpUtility.UrlEncode(FN, System.Text.Encoding.UTF8)) 'Actually makes it show up...
         Else
-            If SharedMain.LogDownload Then modFMCore.LogAction(RootID, FID, FN, "D", "")
+            If SharedMain.LogDownload Then modFMCore.LogAction(RootID, If(FID = "", "", "\" & FID), FN, "D", "")
             HttpContext.Current.Response.ContentType = GetMimeType(FN)
             HttpContext.Current.Response.AddHeader("Content-Disposition", "attachment; filename*=UTF-8''" + HttpUtility.UrlEncode(FN, System.Text.Encoding.UTF8)) 'Actually makes it show up...
         End If

@@ -37,12 +37,12 @@ Partial Public Class viewFileLog
 
         strWHERE = ""
         Dim objPermissionInfo As modFMCore.haveDirectoryPermissionInfo
-        If Len(strFILE) > 0 And Len(strROOT) > 0 And Len(strPATH) > 0 Then
+        If Len(strFILE) > 0 And Len(strROOT) > 0 Then
 
             If modFMCore.haveDirectoryPermissions2(CInt(strROOT), strPATH, True, 4, objPermissionInfo, "") Then
 
                 Dim strFILE2 As String = NZStr(strFILE, "")
-                strWHERE += " AND l.FileName = " & SQLQuotes(strFILE2, modData.DBType.DBStringN).Replace("[", "[[]")
+                strWHERE += " AND l.RootID = " & CInt(strROOT) & " AND l.DirPath = " & SQLQuotes(strPATH, modData.DBType.DBStringN) & " AND l.FileName = " & SQLQuotes(strFILE2, modData.DBType.DBStringN)
             Else
                 rptResult.Visible = False
                 lblNoLogs.Visible = True

@@ -97,7 +97,7 @@ Public Class viewResult_internal
                 dtllRow = dtResults.NewRow
                 dtllRow("Type") = "file"
                 dtllRow("Name") = strFileName
-                dtllRow("Link") = "<a href='" & Server.HtmlEncode("getFile.aspx?RootID=" & NZStr(rwFile("RootID"), "") & "&relpath=" & Server.UrlEncode(strDir) & "&file=" & Server.UrlEncode(strFileName)) & "'>" & Server.HtmlEncode(strFileName) & "</a>"
+                dtllRow("Link") = "<a href='" & Server.HtmlEncode("FileUpload.ashx?Action=DownloadFile&RID=" & NZStr(rwFile("RootID"), "") & "&FID=" & Server.UrlEncode(strDir) & "&FN=" & Server.UrlEncode(strFileName)) & "'>" & Server.HtmlEncode(strFileName) & "</a>"
                 dtllRow("Size") = formatFileSize(NZInt(rwFile("Size"), 0))
                 dtllRow("Desc") = getFriendlyFileTypeDesc(strExt)
                 dtllRow("Icon") = getFileIcon(strExt, True)
