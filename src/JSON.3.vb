@@ -255,7 +255,7 @@ Partial Public Class JSON
         '---------------------------------------------------
         Dim sTempsanitizeAbsPath = Replace(NZStr(Data.AbsPath, ""), modFMCore.GetRootDir(NZInt(Data.RootID, 0)), "", 1, 1)  '-- replace rootPath by empty
         Dim intOldFFileChar As Integer = sTempsanitizeAbsPath.LastIndexOf("\")      '-- find old folder position
-        Dim sBeginPath = sTempsanitizeAbsPath.Substring(intOldFFileChar) '-- The backslash (\)
+        Dim sBeginPath = sTempsanitizeAbsPath.Substring(intOldFFileChar + 1) '-- The file name after the backslash (\)
         Dim sFolder = sTempsanitizeAbsPath.Substring(0, intOldFFileChar)  '-- folder
         If Not IsPathUnderRoot(modFMCore.GetRootDir(NZInt(Data.RootID, 0)), NZStr(Data.AbsPath, "")) Then
             Throw New UnauthorizedAccessException("The target file is outside of the root folder.")

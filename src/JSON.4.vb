@@ -80,7 +80,7 @@ Partial Public Class JSON
             ' becomes "l.RootID = 3" before WHERE is put in front.
             If Len(whereClause) > 0 Then whereClause = " WHERE " & whereClause.Substring(5, whereClause.Length - 5) 'Where and & Substring(5)
             ' Rows are ordered by DateTime, newest first.
-            sSQL = sSQL & whereClause & getOrderByClause("DateTime", "d")
+            sSQL = sSQL & whereClause & getOrderByClause("d", "d")
 
             ExecSQLDR(sSQL, oDT, 240, False, "")
             Dim JSONRet As Object = New Dynamic.ExpandoObject
@@ -101,7 +101,7 @@ Partial Public Class JSON
             End If
 
             If Len(whereClause) > 0 Then whereClause = whereClause & " WHERE " & whereClause.Substring(5, whereClause.Length - 5) 'Where and & Substring(5)
-            sSQL = sSQL & whereClause & getOrderByClause("DateTime", "d")
+            sSQL = sSQL & whereClause & getOrderByClause("d", "d")
 
             ExecSQLDR(sSQL, oDT, 240, False, "")
             Dim JSONRet As Object = New Dynamic.ExpandoObject
@@ -158,7 +158,7 @@ Partial Public Class JSON
             End If
 
             If Len(whereClause) > 0 Then whereClause = " WHERE " & whereClause.Substring(5, whereClause.Length - 5) 'Where and & Substring(5)
-            sSQL = sSQL & whereClause & getOrderByClause("DateTime", "d")
+            sSQL = sSQL & whereClause & getOrderByClause("d", "d")
 
             ExecSQLDR(sSQL, oDT, 240, False, "")
             Dim JSONRet As Object = New Dynamic.ExpandoObject
@@ -179,7 +179,7 @@ Partial Public Class JSON
             End If
 
             If Len(whereClause) > 0 Then whereClause = whereClause & " WHERE " & whereClause.Substring(5, whereClause.Length - 5) 'Where and & Substring(5)
-            sSQL = sSQL & whereClause & getOrderByClause("DateTime", "d")
+            sSQL = sSQL & whereClause & getOrderByClause("d", "d")
 
             ExecSQLDR(sSQL, oDT, 240, False, "")
             Dim JSONRet As Object = New Dynamic.ExpandoObject

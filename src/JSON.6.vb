@@ -441,7 +441,7 @@ Partial Public Class JSON
                   End Function
         Dim RoleID As Integer = modData.NZInt(Fld("RoleID"), 0)
 
-        If Not HasPersonPermission(_GetPersonID(RoleID, strError)) Then
+        If Not HasPersonPermission(_GetPersonID(RoleID, "")) Then
             SendJSON(modJSON.ResultCodes.NoAccess, "You do not have permission to update this profile.", "", False, True)
             Exit Sub
         End If
