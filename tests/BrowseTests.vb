@@ -6,14 +6,6 @@ Imports Xunit
 ''' <summary>Folder browsing (W3 FM_viewFolder.aspx, W4 viewFolder_ajax.aspx) and the error page (W2).</summary>
 Public Class BrowseTests
 
-    Private Shared Function Grants(ParamArray pairs() As String) As Dictionary(Of String, String)
-        Dim result As New Dictionary(Of String, String)
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            result(pairs(i)) = pairs(i + 1)
-        Next
-        Return result
-    End Function
-
     Private Shared Function List(ByVal browser As Browser, ByVal root As TestRoot, ByVal path As String) As WebPage
         Return browser.Post("viewFolder_ajax.aspx", New Dictionary(Of String, String) From {{"RootID", CStr(root.RootID)}, {"Path", path}})
     End Function

@@ -4,15 +4,11 @@ Imports Xunit
 ''' <summary>The directory picker (W14): root list, folder tree loaded on demand, requested path pre-selected.</summary>
 Public Class DirPickerTests
 
-    Private Shared Function Grants(ByVal perms As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{"jdoe", perms}}
-    End Function
-
     ''' <summary>A root with \A and \A\B that jdoe may view.</summary>
     Private Shared Function TreeRoot() As TestRoot
-        Dim root As New TestRoot(Grants("4"))
-        root.AddFolder("\A", Grants("4"))
-        root.AddFolder("\A\B", Grants("4"))
+        Dim root As New TestRoot(Grants("jdoe", "4"))
+        root.AddFolder("\A", Grants("jdoe", "4"))
+        root.AddFolder("\A\B", Grants("jdoe", "4"))
         Return root
     End Function
 
@@ -41,8 +37,8 @@ Public Class DirPickerTests
     <Fact>
     Public Sub ChoosingAnotherRootReloadsTheTree()
         Dim first As TestRoot = TreeRoot()
-        Dim second As New TestRoot(Grants("4"))
-        second.AddFolder("\Other", Grants("4"))
+        Dim second As New TestRoot(Grants("jdoe", "4"))
+        second.AddFolder("\Other", Grants("jdoe", "4"))
         Dim browser As New Browser("jdoe")
 
         Dim page As WebPage = browser.Get("dirPickerWin.aspx?RootID=" & first.RootID)

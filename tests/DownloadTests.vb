@@ -7,10 +7,6 @@ Imports Xunit
 ''' <summary>Download and open through FileUpload.ashx (W5/F2) and shared-file downloads (F3).</summary>
 Public Class DownloadTests
 
-    Private Shared Function Grants(ByVal user As String, ByVal perms As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{user, perms}}
-    End Function
-
     Private Shared Function Send(ByVal browser As Browser, ByVal url As String, Optional ByVal range As String = Nothing) As HttpResponseMessage
         Dim request As New HttpRequestMessage(HttpMethod.Get, url)
         If range IsNot Nothing Then request.Headers.Add("Range", range)

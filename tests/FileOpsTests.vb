@@ -5,10 +5,6 @@ Imports Xunit
 ''' <summary>File rename (W11), move (W12) and delete (W13) through their popups.</summary>
 Public Class FileOpsTests
 
-    Private Shared Function Grants(ByVal user As String, ByVal perms As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{user, perms}}
-    End Function
-
     Private Shared Function LogRows(ByVal root As TestRoot) As DataTable
         Return Db.Rows("SELECT LoginID, DirPath, FileName, Action, Details FROM tblFMAccessLog WHERE RootID = @p0", root.RootID)
     End Function

@@ -5,10 +5,6 @@ Imports Xunit
 ''' <summary>New folder (W7), rename (W8), move (W9) and delete (W10) through their popups.</summary>
 Public Class FolderOpsTests
 
-    Private Shared Function Grants(ByVal user As String, ByVal perms As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{user, perms}}
-    End Function
-
     Private Shared Function Url(ByVal page As String, ByVal root As TestRoot, ByVal dir As String, Optional ByVal folder As String = Nothing) As String
         Return page & "?RootID=" & root.RootID & If(folder Is Nothing, "", "&Folder=" & Uri.EscapeDataString(folder)) & "&DirectoryPath=" & Uri.EscapeDataString(dir)
     End Function

@@ -7,14 +7,6 @@ Imports Xunit
 ''' <summary>JSON.ashx: roots, folder tree, folder contents, create, move, rename, delete and resync (A1-A6, A10).</summary>
 Public Class JsonFolderTests
 
-    Private Shared Function Grants(ParamArray pairs() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            d(pairs(i)) = pairs(i + 1)
-        Next
-        Return d
-    End Function
-
     Private Shared Sub AssertReply(ByVal d As JsonElement, ByVal retVal As Integer, ByVal msgPart As String)
         Assert.True(retVal = d.GetProperty("RetVal").GetInt32(), "RetVal " & d.GetProperty("RetVal").GetInt32() & ": " & d.GetProperty("RetMsg").GetString())
         Assert.Contains(msgPart, d.GetProperty("RetMsg").GetString())

@@ -8,14 +8,6 @@ Public Class JsonPermissionTests
 
     Private Shared ReadOnly Bullet As String = ChrW(&H2022)
 
-    Private Shared Function Grants(ByVal ParamArray pairs() As String) As Dictionary(Of String, String)
-        Dim result As New Dictionary(Of String, String)
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            result(pairs(i)) = pairs(i + 1)
-        Next
-        Return result
-    End Function
-
     Private Shared Function Rows(ByVal d As JsonElement) As List(Of JsonElement)
         Return d.GetProperty("RetData").GetProperty("Tbl").GetProperty("Rows").EnumerateArray().ToList()
     End Function

@@ -5,14 +5,6 @@ Imports Xunit
 ''' <summary>Access logs: folder (W16), file (W17) and the log search (W18), on rows the operations wrote.</summary>
 Public Class LogTests
 
-    Private Shared Function Grants(ByVal ParamArray pairs() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            d(pairs(i)) = pairs(i + 1)
-        Next
-        Return d
-    End Function
-
     Private Shared Sub Download(ByVal browser As Browser, ByVal root As TestRoot, ByVal dir As String, ByVal file As String)
         Dim page As WebPage = browser.Get("FileUpload.ashx?Action=DownloadFile&RID=" & root.RootID & "&FID=" & WebUtility.UrlEncode(dir) & "&FN=" & WebUtility.UrlEncode(file))
         Assert.Equal(HttpStatusCode.OK, page.Status)

@@ -5,14 +5,6 @@ Imports Xunit
 ''' <summary>File search (W19): FM_viewResult's frame viewResult_internal, through the indexer's OPENQUERY.</summary>
 Public Class SearchTests
 
-    Private Shared Function Grants(ByVal ParamArray pairs() As String) As Dictionary(Of String, String)
-        Dim d As New Dictionary(Of String, String)
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            d(pairs(i)) = pairs(i + 1)
-        Next
-        Return d
-    End Function
-
     ''' <summary>Opens the search frame as the shell does and posts the search fields back.</summary>
     Private Shared Function Search(ByVal browser As Browser, ByVal fileName As String, ByVal phrase As String, Optional ByVal rootID As String = "", Optional ByVal path As String = "") As WebPage
         Dim frame As WebPage = browser.Get("viewResult_internal.aspx")

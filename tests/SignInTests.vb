@@ -8,10 +8,6 @@ Imports Xunit
 ' W15 FM_editFolderPermissions.aspx, W20 saveDefaultRoot.aspx.
 Public Class SignInTests
 
-    Private Shared Function Grants(ByVal user As String, ByVal perms As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{user, perms}}
-    End Function
-
     Private Shared Function Target(ByVal root As TestRoot, ByVal relPath As String, ByVal perm As Integer) As String
         Return CStr(Db.Scalar("SELECT Target FROM tblFMDirectoriesPermission WHERE RootID = @p0 AND DirectoryPath = @p1 AND Permission = @p2", root.RootID, relPath, perm))
     End Function

@@ -149,6 +149,17 @@ Public Module Db
     End Function
 End Module
 
+''' <summary>Grants for TestRoot: user, permission digits, user, permission digits, ...</summary>
+Public Module TestData
+    Public Function Grants(ByVal ParamArray pairs() As String) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            d(pairs(i)) = pairs(i + 1)
+        Next
+        Return d
+    End Function
+End Module
+
 ''' <summary>A root on disk and in the database, with folders seeded in both permission models.</summary>
 Public Class TestRoot
     Public Shared ReadOnly Base As String = "/tmp/ifm/roots"

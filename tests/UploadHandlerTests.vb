@@ -9,10 +9,6 @@ Imports Xunit
 ''' <summary>FileUpload.ashx Action=FileUpload (F1) and JSON.ashx ReplaceFile (A12) that follows a conflict.</summary>
 Public Class UploadHandlerTests
 
-    Private Shared Function Grants(ByVal user As String, ByVal perms As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{user, perms}}
-    End Function
-
     ''' <summary>Posts one file as multipart form data, as the upload widget does, and returns the reply's "d".</summary>
     Friend Shared Function Upload(ByVal browser As Browser, ByVal dirID As Integer, ByVal name As String, ByVal text As String) As JsonElement
         Dim content As New MultipartFormDataContent()

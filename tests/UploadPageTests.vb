@@ -8,10 +8,6 @@ Imports Xunit
 ''' <summary>File upload (W6) through uploadFile.aspx: a multipart post of the form with the file.</summary>
 Public Class UploadPageTests
 
-    Private Shared Function Grants(ByVal user As String, ByVal perms As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{user, perms}}
-    End Function
-
     Private Shared Function Open(ByVal browser As Browser, ByVal root As TestRoot, ByVal dir As String) As WebPage
         Return browser.Get("uploadFile.aspx?RootID=" & root.RootID & "&path=" & Uri.EscapeDataString(dir))
     End Function
