@@ -95,6 +95,7 @@ Public Class SqlSession
             Dim e As New SqlServerError(errors(0).Message, 102)
             e.LineNumber = errors(0).Line
             Results.Add(New StatementResult With {.Error = e})
+            LogError(e, sql)
             Return Results
         End If
         Dim current As TSqlStatement = Nothing
@@ -109,6 +110,7 @@ Public Class SqlSession
             Dim e As SqlServerError = EngineFunctions.ToSqlServerError(ex)
             If current IsNot Nothing AndAlso e.LineNumber <= 1 Then e.LineNumber = Math.Max(1, current.StartLine)
             Results.Add(New StatementResult With {.Error = e})
+            LogError(e, sql)
         Finally
             For Each t As String In TempTables
                 Try
@@ -121,6 +123,12 @@ Public Class SqlSession
         End Try
         Return Results
     End Function
+
+    ''' <summary>Writes an error the client gets, with its batch, to stderr (the stand-in's log).</summary>
+    Private Shared Sub LogError(e As SqlServerError, sql As String)
+        If sql.Length > 4000 Then sql = sql.Substring(0, 4000) & " ..."
+        Console.Error.WriteLine(Date.Now.ToString("HH:mm:ss", CultureInfo.InvariantCulture) & " [error " & e.Number & "] " & e.Message & " | " & sql.Replace(vbCr, " ").Replace(vbLf, " "))
+    End Sub
 
     Friend Function NewTempName(prefix As String) As String
         TempSeq += 1
