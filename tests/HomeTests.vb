@@ -7,6 +7,7 @@ Public Class HomeTests
     Public Sub HomePageOpensForASignedInUser()
         Dim page As WebPage = New Browser("jdoe").Get("FMHome.aspx")
         Assert.Equal(HttpStatusCode.OK, page.Status)
+        Assert.Contains("id=""divMain""", page.Body)
         Assert.Contains("FM_viewFolder.aspx", page.Body)
     End Sub
 
