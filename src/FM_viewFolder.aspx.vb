@@ -49,6 +49,7 @@ Public Class FM_viewFolder
         Dim PermsAccess As Boolean = False
 
         If Page.IsPostBack = False Then
+            If Not IsNothing(Request.Cookies("SortMode")) Then Me.listSortBy.SelectedValue = Request.Cookies("SortMode").Value
             If IsNothing(Request.QueryString("initial")) Or IsNothing(Request.Cookies("LastRootID")) Or IsNothing(Request.Cookies("LastPath")) Then
                 'set the path for the first time
                 If IsNothing(Request.QueryString("RootID")) Then

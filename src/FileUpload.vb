@@ -207,7 +207,7 @@ FileUploadError:
                 modJSON.SendJSON(modJSON.ResultCodes.Err_GeneralError, "File does not exists.", "", False, True)
                 Exit Sub
             Else
-                If SharedMain.LogDownload Then modFMCore.LogAction(RootID, DirPath, FileName, "D", "")
+                If SharedMain.LogDownload Then modFMCore.LogAction(RootID, If(DirPath = "", "", "\" & DirPath), FileName, "D", "")
                 HttpContext.Current.Response.ContentType = GetMimeType(FileName)
                 HttpContext.Current.Response.AddHeader("Content-Disposition", "attachment; filename*=UTF-8''" + HttpUtility.UrlEncode(FileName, System.Text.Encoding.UTF8)) 'Actually makes it show up...
                 fi = New IO.FileInfo(Path.Combine(GetRootDir(RootID), DirPath, FileName))

@@ -90,7 +90,7 @@ Partial Public Class JSON
         "CASE WHEN [3] IS NULL THEN 0 ELSE 1 END AS 'Add', " & _
         "CASE WHEN [4] IS NULL THEN 0 ELSE 1 END AS 'View', " & _
         "CASE WHEN [5] IS NULL THEN 0 ELSE 1 END AS 'Share', " & _
-        "(SELECT COUNT(DirID) FROM tblFMDirs WHERE ParentDirID = DirID) AS 'NumOfChild' " & _
+        "(SELECT COUNT(DirID) FROM tblFMDirs WHERE ParentDirID = Permission.DirID) AS 'NumOfChild' " & _
         "FROM (SELECT FMDP.*, FMD.DirectoryPath, FMD.ParentDirID, FMR.RootPath, FMR.RootName, FMR.DispOrder, FMR.RootType " & _
         "FROM " & _
         "tblFMDirs FMD " & _

@@ -149,7 +149,7 @@ Err:
 
         strSQLMain = "SELECT DISTINCT(DirectoryPath), " & _
               "ParentDir, " & _
-              "(SELECT COUNT(DISTINCT(DirectoryPath)) FROM tblFMDirectoriesPermission WHERE ParentDir = DP.DirectoryPath) AS 'NumOfChild', " & _
+              "(SELECT COUNT(DISTINCT(DirectoryPath)) FROM tblFMDirectoriesPermission WHERE ParentDir = DP.DirectoryPath AND RootID = DP.RootID) AS 'NumOfChild', " & _
                 "RootName, R.RootID, RootPath " & _
               "FROM tblFMDirectoriesPermission DP " & _
               "INNER JOIN tblFMRoots R " & _
@@ -189,7 +189,7 @@ Err:
         strSQLMain = _
             "SELECT DISTINCT(DirectoryPath), " & _
                 "ParentDir, " & _
-                "(SELECT COUNT(DISTINCT(DirectoryPath)) FROM tblFMDirectoriesPermission WHERE ParentDir = DP.DirectoryPath) AS 'NumOfChild' " & _
+                "(SELECT COUNT(DISTINCT(DirectoryPath)) FROM tblFMDirectoriesPermission WHERE ParentDir = DP.DirectoryPath AND RootID = DP.RootID) AS 'NumOfChild' " & _
             "FROM tblFMDirectoriesPermission DP " & _
             "WHERE LEN(ISNULL(DirectoryPath, '')) > 0 AND " & _
                 "ParentDir = " & SQLQuotes(ParentDir, DBType.DBStringN) & _
@@ -250,16 +250,16 @@ Err:
              " AS Name, viewp.DirectoryPath, CASE WHEN LEN(viewp.DirectoryPath) = CHARINDEX('\',REVERSE(viewp.DirectoryPath)) THEN '' ELSE viewp.ParentDir END AS Parent," & _
              " CASE WHEN " & sRecipientString.Replace("Target", "editp.Target") & " THEN 'Y' ELSE 'N' END AS e, CASE WHEN " & sRecipientString.Replace("Target", "addp.Target") & " THEN 'Y' ELSE 'N' END AS a," & _
              " CASE WHEN " & sRecipientString.Replace("Target", "secp.Target") & " THEN 'Y' ELSE 'N' END AS s, CASE WHEN " & sRecipientString.Replace("Target", "sharep.Target") & " THEN 'Y' ELSE 'N' END AS sh," & _
-             " (SELECT COUNT(DISTINCT(DirectoryPath)) FROM tblFMDirectoriesPermission WHERE ParentDir = viewp.DirectoryPath) AS 'NumOfChild'" & _
+             " (SELECT COUNT(DISTINCT(DirectoryPath)) FROM tblFMDirectoriesPermission WHERE ParentDir = viewp.DirectoryPath AND RootID = viewp.RootID) AS 'NumOfChild'" & _
              " FROM tblFMDirectoriesPermission viewp" & _
              " JOIN tblFMDirectoriesPermission editp ON editp.DirectoryPath=viewp.DirectoryPath" & _
              " JOIN tblFMDirectoriesPermission addp ON addp.DirectoryPath=viewp.DirectoryPath" & _
              " JOIN tblFMDirectoriesPermission secp ON secp.DirectoryPath=viewp.DirectoryPath" & _
-             " JOIN tblFMDirectoriesPermission sharep ON sharep.DirectoryPath=viewp.DirectoryPath" & _
+             " LEFT JOIN tblFMDirectoriesPermission sharep ON sharep.DirectoryPath=viewp.DirectoryPath AND sharep.RootID=viewp.RootID AND sharep.Permission = 5" & _
              " WHERE viewp.RootID=" & CStr(RootID) & " AND editp.RootID=" & CStr(RootID) & " AND addp.RootID=" & CStr(RootID) & _
              " AND secp.RootID=" & CStr(RootID) & " AND viewp.DirectoryPath != '' AND viewp.ParentDir = " & SQLQuotes(DirectoryPath.TrimEnd(CChar("\")), DBType.DBStringN) & _
              " AND viewp.Permission=4 AND " & sRecipientString.Replace("Target", "viewp.Target") & " AND editp.Permission=2 " & _
-             " AND addp.Permission=3 AND secp.Permission=1 AND sharep.Permission = 5 ORDER BY Name"
+             " AND addp.Permission=3 AND secp.Permission=1 ORDER BY Name"
 
         Dim strMsg, retVal As Integer
 

@@ -54,7 +54,7 @@ Partial Public Class JSON
         If Not folderExists(intRootID, strFolderFullPath, True, permissions.FMPermissions.Read, True, finfo, strErrMessage) Then
 
             'Generate SQL query for deleting a folder record from tblFMDirs table of given relative path
-            Dim strSQLDelete As String = "DELETE FROM tblFMDirs WHERE DirectoryPath = " & _
+            Dim strSQLDelete As String = "DELETE FROM tblFMDirs WHERE RootID = " & intRootID & " AND DirectoryPath = " & _
                                          modData.SQLQuotes(strFolderFullPath, modData.DBType.DBStringN) & ";"
 
             ' Remove all traces of the folder from the database

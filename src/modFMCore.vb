@@ -113,7 +113,7 @@ Module modFMCore
         Dim s As String = HttpContext.Current.Session("RecipientString")
         Return NZInt(ExecSQLScalar("SELECT TOP 1 r.RootID FROM tblFMRoots r INNER JOIN tblFMDirectoriesPermission d ON (d.RootID=r.RootID AND d.DirectoryPath='' AND d.Permission=4 " _
             & IIf(IsFMAdmin(), "", " AND " & s) _
-            & ") ORDER BY DispOrder ASC", 240, False, ""), 0)
+            & ") ORDER BY CASE WHEN r.RootID = " & NZInt(HttpContext.Current.Request.Cookies("defaultRootId")?.Value, 0) & " THEN 0 ELSE 1 END, DispOrder ASC", 240, False, ""), 0)
 
     End Function
 
@@ -969,6 +969,7 @@ L0:
         sPermInsSql = sPermInsSql & " SELECT '-1'"
         sPermInsSql = sPermInsSql & " END"
         sTest = NZStr(ExecSQLScalar(sPermInsSql, 240, False, ""), "")
+        If Not directoryExistsInDatabase2(RootID, sNewFolderDirRel) Then insertFolderIntoDB2(RootID, DirectoryPath, newFolderName, Nothing, isRelativeToRootDir)
 
         Return True
     End Function
@@ -1193,6 +1194,7 @@ L0:
         End Try
 
         'Move folder in database
+        folderMove_Database2(srcRootID, srcFolderRelativePath, destRootID, destFolderRelativePath, NZInt(ExecSQLScalar("SELECT DirID FROM tblFMDirs WHERE RootID = " & destRootID & " AND DirectoryPath = " & SQLQuotes(destDirectoryPathRelative, DBType.DBStringN) & ";", 240, False, ""), 0), True, errMsg)
         If folderMove_Database(srcRootID, srcFolderRelativePath, destRootID, destFolderRelativePath, True, errMsg) Then
             info = moveFolderInfo.Success
             Return True
@@ -1237,7 +1239,7 @@ L0:
             destDirectoryPathRelative = destDirectoryPath.Replace(GetRootDir(destRootID), "")
         End If
 
-        sDirID = NZInt(ExecSQLScalar("SELECT DirID FROM tblFMDirs WHERE DirectoryPath = " & SQLQuotes(destDirectoryPathRelative, DBType.DBStringN) & ";", 240, False, ""), 0)
+        sDirID = NZInt(ExecSQLScalar("SELECT DirID FROM tblFMDirs WHERE RootID = " & destRootID & " AND DirectoryPath = " & SQLQuotes(destDirectoryPathRelative, DBType.DBStringN) & ";", 240, False, ""), 0)
 
         srcFolderFullPath = srcDirectoryPathFullPath & "\" & srcFolderName
         destFolderFullPath = destDirectoryPathFullPath & "\" & destFolderName
@@ -1448,7 +1450,7 @@ L0:
         sWhereClauseSrc = " RootID=" & srcRootID & " AND (DirectoryPath LIKE " & SQLQuotes(srcFolderRelativePath & "\%", DBType.DBStringN).Replace("[", "[[]") _
             & " OR DirectoryPath=" & SQLQuotes(srcFolderRelativePath, DBType.DBStringN) & ")"
         sIfClause = "If EXISTS (SELECT DirectoryPath FROM tblFMDirs WHERE " & sWhereClauseSrc & ") BEGIN "
-        sIfClause = sIfClause & "UPDATE tblFMDirs SET ParentDirID = " & destDirID & " WHERE DirectoryPath=" & SQLQuotes(srcFolderRelativePath, DBType.DBStringN) & ";"
+        sIfClause = sIfClause & "UPDATE tblFMDirs SET ParentDirID = " & destDirID & " WHERE RootID=" & srcRootID & " AND DirectoryPath=" & SQLQuotes(srcFolderRelativePath, DBType.DBStringN) & ";"
         sIfClause = sIfClause _
             & "UPDATE tblFMDirs SET RootID=" & destRootID _
             & ", DirectoryPath=" & SQLQuotes(destFolderRelativePath, DBType.DBStringN) & "+RIGHT(DirectoryPath,LEN(DirectoryPath)-" & sLen & ")" _
@@ -1628,6 +1630,7 @@ L0:
             & RootID & " AND DirectoryPath=" _
             & SQLQuotes(sFolderPathRelative, DBType.DBStringN) 'Note, in this delete, it will not delete traversed children permissions
         ExecSQLNonQuery(sDB, 240, False, "")
+        folderDelete_Database2(RootID, sFolderPathRelative, True)
         info = deleteFolderDBInfo.Success
         Return True
     End Function

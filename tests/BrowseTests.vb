@@ -46,15 +46,16 @@ Public Class BrowseTests
     End Sub
 
     <Fact>
-    Public Sub BuildPathCreatesTheMissingFolder()
+    Public Sub BuildPathCreatesTheMissingFolders()
         Dim root As New TestRoot(Grants("jdoe", "1234"))
 
-        Dim page As WebPage = New Browser("jdoe").Get("FM_viewFolder.aspx?BuildPath=1&RootID=" & root.RootID & "&path=" & Uri.EscapeDataString("\New"))
+        Dim page As WebPage = New Browser("jdoe").Get("FM_viewFolder.aspx?BuildPath=1&RootID=" & root.RootID & "&path=" & Uri.EscapeDataString("\Two\Three"))
 
         Assert.Equal(HttpStatusCode.OK, page.Status)
-        Assert.True(Directory.Exists(root.Disk("\New")))
-        Assert.Equal(4, CInt(Db.Scalar("SELECT COUNT(*) FROM tblFMDirectoriesPermission WHERE RootID = @p0 AND DirectoryPath = @p1 AND Target LIKE '%{jdoe};%'", root.RootID, "\New")))
-        Assert.Equal("\New", page.Fields()("hDir"))
+        Assert.True(Directory.Exists(root.Disk("\Two\Three")))
+        Assert.Equal(4, CInt(Db.Scalar("SELECT COUNT(*) FROM tblFMDirectoriesPermission WHERE RootID = @p0 AND DirectoryPath = @p1 AND Target LIKE '%{jdoe};%'", root.RootID, "\Two\Three")))
+        Assert.Equal("\Two\Three", page.Fields()("hDir"))
+        Assert.Contains("loadFiles(true)", page.Body)
     End Sub
 
     <Fact>
@@ -71,6 +72,9 @@ Public Class BrowseTests
 
         Assert.Contains("<option selected=""selected"" value=""SizeDesc"">", sorted.Body)
         Assert.Contains("loadFiles(true)", sorted.Body)
+        Assert.Equal({"b.txt", "c.txt", "a.txt"}, FileNames(List(jdoe, root, "")))
+        ' The next visit keeps the chosen order (SortMode cookie).
+        Assert.Contains("<option selected=""selected"" value=""SizeDesc"">", jdoe.Get("FM_viewFolder.aspx?RootID=" & root.RootID).Body)
         Assert.Equal({"b.txt", "c.txt", "a.txt"}, FileNames(List(jdoe, root, "")))
     End Sub
 
@@ -121,6 +125,7 @@ Public Class BrowseTests
         Assert.Equal(HttpStatusCode.OK, errorPage.Status)
         Assert.Contains("Sorry, an error occurred", errorPage.Body)
         Assert.Equal(before + 1, CInt(Db.Scalar("SELECT COUNT(*) FROM tblMainLogs WHERE Details LIKE '%unhandled exception%'")))
+        Assert.Contains("[ID1 / ID2]=jdoe /", CStr(Db.Scalar("SELECT Details FROM tblMainLogs WHERE Details LIKE '%unhandled exception%' ORDER BY LogID DESC")))
     End Sub
 
 End Class

@@ -81,6 +81,8 @@ Public Class DownloadTests
         Assert.Equal(HttpStatusCode.OK, shared1.StatusCode)
         Assert.Equal("shared text", Text(shared1))
         Assert.Equal(1, CInt(Db.Scalar("SELECT NoOfDownloads FROM tblFMTempFileSharing WHERE GUID = @p0", valid)))
+        ' The "D" row carries the folder as the file links' rows do, so the folder's log lists it.
+        Assert.Contains("a.txt", New Browser("jdoe").Get("viewFolderLog.aspx?RootID=" & root.RootID & "&Path=" & Uri.EscapeDataString("\Docs")).Body)
 
         For Each id As String In {expired, Guid.NewGuid().ToString()}
             Dim gone As HttpResponseMessage = Send(guest, "FileUpload.ashx?Action=DownloadShare&ID=" & id)

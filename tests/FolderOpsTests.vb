@@ -37,6 +37,10 @@ Public Class FolderOpsTests
         Assert.True(Directory.Exists(root.Disk("\A\New")))
         Assert.Equal(OldRows(root, "\A"), OldRows(root, "\A\New"))
         Assert.Equal("{jdoe};", OldRows(root, "\A\New")(2))
+        ' It opens for its maker, with Upload on the toolbar.
+        Dim view As WebPage = browser.Get("FM_viewFolder.aspx?RootID=" & root.RootID & "&path=" & Uri.EscapeDataString("\A\New"))
+        Assert.Contains("loadFiles(true)", view.Body)
+        Assert.Contains("id=""tb_Upload""", view.Body)
     End Sub
 
     <Fact>
@@ -53,6 +57,8 @@ Public Class FolderOpsTests
         Assert.Contains("The folder was inserted successfully.", done.Body)
         Assert.Equal(OldRows(root, ""), OldRows(root, "\Old"))
         Assert.Equal(5, OldRows(root, "\Old").Count)
+        Dim again As WebPage = browser.PostBack(browser.Get(Url("newFolder.aspx", root, "")), Name("Old"), "btnCreate")
+        Assert.Contains("The sub-folder 'Old' already exists, please try a different name.", again.Body)
     End Sub
 
     <Fact>
@@ -90,6 +96,7 @@ Public Class FolderOpsTests
         Assert.Equal(5, OldRows(root, "\B").Count)
         Assert.Equal(5, OldRows(root, "\B\Sub").Count)
         Assert.Equal({("MD", "\B", Db.LoginID("jdoe"))}, LogRows(root))
+        Assert.Contains("The folder was renamed successfully.", browser.PostBack(browser.Get(Url("renameFolder.aspx", root, "", "B")), Name("C"), "btnRename").Body)
     End Sub
 
     <Fact>
@@ -128,6 +135,7 @@ Public Class FolderOpsTests
         Assert.Empty(OldRows(root, "\A"))
         Assert.Equal(5, OldRows(root, "\Dest\A").Count)
         Assert.Equal({("MD", "\Dest\A", Db.LoginID("jdoe"))}, LogRows(root))
+        Assert.Contains("The folder was renamed successfully.", browser.PostBack(browser.Get(Url("renameFolder.aspx", root, "\Dest", "A")), Name("A2"), "btnRename").Body)
     End Sub
 
     <Fact>
@@ -159,6 +167,7 @@ Public Class FolderOpsTests
         Assert.Contains("The folder was deleted successfully.", done.Body)
         Assert.False(Directory.Exists(root.Disk("\A\Empty")))
         Assert.Empty(OldRows(root, "\A\Empty"))
+        Assert.Equal(0, CInt(Db.Scalar("SELECT COUNT(*) FROM tblFMDirs WHERE RootID = @p0 AND DirectoryPath = @p1", root.RootID, "\A\Empty")))
         Assert.Equal({("XD", "\A\Empty", Db.LoginID("jdoe"))}, LogRows(root))
     End Sub
 

@@ -40,6 +40,15 @@ Public Class JsonFolderTests
         Return t.Rows.Cast(Of DataRow).Select(Function(r) r("LoginID").ToString() & " " & r("Action").ToString() & " " & r("DirPath").ToString() & " " & r("FileName").ToString()).ToList()
     End Function
 
+    ''' <summary>A second root holding the same folder paths, all granted to jdoe in both models.</summary>
+    Private Shared Function Twin(ByVal ParamArray paths() As String) As TestRoot
+        Dim other As New TestRoot(Grants("jdoe", "12345"))
+        For Each p As String In paths
+            other.AddFolder(p, Grants("jdoe", "12345"))
+        Next
+        Return other
+    End Function
+
     <Fact>
     Public Sub RootsAndFolderTreeFollowTheOldModel()
         Dim root As New TestRoot(Grants("jdoe", "1245"))
@@ -49,6 +58,7 @@ Public Class JsonFolderTests
         root.AddFolder(t & "\Docs\Sub", Grants("jdoe", "4"))
         root.AddFolder(t & "\Pics", Grants("jdoe", "4"))
         root.AddFolder(t & "\Hidden", Grants("guest", "4"))
+        Twin(t, t & "\Docs", t & "\Docs\Sub", t & "\Docs\X", t & "\Docs\Y")
         Dim jdoe As New Browser("jdoe")
 
         Dim roots = Rows(jdoe.Json("GetRoots", New With {.RootID = root.RootID}))
@@ -69,6 +79,7 @@ Public Class JsonFolderTests
         Assert.Equal(t, row.GetProperty("ParentDir").GetString())
         Assert.Equal("1", row.GetProperty("NumOfChild").ToString())
         Assert.Equal(root.Name, row.GetProperty("RootName").GetString())
+        Assert.Equal("1", Rows(jdoe.Json("GetFolderDetails", New With {.RootID = root.RootID, .DirectoryPath = ""})).Single().GetProperty("NumOfChild").ToString())
     End Sub
 
     <Fact>
@@ -79,6 +90,10 @@ Public Class JsonFolderTests
         root.AddFolder(t & "\Docs", Grants("jdoe", "1245"))
         root.AddFolder(t & "\Pics", Grants("jdoe", "4"))
         root.AddFolder(t & "\Hidden", Grants("guest", "4"))
+        root.AddFolder(t & "\Docs\Sub", Grants("jdoe", "4"))
+        ' A root made on the settings page has no share (5) rows; another root holds the same paths with theirs.
+        Db.Exec("DELETE FROM tblFMDirectoriesPermission WHERE RootID = @p0 AND Permission = 5", root.RootID)
+        Twin(t, t & "\Docs", t & "\Docs\X", t & "\Docs\Y")
         root.WriteFile(t, "a.txt", "hello")
         root.WriteFile(t, "b.pdf", "x")
         Dim jdoe As New Browser("jdoe")
@@ -90,6 +105,7 @@ Public Class JsonFolderTests
         Assert.Equal({"a.txt", "b.pdf"}, Col(items.Where(Function(r) r.GetProperty("Type").GetString() = "file").ToList(), "Name").OrderBy(Function(n) n))
         Assert.Equal("Y" & ChrW(8226) & "N" & ChrW(8226) & "Y", items(0).GetProperty("Rights").GetString())
         Assert.Equal("N" & ChrW(8226) & "N" & ChrW(8226) & "N", items(1).GetProperty("Rights").GetString())
+        Assert.Equal({"1", "0"}, {items(0), items(1)}.Select(Function(r) r.GetProperty("NumOfChild").ToString()))
         Dim txt As JsonElement = items.First(Function(r) r.GetProperty("Name").GetString() = "a.txt")
         Assert.Equal("Text Document", txt.GetProperty("Desc").GetString())
         Assert.Equal("FileUpload.ashx?Action=DownloadFile&RID=" & root.RootID & "&FID=%5c" & root.Name & "&FN=a.txt", txt.GetProperty("DLink").GetString())
@@ -105,6 +121,7 @@ Public Class JsonFolderTests
         Assert.Equal(root.DirID(t & "\Docs"), dirItems(0).GetProperty("DirID").GetInt32())
         Assert.Equal({"1", "1", "0", "1", "1"}, {"Security", "Edit", "Add", "View", "Share"}.Select(Function(c) dirItems(0).GetProperty(c).ToString()))
         Assert.Equal({"0", "0", "0", "1", "0"}, {"Security", "Edit", "Add", "View", "Share"}.Select(Function(c) dirItems(1).GetProperty(c).ToString()))
+        Assert.Equal({"1", "0"}, {dirItems(0), dirItems(1)}.Select(Function(r) r.GetProperty("NumOfChild").ToString()))
 
         Directory.Delete(root.Disk(t & "\Pics"))
         AssertReply(jdoe.Json("GetDirItems", New With {.DirID = root.DirID(t & "\Pics")}, status), 10098, "Folder does not exists physically.")
@@ -117,6 +134,7 @@ Public Class JsonFolderTests
         Dim t As String = "\" & root.Name
         root.AddFolder(t, Grants("jdoe", "1245", "guest", "4"))
         root.AddFolder(t & "\Docs", Grants("jdoe", "1245", "guest", "4"))
+        Dim other As TestRoot = Twin(t, t & "\Docs", t & "\Docs\New2")
         Dim jdoe As New Browser("jdoe")
         Dim status As HttpStatusCode
 
@@ -139,6 +157,7 @@ Public Class JsonFolderTests
         Dim row As DataRow = DirRow(root, t & "\Docs\New2")
         Assert.Equal(docsID, CInt(row("ParentDirID")))
         Assert.Equal(NewGrants(docsID), NewGrants(CInt(row("DirID"))))
+        Assert.NotNull(DirRow(other, t & "\Docs\New2"))
         AssertReply(jdoe.Json("CreateNewFolder2", New With {.RootID = root.RootID, .DirID = docsID, .NewFoldername = "x|y"}), 10002, "cannot contain")
 
         ' BuildPath creates each missing part and answers the last one's DirID.
@@ -158,6 +177,7 @@ Public Class JsonFolderTests
     Public Sub MoveFilesAndFoldersInBothModels()
         Dim root As New TestRoot(Grants("jdoe", "1245", "guest", "4"))
         Dim t As String = "\" & root.Name
+        Dim other As TestRoot = Twin(t, t & "\Src", t & "\Src\F2", t & "\Dest")
         root.AddFolder(t, Grants("jdoe", "1245", "guest", "4"))
         root.AddFolder(t & "\Src", Grants("jdoe", "1245", "guest", "4"))
         root.AddFolder(t & "\Src\F1", Grants("jdoe", "1245"))
@@ -189,6 +209,7 @@ Public Class JsonFolderTests
         Dim moved As DataRow = DirRow(root, t & "\Dest\F2")
         Assert.Equal(f2ID, CInt(moved("DirID")))
         Assert.Equal(destID, CInt(moved("ParentDirID")))
+        Assert.Equal(other.DirID(t & "\Src"), CInt(DirRow(other, t & "\Src\F2")("ParentDirID")))
 
         Assert.Equal({lid & " MF " & t & "\Dest a.txt", lid & " MD " & t & "\Dest\F1 ", lid & " MF " & t & "\Dest b.txt", lid & " MD " & t & "\Dest\F2 "}, LogRows(root))
 
@@ -203,6 +224,7 @@ Public Class JsonFolderTests
     Public Sub RenameFilesAndFoldersInBothModels()
         Dim root As New TestRoot(Grants("jdoe", "1245", "guest", "4"))
         Dim t As String = "\" & root.Name
+        Dim other As TestRoot = Twin(t, t & "\Docs", t & "\Docs\Old2")
         root.AddFolder(t, Grants("jdoe", "1245", "guest", "4"))
         root.AddFolder(t & "\Docs", Grants("jdoe", "1245", "guest", "4"))
         root.AddFolder(t & "\Docs\Old1", Grants("jdoe", "1245"))
@@ -225,6 +247,8 @@ Public Class JsonFolderTests
         Assert.True(Directory.Exists(root.Disk(t & "\Docs\New2")))
         Assert.Equal(old2ID, CInt(DirRow(root, t & "\Docs\New2")("DirID")))
         Assert.Null(DirRow(root, t & "\Docs\Old2"))
+        Assert.Equal(root.DirID(t & "\Docs"), CInt(DirRow(root, t & "\Docs\New2")("ParentDirID")))
+        Assert.Equal(other.DirID(t & "\Docs"), CInt(DirRow(other, t & "\Docs\Old2")("ParentDirID")))
         AssertReply(jdoe.Json("RenameItem2", New With {.ItmType = "file", .RootID = root.RootID, .DirectoryPath = t & "\Docs", .OldName = "b.txt", .NewName = "b2.txt"}), -1, "The file was renamed successfully.")
         Assert.True(File.Exists(root.Disk(t & "\Docs") & "/b2.txt"))
 

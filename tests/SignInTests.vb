@@ -81,11 +81,17 @@ Public Class SignInTests
 
     <Fact>
     Public Sub DefaultRootIsSavedForAUserWhoMayViewIt()
+        Dim first As New TestRoot(Grants("jdoe", "4"))
         Dim root As New TestRoot(Grants("jdoe", "4"))
+        Db.Exec("UPDATE tblFMRoots SET DispOrder = 99 WHERE RootID = @p0", root.RootID)
         Dim jdoe As New Browser("jdoe")
         Dim page As WebPage = jdoe.Get("saveDefaultRoot.aspx?RootID=" & root.RootID)
         Assert.Equal("'" & root.Name & ":' saved as default root.", page.Fields()("hMsg"))
         Assert.Equal(CStr(root.RootID), jdoe.Cookies.GetCookies(New Uri(Browser.BaseUrl))("defaultRootId").Value)
+        ' FM_viewFolder.aspx without RootID opens the saved root, and the first one once it may no longer be viewed.
+        Assert.Equal(CStr(root.RootID), jdoe.Get("FM_viewFolder.aspx").Fields()("hRoot"))
+        Db.Exec("UPDATE tblFMDirectoriesPermission SET Target = '' WHERE RootID = @p0 AND Permission = 4", root.RootID)
+        Assert.NotEqual(CStr(root.RootID), jdoe.Get("FM_viewFolder.aspx").Fields()("hRoot"))
 
         Dim guest As New Browser("guest")
         page = guest.Get("saveDefaultRoot.aspx?RootID=" & root.RootID)

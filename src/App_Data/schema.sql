@@ -9,14 +9,14 @@ CREATE TABLE tblFMRoots (
     RootType INT NOT NULL DEFAULT 0
 );
 
--- ParentDir: '\A\B' -> '\A', '\A' -> '', '' -> ''
+-- ParentDir: '\A\B' -> '\A', '\A' -> '', '' (the root) -> NULL
 CREATE TABLE tblFMDirectoriesPermission (
     RootID INT NOT NULL,
     DirectoryPath NVARCHAR(400) NOT NULL,
     Permission INT NOT NULL,
     Target NVARCHAR(4000) NULL,
     BatchID INT NULL DEFAULT 0,
-    ParentDir AS (CASE WHEN CHARINDEX('\', DirectoryPath) = 0 THEN N''
+    ParentDir AS (CASE WHEN CHARINDEX('\', DirectoryPath) = 0 THEN NULL
         ELSE LEFT(DirectoryPath, LEN(DirectoryPath) - CHARINDEX('\', REVERSE(DirectoryPath))) END),
     CONSTRAINT UQ_tblFMDirectoriesPermission UNIQUE (RootID, DirectoryPath, Permission)
 );

@@ -78,6 +78,7 @@ Namespace IGWebAppSecure
             End If
             context.Items("LoginID") = loginID
             context.Items("UserName") = userName
+            context.User = New Security.Principal.GenericPrincipal(New Security.Principal.GenericIdentity(userName, "Basic"), New String() {})
             context.Items("WebPartID") = "iFM"
         End Sub
 
