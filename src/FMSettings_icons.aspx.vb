@@ -45,7 +45,7 @@ Public Class FMSettings_icons
         Dim sSQL As String
         sSQL = "SELECT LookupKey AS FileType, Description FROM tblFMLookup WHERE LookupCat='FileType'"
         Dim dt As DataTable = Nothing
-        If ExecSQLDR(sSQL, dt, 240, False, "") > 0 Then
+        If ExecSQLDR(sSQL, dt, 240, False, "") >= 0 Then
             Me.dgFileTypes.DataSource = dt
             Me.dgFileTypes.DataBind()
         End If

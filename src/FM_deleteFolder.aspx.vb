@@ -43,7 +43,7 @@ Public Class FM_deleteFolder
                 Me.ViewState("DirectoryPath") = Request.QueryString("DirectoryPath")
             End If
 
-            lblFolder.Text = Me.ViewState("Folder")
+            lblFolder.Text = Server.HtmlEncode(Me.ViewState("Folder"))
 
             dvDelete.Visible = True
             dvOk.Visible = False
@@ -87,7 +87,7 @@ Public Class FM_deleteFolder
 
 
                     Case deleteFolderInfo.FolderDoesNotExistPhysically
-                        lblErrMsg2.Text = Me.ViewState("Folder")
+                        lblErrMsg2.Text = Server.HtmlEncode(Me.ViewState("Folder"))
                         ModuleLog("FolderDoesNotExistPhysically in deleteFolder.aspx.vb ->btnDelete_Click() : " + errMsg + ", RootID=" & Me.ViewState("RootID") & ", DirectoryPath=" & Me.ViewState("DirectoryPath") & ", Folder=" & Me.ViewState("Folder"), SeverityLvl.ErrorNotify, False, False)
                         btnDelFromDB.Visible = True
                         dvError.Visible = False

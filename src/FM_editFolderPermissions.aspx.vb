@@ -52,13 +52,9 @@ Partial Public Class FM_editFolderPermissions
                 ViewState("DirectoryPath") = Request.QueryString("DirectoryPath")
             End If
 
-            lblCurrDir.Text = "<b>" & GetRootCaption(ViewState("RootID")) & "</b>" & ViewState("DirectoryPath")
+            lblCurrDir.Text = "<b>" & Server.HtmlEncode(GetRootCaption(ViewState("RootID"))) & "</b>" & Server.HtmlEncode(ViewState("DirectoryPath"))
 
             Dim pResults As Hashtable = Nothing
-            ExecSQLNonQuery("INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(ViewState("DirectoryPath"), DBType.DBStringN) & ",1,''," & SQLQuotes(ViewState("RootID"), DBType.DBStringN) & ")", 240, False, "")
-            ExecSQLNonQuery("INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(ViewState("DirectoryPath"), DBType.DBStringN) & ",2,''," & SQLQuotes(ViewState("RootID"), DBType.DBStringN) & ")", 240, False, "")
-            ExecSQLNonQuery("INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(ViewState("DirectoryPath"), DBType.DBStringN) & ",3,''," & SQLQuotes(ViewState("RootID"), DBType.DBStringN) & ")", 240, False, "")
-            ExecSQLNonQuery("INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(ViewState("DirectoryPath"), DBType.DBStringN) & ",4,''," & SQLQuotes(ViewState("RootID"), DBType.DBStringN) & ")", 240, False, "")
 
             Dim dirRet As getDirectoryPermissionInfo
             getDirectoryPermissions2(ViewState("RootID"), ViewState("DirectoryPath"), pResults, dirRet, "")
@@ -68,6 +64,10 @@ Partial Public Class FM_editFolderPermissions
                         '//the provided dir path exists in the table and the user has security permissions on it
 
                         'show security
+                        ExecSQLNonQuery("INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(ViewState("DirectoryPath"), DBType.DBStringN) & ",1,''," & SQLQuotes(ViewState("RootID"), DBType.DBStringN) & ")", 240, False, "")
+                        ExecSQLNonQuery("INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(ViewState("DirectoryPath"), DBType.DBStringN) & ",2,''," & SQLQuotes(ViewState("RootID"), DBType.DBStringN) & ")", 240, False, "")
+                        ExecSQLNonQuery("INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(ViewState("DirectoryPath"), DBType.DBStringN) & ",3,''," & SQLQuotes(ViewState("RootID"), DBType.DBStringN) & ")", 240, False, "")
+                        ExecSQLNonQuery("INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(ViewState("DirectoryPath"), DBType.DBStringN) & ",4,''," & SQLQuotes(ViewState("RootID"), DBType.DBStringN) & ")", 240, False, "")
                         viewFolderPermissions(ViewState("RootID"), ViewState("DirectoryPath"))
                     Else
                         '//the provided dir path exists in the table and the user does NOT have security permission on it

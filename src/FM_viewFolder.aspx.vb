@@ -79,7 +79,7 @@ Public Class FM_viewFolder
                 paths &= "\" & fRD(i)
                 fRDV = paths
                 If folderExists(Me.hRoot.Value, paths, True, 4, False, folderExistsInfo.Undefined, "") = False Then
-                    fRDV = fRDV.Replace("\" & fRD(i), "")
+                    fRDV = fRDV.Substring(0, fRDV.Length - fRD(i).Length - 1)
                     CreateNFixFolder(Me.hRoot.Value, fRDV, fRD(i), errMsg)
                     If Len(errMsg) > 0 Then ModuleLog("viewFolder>Page_Load()>errMsg:" & errMsg & "|hRoot.Value:" & hRoot.Value & "|ParentDir:" & fRDV & "|dirPath(i):" & fRD(i), SeverityLvl.ErrorNotify, False, False)
 
@@ -224,14 +224,13 @@ Public Class FM_viewFolder
         Dim newDirPath As String = DirPath & "\" & NewFolderName
         Dim liteStatus As folderExistsInfo = Nothing
         If Not folderExists(RootID, newDirPath, True, 4, True, liteStatus, ErrMsg) Then
-            'wipe the folder in the database
-            Dim lSQLQuery As String = " DELETE FROM tblFMDirectoriesPermission " & _
-                " WHERE RootID=" & CStr(RootID) & " AND DirectoryPath=" & SQLQuotes(newDirPath, DBType.DBStringN)
-            ExecSQLNonQuery(lSQLQuery, 240, False, "")
-
             Dim ErrMode As createFolderError = Nothing
             Dim ErrMode2 As insertFolderError = Nothing
             If createFolder(RootID, DirPath, NewFolderName, True, ErrMode, ErrMsg, True) = True Then
+                'wipe the folder in the database
+                Dim lSQLQuery As String = " DELETE FROM tblFMDirectoriesPermission " & _
+                    " WHERE RootID=" & CStr(RootID) & " AND DirectoryPath=" & SQLQuotes(newDirPath, DBType.DBStringN)
+                ExecSQLNonQuery(lSQLQuery, 240, False, "")
                 If directoryExistsInDatabase(RootID, newDirPath) = False Then
                     If insertFolderIntoDB(RootID, DirPath, NewFolderName, Nothing, True, ErrMode2, ErrMsg) = False Then
                         ModuleLog("CreateNFixFolder (insertFolderIntoDB) Err: " & ErrMsg, SeverityLvl.ErrorNotify, False, False)

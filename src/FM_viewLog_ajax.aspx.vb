@@ -47,9 +47,12 @@ Public Class viewLog_ajax
             Try
                 dtStartDate = Date.Parse(sqlStartDate)
             Catch ex As Exception
-
+                Me.rptResult.Visible = False
+                Me.lblNoFiles.Visible = True
+                Me.lblNoFiles.Text = "<br /><br />The start date is not a valid date."
+                Exit Sub
             End Try
-            WHERE = WHERE & " AND DateTime >= " & SQLQuotes(dtStartDate.ToString("dd MMM yyy"), DBType.DBStringN)
+            WHERE = WHERE & " AND DateTime >= " & SQLQuotes(dtStartDate.ToString("dd MMM yyy", Globalization.CultureInfo.InvariantCulture), DBType.DBStringN)
         End If
 
         If Len(sqlEndDate) > 0 Then
@@ -57,9 +60,12 @@ Public Class viewLog_ajax
             Try
                 dtEndDate = Date.Parse(sqlEndDate)
             Catch ex As Exception
-
+                Me.rptResult.Visible = False
+                Me.lblNoFiles.Visible = True
+                Me.lblNoFiles.Text = "<br /><br />The end date is not a valid date."
+                Exit Sub
             End Try
-            WHERE = WHERE & " AND DateTime <= " & SQLQuotes(dtEndDate.ToString("dd MMM yyy"), DBType.DBStringN)
+            WHERE = WHERE & " AND DateTime < " & SQLQuotes(dtEndDate.AddDays(1).ToString("dd MMM yyy", Globalization.CultureInfo.InvariantCulture), DBType.DBStringN)
         End If
         If Len(FileName) > 0 Then
             Dim strPattern As String = "%" & NZStr(FileName, "").Replace("*", "%") & "%"

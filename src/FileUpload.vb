@@ -58,11 +58,12 @@ Public Class FileUpload : Implements System.Web.IHttpHandler, System.Web.Session
         End If
 
         Dim uploadFile As HttpPostedFile = context.Request.Files(0)
+        Dim FileName As String = Path.GetFileName(uploadFile.FileName.Replace("\", "/"))
 
-        FullFilePath = getWellFormedAbsFilePath(RootID, DirPath, uploadFile.FileName)
+        FullFilePath = getWellFormedAbsFilePath(RootID, DirPath, FileName)
         'check to see if file already exists system wide
         Dim TempSubDir As String = GetTempDir("", True)
-        TempOutputFilePath = TempSubDir & "\" & Now.ToString("yyyyMMddHHmmssffff") & uploadFile.FileName
+        TempOutputFilePath = TempSubDir & "\" & Now.ToString("yyyyMMddHHmmssffff") & FileName
 
         Dim FilePremissions As New Hashtable
         If Not modFMCore.getDirectoryPermissions2(RootID, DirPath, FilePremissions, modFMCore.getDirectoryPermissionInfo.Undefined, errMsg) Then
@@ -82,24 +83,27 @@ Public Class FileUpload : Implements System.Web.IHttpHandler, System.Web.Session
             If FilePremissions("2") = "Y" Then
                 'Overwrite
                 uploadFile.SaveAs(TempOutputFilePath)
-                ModuleLog("FileUpload() Replace: This folder already contains a file named " & uploadFile.FileName, modLogging.SeverityLvl.DebugInfo, False, False)
+                ModuleLog("FileUpload() Replace: This folder already contains a file named " & FileName, modLogging.SeverityLvl.DebugInfo, False, False)
 
-                HttpContext.Current.Response.Write(GetJSONStr(10002, "This folder already contains a file named " & uploadFile.FileName & ". Would you like to replace the existing file?", FullFilePath & modData.NZStr(Chr(149), "") & RootID & modData.NZStr(Chr(149), "") & TempOutputFilePath))
+                HttpContext.Current.Response.Write(GetJSONStr(10002, "This folder already contains a file named " & FileName & ". Would you like to replace the existing file?", FullFilePath & modData.NZStr(Chr(149), "") & RootID & modData.NZStr(Chr(149), "") & TempOutputFilePath))
             ElseIf FilePremissions("3") = "Y" Then
                 'Rename
                 uploadFile.SaveAs(TempOutputFilePath)
-                ModuleLog("FileUpload() Rename: This folder already contains a file named " & uploadFile.FileName, modLogging.SeverityLvl.DebugInfo, False, False)
-                HttpContext.Current.Response.Write(GetJSONStr(10003, "This folder already contains a file named " & uploadFile.FileName & ". please choose a new name for your uploaded file.", ""))
+                ModuleLog("FileUpload() Rename: This folder already contains a file named " & FileName, modLogging.SeverityLvl.DebugInfo, False, False)
+                HttpContext.Current.Response.Write(GetJSONStr(10003, "This folder already contains a file named " & FileName & ". please choose a new name for your uploaded file.", ""))
+            Else
+                HttpContext.Current.Response.Write(GetJSONStr(10001, "This folder already contains a file named " & FileName & ".", ""))
             End If
         Else
             uploadFile.SaveAs(FullFilePath)
-            If SharedMain.LogUpload Then modFMCore.LogAction(RootID, DirPath, uploadFile.FileName, "U", "")
+            If SharedMain.LogUpload Then modFMCore.LogAction(RootID, DirPath, FileName, "U", "")
             HttpContext.Current.Response.Write(GetJSONStr(-1, "File uploaded successfully.", ""))
         End If
         Exit Sub
 
 FileUploadError:
         SharedMain.ModuleLog("modFMCore FileUpload() Err: " & Err.Number & " " & Err.Description, modLogging.SeverityLvl.ErrorNotify, False, False)
+        HttpContext.Current.Response.Write(GetJSONStr(10001, "FileUpload() Err: " & Err.Description, ""))
     End Sub
 
 
@@ -295,7 +299,7 @@ FileUploadError:
             ' specify the entire length of the file as default response length  
             responseLength = fileSize
 
-            context.Response.AddHeader("Accept-Ranges", "0-" & fileSize)
+            context.Response.AddHeader("Accept-Ranges", "bytes")
             ' check if elements exist in header  
             'Content-Range: bytes 0-0/11667187
             If Not String.IsNullOrEmpty(context.Request.ServerVariables("HTTP_RANGE")) Then
@@ -318,7 +322,7 @@ FileUploadError:
                 ' check if the value is in the ending form of -n  
                 ' if so, then retrieve the final n bytes of the file  
                 If rangeValue.StartsWith("-") Then
-                    startByte = fileSize - Convert.ToInt64(rangeValue.Substring(1))
+                    startByte = Math.Max(0, fileSize - Convert.ToInt64(rangeValue.Substring(1)))
                 Else
                     ' otherwise split the final range value based on the range divider (-)  
                     range = rangeValue.Split(Convert.ToChar("-"))

@@ -35,46 +35,45 @@ Partial Public Class JSON
                 Select Case moveResult
                     Case modFMCore.moveFolderInfo.DestinationParentFolderDoesNotExist
                         SharedMain.ModuleLog("RenameItem(): The parent folder of the folder you are trying to rename does not exist.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        ' With "." as the decimal separator, 10000 + "2.1" is numeric addition
-                        ' giving 10002.1. Converting to the enum rounds it to 10002, so every
-                        ' "2.x" case here sends 10002. Clients can tell these cases apart only by
+                        ' Val reads "2.1" with "." as the decimal separator in every culture, so
+                        ' 10000 + Val("2.1") is 10002.1. Converting to the enum rounds it to 10002,
+                        ' so the "2.1" to "2.5" cases send 10002. Clients tell these cases apart by
                         ' the message.
-                        modJSON.SendJSON(CType(10000 + "2.1", ResultCodes), "The parent folder of the folder you are trying to rename does not exist.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.1"), ResultCodes), "The parent folder of the folder you are trying to rename does not exist.", "", False, True)
 
                     Case modFMCore.moveFolderInfo.DestinationFolderExists
                         SharedMain.ModuleLog("RenameItem(): The folder '" & NZStr(Data.NewName, "") & "' already exists, please try a different name.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.2", ResultCodes), "The folder '" & NZStr(Data.NewName, "") & "' already exists, please try a different name.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.2"), ResultCodes), "The folder '" & NZStr(Data.NewName, "") & "' already exists, please try a different name.", "", False, True)
 
                     Case modFMCore.moveFolderInfo.NoPermissionToDestinationParentFolder
                         SharedMain.ModuleLog("RenameItem(): You do not have enough permission to rename the folder.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.3", ResultCodes), "You do not have enough permission to rename the folder.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.3"), ResultCodes), "You do not have enough permission to rename the folder.", "", False, True)
 
                     Case modFMCore.moveFolderInfo.NoPermissionToSourceFolder
                         SharedMain.ModuleLog("RenameItem(): You do not have enough permission to rename this folder.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.4", ResultCodes), "You do not have enough permission to rename this folder.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.4"), ResultCodes), "You do not have enough permission to rename this folder.", "", False, True)
 
                     Case modFMCore.moveFolderInfo.SourceFolderDoesNotExist
                         SharedMain.ModuleLog("RenameItem(): The folder you are trying to rename does not exist.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.5", ResultCodes), "The folder you are trying to rename does not exist.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.5"), ResultCodes), "The folder you are trying to rename does not exist.", "", False, True)
 
                     Case modFMCore.moveFolderInfo.ErrorWhenUpdatingDatabase
-                        ' A database update error after the move is reported to the client as a
-                        ' success, and nothing is logged for it.
-                        modJSON.SendJSON(ResultCodes.Success, "The folder was renamed successfully.", "", False, True)
+                        SharedMain.ModuleLog("RenameItem(): The folder was renamed, but its database records could not be updated: " & errMsg, modLogging.SeverityLvl.ErrorNotify, False, False)
+                        modJSON.SendJSON(CType(10000 + Val("2.8"), ResultCodes), "The folder was renamed, but its database records could not be updated: " & errMsg, "", False, True)
 
                     Case modFMCore.moveFolderInfo.Undefined
                         SharedMain.ModuleLog("RenameItem(): Renaming failed, error returned was '" & errMsg & "'.", modLogging.SeverityLvl.DebugInfo, False, False)
                         ' errMsg is placed into the client message exactly as returned by
                         ' folderMove2.
-                        modJSON.SendJSON(CType(10000 + "2.6", ResultCodes), "Renaming failed, error returned was '" & errMsg & "'.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.6"), ResultCodes), "Renaming failed, error returned was '" & errMsg & "'.", "", False, True)
 
                     Case modFMCore.moveFolderInfo.InvalidCharacters
                         SharedMain.ModuleLog("RenameItem(): Folder contains invalid characters.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.7", ResultCodes), "Folder contains invalid characters.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.7"), ResultCodes), "Folder contains invalid characters.", "", False, True)
 
                     Case Else
                         SharedMain.ModuleLog("RenameItem(): Renaming failed, error returned was '" & errMsg & "'.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.8", ResultCodes), "Renaming failed, error returned was '" & errMsg & "'.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.8"), ResultCodes), "Renaming failed, error returned was '" & errMsg & "'.", "", False, True)
                 End Select
             End If
         Else
@@ -104,36 +103,36 @@ Partial Public Class JSON
 
                     Case modFMCore.moveFileInfo.DestinationDirDoesNotExist
                         SharedMain.ModuleLog("RenameItem(): The parent folder of the file you are trying to rename does not exist.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.1", ResultCodes), "The parent folder of the file you are trying to rename does not exist.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.1"), ResultCodes), "The parent folder of the file you are trying to rename does not exist.", "", False, True)
 
                     Case modFMCore.moveFileInfo.DestinationFileExists
                         SharedMain.ModuleLog("RenameItem(): The file '" & NZStr(Data.NewName, "") & "' already exists, please try a different name.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.2", ResultCodes), "The file '" & NZStr(Data.NewName, "") & "' already exists, please try a different name.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.2"), ResultCodes), "The file '" & NZStr(Data.NewName, "") & "' already exists, please try a different name.", "", False, True)
 
                     Case modFMCore.moveFileInfo.NoPermissionToDestinationDir
                         SharedMain.ModuleLog("RenameItem(): You do not have enough permission to rename the file.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.3", ResultCodes), "You do not have enough permission to rename the file.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.3"), ResultCodes), "You do not have enough permission to rename the file.", "", False, True)
 
                     Case modFMCore.moveFileInfo.NoPermissionToSourceFile
                         SharedMain.ModuleLog("RenameItem(): You do not have enough permission to access the file you are trying to rename.",
                                   modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.4", ResultCodes), "You do not have enough permission to access the file you are trying to rename.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.4"), ResultCodes), "You do not have enough permission to access the file you are trying to rename.", "", False, True)
 
                     Case modFMCore.moveFileInfo.SourceFileDoesNotExist
                         SharedMain.ModuleLog("RenameItem(): The file you are trying to rename does not exist.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.5", ResultCodes), "The file you are trying to rename does not exist.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.5"), ResultCodes), "The file you are trying to rename does not exist.", "", False, True)
 
                     Case modFMCore.moveFileInfo.Undefined
                         SharedMain.ModuleLog("RenameItem(): Renaming failed, error returned was '" & errMsg & "'.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.6", ResultCodes), "Renaming failed, error returned was '" & errMsg & "'.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.6"), ResultCodes), "Renaming failed, error returned was '" & errMsg & "'.", "", False, True)
 
                     Case modFMCore.moveFileInfo.InvalidCharacters
                         SharedMain.ModuleLog("RenameItem(): File contains invalid characters.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.7", ResultCodes), "File contains invalid characters.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.7"), ResultCodes), "File contains invalid characters.", "", False, True)
 
                     Case Else
                         SharedMain.ModuleLog("RenameItem(): Renaming failed, error returned was '" & errMsg & "'.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.8", ResultCodes), "Renaming failed, error returned was '" & errMsg & "'.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.8"), ResultCodes), "Renaming failed, error returned was '" & errMsg & "'.", "", False, True)
 
                 End Select
             End If
@@ -166,12 +165,12 @@ Partial Public Class JSON
                                 modLogging.SeverityLvl.DebugInfo, False, False)
                             ' "1.x" codes round to 10001, so every folder delete failure sends
                             ' 10001 and only the message differs.
-                            modJSON.SendJSON(CType(10000 + "1.1", ResultCodes), "Delete failed, the folder you are trying to delete is not empty. Please delete the folder contents before deleting the folder.", "", False, True)
+                            modJSON.SendJSON(CType(10000 + Val("1.1"), ResultCodes), "Delete failed, the folder you are trying to delete is not empty. Please delete the folder contents before deleting the folder.", "", False, True)
 
 
                         Case modFMCore.deleteFolderInfo.NotEnoughPermission
                             SharedMain.ModuleLog("DeleteItem(): Delete failed, you do not have enough permission to delete this folder.", modLogging.SeverityLvl.DebugInfo, False, False)
-                            modJSON.SendJSON(CType(10000 + "1.2", ResultCodes), "Delete failed, you do not have enough permission to delete this folder.", "", False, True)
+                            modJSON.SendJSON(CType(10000 + Val("1.2"), ResultCodes), "Delete failed, you do not have enough permission to delete this folder.", "", False, True)
 
                         Case modFMCore.deleteFolderInfo.FolderDoesNotExistInDatabase
                         Case modFMCore.deleteFolderInfo.FolderDoesNotExistPhysically
@@ -180,18 +179,18 @@ Partial Public Class JSON
                                     NZStr(Data.FileName, "") & ".", modLogging.SeverityLvl.DebugInfo, False, False)
                             ' The client message includes RootID, the directory path and the
                             ' folder name, along with errMsg.
-                            modJSON.SendJSON(CType(10000 + "1.3", ResultCodes), "FolderDoesNotExistPhysically in deleteFolder.aspx.vb ->btnDelete_Click() : " &
+                            modJSON.SendJSON(CType(10000 + Val("1.3"), ResultCodes), "FolderDoesNotExistPhysically in deleteFolder.aspx.vb ->btnDelete_Click() : " &
                                              errMsg & ", RootID=" & NZInt(Data.RootID, 0) & ", DirectoryPath=" & NZStr(Data.DirectoryPath, "") &
                                              ", Folder=" & NZStr(Data.FileName, "") & ".", "", False, True)
 
 
                         Case modFMCore.deleteFolderInfo.ErrorWhenUpdatingDatabase
                             SharedMain.ModuleLog("DeleteItem(): Delete failed, error returned was '" & errMsg & "'. Please try again.", modLogging.SeverityLvl.DebugInfo, False, False)
-                            modJSON.SendJSON(CType(10000 + "1.4", ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
+                            modJSON.SendJSON(CType(10000 + Val("1.4"), ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
 
                         Case modFMCore.deleteFolderInfo.Undefined
                             SharedMain.ModuleLog("DeleteItem(): Delete failed, error returned was '" & errMsg & "'. Please try again.", modLogging.SeverityLvl.DebugInfo, False, False)
-                            modJSON.SendJSON(CType(10000 + "1.5", ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
+                            modJSON.SendJSON(CType(10000 + Val("1.5"), ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
 
                     End Select
                 End If
@@ -220,25 +219,25 @@ Partial Public Class JSON
                         SharedMain.ModuleLog("DeleteItem(): The file you are trying to delete does not exists.", modLogging.SeverityLvl.DebugInfo, False, False)
                         ' File delete failures also round to 10002. This is the same number the
                         ' rename failures use, so the message is what identifies the case.
-                        modJSON.SendJSON(CType(10000 + "2.1", ResultCodes), "The file you are trying to delete does not exists.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.1"), ResultCodes), "The file you are trying to delete does not exists.", "", False, True)
 
                     Case modFMCore.deleteFileInfo.NotEnoughPermission
                         SharedMain.ModuleLog("DeleteItem(): Delete failed, you do not have enough permission to delete this file.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.2", ResultCodes), "Delete failed, you do not have enough permission to delete this file.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.2"), ResultCodes), "Delete failed, you do not have enough permission to delete this file.", "", False, True)
 
                     Case modFMCore.deleteFileInfo.ParentDirDoesNotExist
                         SharedMain.ModuleLog("DeleteItem(): Delete failed, the folder '<b>" & NZStr(Data.DirectoryPath, "") & "</b>' does not exist.", modLogging.SeverityLvl.DebugInfo, False, False)
                         ' The directory path is wrapped in <b> markup in both the log line and the
                         ' client message.
-                        modJSON.SendJSON(CType(10000 + "2.3", ResultCodes), "Delete failed, the folder '<b>" & NZStr(Data.DirectoryPath, "") & "</b>' does not exist.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.3"), ResultCodes), "Delete failed, the folder '<b>" & NZStr(Data.DirectoryPath, "") & "</b>' does not exist.", "", False, True)
 
                     Case modFMCore.deleteFileInfo.Undefined
                         SharedMain.ModuleLog("DeleteItem(): Delete failed, error returned was '" & errMsg & "'. Please try again.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.4", ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.4"), ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
 
                     Case Else
                         SharedMain.ModuleLog("DeleteItem(): Delete failed, error returned was '" & errMsg & "'. Please try again.", modLogging.SeverityLvl.DebugInfo, False, False)
-                        modJSON.SendJSON(CType(10000 + "2.5", ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
+                        modJSON.SendJSON(CType(10000 + Val("2.5"), ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
 
                 End Select
             End If

@@ -16,17 +16,17 @@ Partial Public Class JSON
                 'Check the error object, determine what to do from here.
                 Select Case delErrItem
                     Case modFMCore.deleteFolderInfo.FolderDoesNotExistInDatabase
-                        'Folder is found but folder cannot be found in the file system, consider successful. Happens when adminsitrator manually delete the folder from the filesystem.
+                        'Folder is on disk but has no record in the database, consider successful (as DeleteItem does).
                         ModuleLog("DeleteItem(): The folder was deleted successfully.", SeverityLvl.DebugInfo, False, False)
                         SendJSON(ResultCodes.Success, "The folder was deleted successfully.", "", False, True)
                         Exit Sub
                     Case modFMCore.deleteFolderInfo.FolderIsNotEmpty
                         ModuleLog("DeleteItem(): Delete failed, the folder you are trying to delete is not empty. Please delete the folder contents before deleting the folder.", SeverityLvl.DebugInfo, False, False)
-                        SendJSON(CType(10000 + "1.1", ResultCodes), "Delete failed, the folder you are trying to delete is not empty. Please delete the folder contents before deleting the folder.", "", False, True)
+                        SendJSON(CType(10000 + Val("1.1"), ResultCodes), "Delete failed, the folder you are trying to delete is not empty. Please delete the folder contents before deleting the folder.", "", False, True)
                         Exit Sub
                     Case modFMCore.deleteFolderInfo.NotEnoughPermission
                         ModuleLog("DeleteItem(): Delete failed, you do not have enough permission to delete this folder.", SeverityLvl.DebugInfo, False, False)
-                        SendJSON(CType(10000 + "1.2", ResultCodes), "Delete failed, you do not have enough permission to delete this folder.", "", False, True)
+                        SendJSON(CType(10000 + Val("1.2"), ResultCodes), "Delete failed, you do not have enough permission to delete this folder.", "", False, True)
                         Exit Sub
                     Case modFMCore.deleteFolderInfo.FolderDoesNotExistInDatabase
                         'Disk Directory prior to DB... A directory exists, but there is nothing that said it's there.
@@ -36,15 +36,15 @@ Partial Public Class JSON
                         Exit Select
                     Case modFMCore.deleteFolderInfo.FolderDoesNotExistPhysically
                         ModuleLog("DeleteItem(): FolderDoesNotExistPhysically in deleteFolder.aspx.vb ->btnDelete_Click() : " & errMsg & ", RootID=" & NZInt(Data.RootID, 0) & ", DirectoryPath=" & NZStr(Data.DirectoryPath, "") & ", Folder=" & NZStr(Data.FileName, "") & ".", SeverityLvl.DebugInfo, False, False)
-                        SendJSON(CType(10000 + "1.3", ResultCodes), "FolderDoesNotExistPhysically in deleteFolder.aspx.vb ->btnDelete_Click() : " & errMsg & ", RootID=" & NZInt(Data.RootID, 0) & ", DirectoryPath=" & NZStr(Data.DirectoryPath, "") & ", Folder=" & NZStr(Data.FileName, "") & ".", "", False, True)
+                        SendJSON(CType(10000 + Val("1.3"), ResultCodes), "FolderDoesNotExistPhysically in deleteFolder.aspx.vb ->btnDelete_Click() : " & errMsg & ", RootID=" & NZInt(Data.RootID, 0) & ", DirectoryPath=" & NZStr(Data.DirectoryPath, "") & ", Folder=" & NZStr(Data.FileName, "") & ".", "", False, True)
                         Exit Sub
                     Case modFMCore.deleteFolderInfo.ErrorWhenUpdatingDatabase
                         ModuleLog("DeleteItem(): Delete failed, error returned was '" & errMsg & "'. Please try again.", SeverityLvl.DebugInfo, False, False)
-                        SendJSON(CType(10000 + "1.4", ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
+                        SendJSON(CType(10000 + Val("1.4"), ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
                         Exit Sub
                     Case modFMCore.deleteFolderInfo.Undefined
                         ModuleLog("DeleteItem(): Delete failed, error returned was '" & errMsg & "'. Please try again.", SeverityLvl.DebugInfo, False, False)
-                        SendJSON(CType(10000 + "1.5", ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
+                        SendJSON(CType(10000 + Val("1.5"), ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
                         Exit Sub
                 End Select
             End If
@@ -66,25 +66,25 @@ Partial Public Class JSON
                     Case modFMCore.deleteFileInfo.FileDoesNotExist
                         'Log file does not exists
                         ModuleLog("DeleteItem(): The file you are trying to delete does not exists.", SeverityLvl.DebugInfo, False, False)
-                        SendJSON(CType(10000 + "2.1", ResultCodes), "The file you are trying to delete does not exists.", "", False, True)
+                        SendJSON(CType(10000 + Val("2.1"), ResultCodes), "The file you are trying to delete does not exists.", "", False, True)
                         Exit Sub
                     Case modFMCore.deleteFileInfo.NotEnoughPermission
                         'Log error, not enough permission
                         ModuleLog("DeleteItem(): Delete failed, you do not have enough permission to delete this file.", SeverityLvl.DebugInfo, False, False)
-                        SendJSON(CType(10000 + "2.2", ResultCodes), "Delete failed, you do not have enough permission to delete this file.", "", False, True)
+                        SendJSON(CType(10000 + Val("2.2"), ResultCodes), "Delete failed, you do not have enough permission to delete this file.", "", False, True)
                         Exit Sub
                     Case modFMCore.deleteFileInfo.ParentDirDoesNotExist
                         'Log error, parent dir does not exists.
                         ModuleLog("DeleteItem(): Delete failed, the folder '<b>" & NZStr(Data.DirectoryPath, "") & "</b>' does not exist.", SeverityLvl.DebugInfo, False, False)
-                        SendJSON(CType(10000 + "2.3", ResultCodes), "Delete failed, the folder '<b>" & NZStr(Data.DirectoryPath, "") & "</b>' does not exist.", "", False, True)
+                        SendJSON(CType(10000 + Val("2.3"), ResultCodes), "Delete failed, the folder '<b>" & NZStr(Data.DirectoryPath, "") & "</b>' does not exist.", "", False, True)
                         Exit Sub
                     Case modFMCore.deleteFileInfo.Undefined
                         ModuleLog("DeleteItem(): Delete failed, error returned was '" & errMsg & "'. Please try again.", SeverityLvl.DebugInfo, False, False)
-                        SendJSON(CType(10000 + "2.4", ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
+                        SendJSON(CType(10000 + Val("2.4"), ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
                         Exit Sub
                     Case Else
                         ModuleLog("DeleteItem(): Delete failed, error returned was '" & errMsg & "'. Please try again.", SeverityLvl.DebugInfo, False, False)
-                        SendJSON(CType(10000 + "2.5", ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
+                        SendJSON(CType(10000 + Val("2.5"), ResultCodes), "Delete failed, error returned was '" & errMsg & "'. Please try again.", "", False, True)
                         Exit Sub
                 End Select
             End If
@@ -260,14 +260,17 @@ Partial Public Class JSON
         If Not IsPathUnderRoot(modFMCore.GetRootDir(NZInt(Data.RootID, 0)), NZStr(Data.AbsPath, "")) Then
             Throw New UnauthorizedAccessException("The target file is outside of the root folder.")
         End If
+        If Not IsPathUnderRoot(modFMCore.GetTempDir(), NZStr(Data.TempAbsPath, "")) Then
+            Throw New UnauthorizedAccessException("The uploaded file is outside of the temp folder.")
+        End If
         If System.IO.File.Exists(NZStr(Data.AbsPath, "")) Then
-            System.IO.File.Delete(NZStr(Data.AbsPath, ""))
+            System.IO.File.Copy(NZStr(Data.TempAbsPath, ""), NZStr(Data.AbsPath, ""), True)
             If SharedMain.LogDelete Then
                 LogAction(NZInt(Data.RootID, 0), sFolder, sBeginPath, "XF", "Replaced by uploaded file with same name.")
             End If
+        Else
+            System.IO.File.Copy(NZStr(Data.TempAbsPath, ""), NZStr(Data.AbsPath, ""))
         End If
-
-        System.IO.File.Copy(NZStr(Data.TempAbsPath, ""), NZStr(Data.AbsPath, ""))
         If SharedMain.LogUpload Then
             LogAction(NZInt(Data.RootID, 0), sFolder, sBeginPath, "U", "Replaced existing file with same name.")
         End If

@@ -64,7 +64,7 @@ Partial Public Class JSON
                 If haveDirectoryPermissions2(RootID, RootPath, True, 4, DirInfo, "") Then
                     Dim myFN As String = NZStr(fn, "")
                     whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(RootPath, DBType.DBStringN)
-                    whereClause += " AND l.FileName = " & SQLQuotes(myFN, DBType.DBStringN).Replace("[", "[[]")
+                    whereClause += " AND l.FileName = " & SQLQuotes(myFN, DBType.DBStringN)
                 Else
                     SharedMain.ModuleLog("GetLog() 10002: You do not have permission to view this access log.", modLogging.SeverityLvl.DebugInfo, False, False)
                     SendJSON(modJSON.ResultCodes.Error_Permissions, "You do not have permission to view this access log.", "", False, True)
@@ -146,7 +146,7 @@ Partial Public Class JSON
                 If haveDirectoryPermissions2(RootID, DirPath, True, 4, DirInfo, "") Then
                     Dim myFN As String = NZStr(fn, "")
                     whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(DirPath, DBType.DBStringN)
-                    whereClause += " AND l.FileName = " & SQLQuotes(myFN, DBType.DBStringN).Replace("[", "[[]")
+                    whereClause += " AND l.FileName = " & SQLQuotes(myFN, DBType.DBStringN)
                 Else
                     SharedMain.ModuleLog("GetLog() 10002: You do not have permission to view this access log.", modLogging.SeverityLvl.DebugInfo, False, False)
                     SendJSON(modJSON.ResultCodes.Error_Permissions, "You do not have permission to view this access log.", "", False, True)
@@ -216,8 +216,8 @@ Partial Public Class JSON
                 Next
                 Dim nRow As DataRow = retTable.NewRow
                 nRow("RootName") = NZStr(rowRoots("RootName"), "")
-                ' Without a Unit property, Size is never assigned and the row is added with
-                ' DBNull. Any unit other than MB or GB, compared ignoring case, returns bytes.
+                ' Without a Unit property, or with any unit other than MB or GB (compared
+                ' ignoring case), Size is in bytes.
                 If HasProperty(Data, "Unit") Then
                     If String.Compare(NZStr(Data.Unit, ""), "MB", True) = 0 Then
                         ' The Size column is Int64, so the quotient is stored as a whole number.
@@ -231,6 +231,8 @@ Partial Public Class JSON
                     Else
                         nRow("Size") = TotalSize
                     End If
+                Else
+                    nRow("Size") = TotalSize
                 End If
                 retTable.Rows.Add(nRow)
             Next

@@ -47,11 +47,14 @@ Partial Public Class JSON
             Dim DT As DataTable = Nothing
             Dim DirPath As String = String.Empty
             Dim RootID As Integer = 0
-            ExecSQLDR("SELECT DirectoryPath, RootID FROM tblFMDirs WHERE DirID = " & DirID, DT, 240, False, "")
+            If ExecSQLDR("SELECT DirectoryPath, RootID FROM tblFMDirs WHERE DirID = " & DirID, DT, 240, False, "") <= 0 Then
+                SendJSON(ResultCodes.Error_Parameters, "Directory not found.", "", False, True)
+                Exit Sub
+            End If
             RootID = NZInt(DT.Rows(0)("RootID"), 0)
             DirPath = NZStr(DT.Rows(0)("DirectoryPath"), "")
             DT.Clear()
-            ExecSQLDR("SELECT DirID FROM tblFMDirs WHERE DirectoryPath LIKE " & SQLQuotes(DirPath & "%", DBType.DBStringN) & " AND RootID = " & RootID, DT, 240, False, "")
+            ExecSQLDR("SELECT DirID FROM tblFMDirs WHERE (DirectoryPath = " & SQLQuotes(DirPath, DBType.DBStringN) & " OR DirectoryPath LIKE " & SQLQuotes(DirPath.Replace("[", "[[]").Replace("_", "[_]").Replace("%", "[%]") & "\%", DBType.DBStringN) & ") AND RootID = " & RootID, DT, 240, False, "")
             For Each DR As DataRow In DT.Rows
                 SQL = SQL & "DELETE F FROM tblFMDirPermissions F LEFT OUTER JOIN @Tbl T ON F.DirID=" & NZInt(DR("DirID"), 0) & " AND F.FMGroupIDOrLoginID=T.FMGroupIDOrLoginID AND F.IsLoginID=T.IsLoginID AND F.Permission=T.Permission " & _
                    "WHERE T.FMGroupIDOrLoginID IS NULL AND F.FromAD = 0 AND F.DirID = " & NZInt(DR("DirID"), 0) & "; " & _

@@ -303,11 +303,11 @@ Partial Public Class JSON
             pathIncrement = If(String.IsNullOrEmpty(pathIncrement), pathPart, pathIncrement & "\" & pathPart)
 
             Dim result As New modFMCore.folderExistsInfo
-            If Not (modFMCore.folderExists(rootID, pathIncrement, True, 4, True, result, errMsg)) Then
+            If Not (modFMCore.folderExists(rootID, "\" & pathIncrement, True, 4, True, result, errMsg)) Then
                 SharedMain.ModuleLog("RootID: " & rootID & ", DirPath: " & pathRemoved & ", newDirectoryPath: " & pathIncrement & ", newFolderName: " & newFolderName, modLogging.SeverityLvl.DebugInfo)
 
                 'Delete
-                strSql = "DELETE FROM tblFMDirs WHERE DirectoryPath = " & modData.SQLQuotes(pathIncrement, modData.DBType.DBStringN) & ";"
+                strSql = "DELETE FROM tblFMDirs WHERE RootID = " & rootID & " AND DirectoryPath = " & modData.SQLQuotes("\" & pathIncrement, modData.DBType.DBStringN) & ";"
                 modData.ExecSQLNonQuery(strSql, 240)
 
                 Dim createFolderResult As New modFMCore.createFolderError

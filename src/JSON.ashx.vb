@@ -19,6 +19,7 @@ Partial Public Class JSON
 
         If Len(NZStr(HttpContext.Current.Items("WebPartID"), "")) <= 0 Then
             SendJSON(ResultCodes.NoAccess, "AJAX Error", "", False, True)
+            Exit Sub
         End If
 
         Dim iR As New JsonReader
@@ -134,6 +135,7 @@ Err:
 
 Err:
         SharedMain.ModuleLog("JSON.ashx GetRoots() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify, False, False)
+        SendJSON(ResultCodes.Err_GeneralError, "AJAX Error-Please retry. If this happens again, please inform support.", "", False, True)
 
     End Sub
 
@@ -168,6 +170,7 @@ Err:
 
 Err:
         SharedMain.ModuleLog("JSON.ashx GetFolderDetails() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify, False, False)
+        SendJSON(ResultCodes.Err_GeneralError, "AJAX Error-Please retry. If this happens again, please inform support.", "", False, True)
 
     End Sub
 
@@ -204,6 +207,7 @@ Err:
 
 Err:
         SharedMain.ModuleLog("JSON.ashx GetChildNodes() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify, False, False)
+        SendJSON(ResultCodes.Err_GeneralError, "AJAX Error-Please retry. If this happens again, please inform support.", "", False, True)
 
     End Sub
 
@@ -224,6 +228,11 @@ Err:
 
         If IsWithinRoot(CStr(GetRootDir(RootID)), DirectoryPath) = False Then
             SendJSON(ResultCodes.NoAccess, "Directory path not found.", "", False, True)
+            Exit Sub
+        End If
+        Dim viewRights As Hashtable = Nothing
+        If Not getDirectoryPermissions2(RootID, DirectoryPath, viewRights) OrElse viewRights("4") <> "Y" Then
+            SendJSON(ResultCodes.NoAccess, "You do not have permission to view this folder.", "", False, True)
             Exit Sub
         End If
 
@@ -311,6 +320,7 @@ Err:
 
 Err:
         SharedMain.ModuleLog("JSON.ashx GetFolderItems() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify, False, False)
+        SendJSON(ResultCodes.Err_GeneralError, "AJAX Error-Please retry. If this happens again, please inform support.", "", False, True)
 
     End Sub
 
@@ -345,14 +355,13 @@ Err:
         End If
 
         If folderExists(RootID, NewFolderPath, True, 4, True, retInfo, strMsg) = False Then
-            'Delete temp folder used to create in database
-            Dim delSql As String = " DELETE FROM tblFMDirectoriesPermission" & _
-                                   " WHERE RootID=" & CStr(RootID) & " AND DirectoryPath=" & SQLQuotes(NewFolderPath, DBType.DBStringN)
-            ExecSQLNonQuery(delSql, 240, False, "")
-
             Dim createErr As New modFMCore.createFolderError
             Dim insertErr As New modFMCore.insertFolderError
             If createFolder(RootID, RelPath, NewFoldername, True, createErr, strMsg, True) = True Then
+                'Delete temp folder used to create in database
+                Dim delSql As String = " DELETE FROM tblFMDirectoriesPermission" & _
+                                       " WHERE RootID=" & CStr(RootID) & " AND DirectoryPath=" & SQLQuotes(NewFolderPath, DBType.DBStringN)
+                ExecSQLNonQuery(delSql, 240, False, "")
                 If directoryExistsInDatabase(RootID, NewFolderPath) = False Then
                     If insertFolderIntoDB(RootID, RelPath, NewFoldername, Nothing, True, insertErr, strMsg) = False Then
                         'Log Error
@@ -361,6 +370,8 @@ Err:
                     Else
                         SendJSON(ResultCodes.Success, "Folder " & NewFoldername & " created successfully.", "", False, True)
                     End If
+                Else
+                    SendJSON(ResultCodes.Success, "Folder " & NewFoldername & " created successfully.", "", False, True)
                 End If
             Else
                 'Log Error
@@ -374,6 +385,7 @@ Err:
 
 Err:
         SharedMain.ModuleLog("JSON.ashx CreateNewFolder() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify, False, False)
+        SendJSON(ResultCodes.Err_GeneralError, "AJAX Error-Please retry. If this happens again, please inform support.", "", False, True)
 
     End Sub
 

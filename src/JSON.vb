@@ -17,8 +17,7 @@ Partial Public Class JSON
     ''' with Success or one of 10002 to 10005.
     ''' </summary>
     Private Sub CreateNewFolder2(ByVal Data As Object)
-        ' Any runtime error jumps to ErrHandler, which only logs. That path sends no JSON of its
-        ' own, so the client may get no status code.
+        ' Any runtime error jumps to ErrHandler, which logs it and sends Err_GeneralError.
         On Error GoTo ErrHandler
 
         Dim strErrMessage As String = String.Empty
@@ -53,19 +52,18 @@ Partial Public Class JSON
         ' Otherwise the client gets 10005.
         If Not folderExists(intRootID, strFolderFullPath, True, permissions.FMPermissions.Read, True, finfo, strErrMessage) Then
 
-            'Generate SQL query for deleting a folder record from tblFMDirs table of given relative path
-            Dim strSQLDelete As String = "DELETE FROM tblFMDirs WHERE RootID = " & intRootID & " AND DirectoryPath = " & _
-                                         modData.SQLQuotes(strFolderFullPath, modData.DBType.DBStringN) & ";"
-
-            ' Remove all traces of the folder from the database
-            ModData.ExecSQLNonQuery(strSQLDelete)
-
             Dim ret2 As createFolderError
             Dim insertError As insertFolderError
 
             ' The parent path and the new name go in separately, not the joined full path built
             ' above.
             If createFolder2(intRootID, strRelative, strNewFolderName, True, ret2, strErrMessage, True) Then
+                'Generate SQL query for deleting a folder record from tblFMDirs table of given relative path
+                Dim strSQLDelete As String = "DELETE FROM tblFMDirs WHERE RootID = " & intRootID & " AND DirectoryPath = " & _
+                                             modData.SQLQuotes(strFolderFullPath, modData.DBType.DBStringN) & ";"
+
+                ' Remove all traces of the folder from the database
+                ModData.ExecSQLNonQuery(strSQLDelete)
                 ' Now insert this new folder into the database
                 System.Threading.Thread.Sleep(5000)
                 ' A row is inserted only when none exists yet for this path. Either way, a folder
@@ -98,6 +96,7 @@ Partial Public Class JSON
         Exit Sub
 ErrHandler:
         ModuleLog("JSON.ashx CreateNewFolder() Err: " & Err.Number & " " & Err.Description, modLogging.SeverityLvl.ErrorNotify)
+        SendJSON(ResultCodes.Err_GeneralError, "AJAX Error-Please retry. If this happens again, please inform support.")
     End Sub
 
     ''' <summary>
@@ -140,7 +139,8 @@ ErrHandler:
                         SendJSON(10005, "The folder you are trying to move does not exist.")
 
                     Case moveFolderInfo.ErrorWhenUpdatingDatabase
-                        SendJSON(ResultCodes.Success, "TThe folder was moved successfully.")
+                        ModuleLog("MoveItem() Err: The folder was moved, but its database records could not be updated: " & strErrMessage, modLogging.SeverityLvl.ErrorNotify)
+                        SendJSON(10007, "The folder was moved, but its database records could not be updated: " & strErrMessage)
 
                     Case moveFolderInfo.Undefined
                         ModuleLog("MoveItem() Err: The destination folder does not exist.", modLogging.SeverityLvl.DebugInfo)
@@ -242,7 +242,8 @@ ErrHandler:
                         SendJSON(10005, "The folder you are trying to move does not exist.")
 
                     Case moveFolderInfo.ErrorWhenUpdatingDatabase
-                        SendJSON(ResultCodes.Success, "TThe folder was moved successfully.")
+                        ModuleLog("MoveItem() Err: The folder was moved, but its database records could not be updated: " & strErrMessage, modLogging.SeverityLvl.ErrorNotify)
+                        SendJSON(10007, "The folder was moved, but its database records could not be updated: " & strErrMessage)
 
                     Case moveFolderInfo.Undefined
                         ModuleLog("MoveItem() Err: The destination folder does not exist.", modLogging.SeverityLvl.DebugInfo)

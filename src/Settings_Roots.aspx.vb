@@ -45,11 +45,11 @@ Public Class FMSettings_Roots
             If modData.ExecSQLDR(sSQL, dt, 240, False, sError) > 0 Then
                 For Each dr As DataRow In dt.Rows
                     Dim sRootID As String = modData.NZStr(dr("RootID"), "")
-                    ' Exactly four rows with Permission 1 to 4 and DirectoryPath '' count as
-                    ' complete and return 0. Any other count runs the four inserts and returns 1.
-                    ' For example, a root with 4 such rows is left alone, and a root with none
+                    ' Rows for all four of Permission 1 to 4 with DirectoryPath '' count as
+                    ' complete and return 0. Otherwise the four inserts run and return 1.
+                    ' For example, a root with those rows is left alone, and a root with none
                     ' gets all four.
-                    sSQL = "IF ((SELECT COUNT(Target) FROM tblFMDirectoriesPermission WHERE Permission IN (1,2,3,4) AND DirectoryPath='' AND RootID=" & sRootID & ")=4) Select 0 ELSE BEGIN INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES ('',1,''," & sRootID & "); INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES ('',2,''," & sRootID & "); INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES ('',3,''," & sRootID & "); INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES ('',4,''," & sRootID & "); SELECT 1; END"
+                    sSQL = "IF ((SELECT COUNT(DISTINCT Permission) FROM tblFMDirectoriesPermission WHERE Permission IN (1,2,3,4) AND DirectoryPath='' AND RootID=" & sRootID & ")=4) Select 0 ELSE BEGIN INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES ('',1,''," & sRootID & "); INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES ('',2,''," & sRootID & "); INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES ('',3,''," & sRootID & "); INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES ('',4,''," & sRootID & "); SELECT 1; END"
                     ' Only a "1" result means inserts ran for this root.
                     If modData.NZStr(modData.ExecSQLScalar(sSQL, 240, False, sError), "") = "1" Then bUpdated = True
                 Next
@@ -62,13 +62,13 @@ Public Class FMSettings_Roots
     End Sub
 
     ''' <summary>
-    ''' When the query returns no rows, the grid is not rebound.
+    ''' When the query fails, the grid is not rebound.
     ''' </summary>
     Private Sub LoadRoots()
         Dim dt As DataTable = Nothing
         Dim sError As String = ""
         Dim sSQL As String = "SELECT RootID,RootName,RootPath FROM tblFMRoots ORDER BY DispOrder"
-        If modData.ExecSQLDR(sSQL, dt, 240, False, sError) > 0 Then
+        If modData.ExecSQLDR(sSQL, dt, 240, False, sError) >= 0 Then
             dgRoots.DataSource = dt
             dgRoots.DataBind()
         End If

@@ -46,7 +46,7 @@ Public Module SharedMain
         System.Web.HttpContext.Current.Response.Write("<script type=""text/javascript"">" & strJS & "</script>")
 
         ' Ends the request early so no later page output gets appended after the script.
-        System.Web.HttpContext.Current.ApplicationInstance.CompleteRequest()
+        System.Web.HttpContext.Current.Response.End()
     End Sub
 
     Friend Sub ModuleLog(ByVal strData As String, Optional ByVal NotifySeverityLevel As SeverityLvl = SeverityLvl.ErrorNotify,

@@ -954,7 +954,9 @@ L0:
 
         NextNo = 1
 
-        NextNo = NZInt(ExecSQLScalarCustom(sqlStr, DataConnStr, TimeoutSecs), 0) + 1
+        Dim sqlErr As String = ""
+        NextNo = NZInt(ExecSQLScalarCustom(sqlStr, DataConnStr, TimeoutSecs, False, sqlErr), 0) + 1
+        If Len(sqlErr) > 0 Then NextNo = -1 'a failed look-up gives -1, as the other calls here do
 
         GetNextNoCustom = NextNo
 
@@ -1054,7 +1056,7 @@ L1:     ExecSQLDRCustom = -1
         SQLErrMsg = "ExecSQLDRCustom (DataTable) Err ErrNo/Msg: " & Err.Number & " / " & Err.Description
         If DoNotLogError Then Resume L0
 
-        If Err.Number = -2 Then
+        If TypeOf Err.GetException() Is SqlException AndAlso CType(Err.GetException(), SqlException).Number = -2 Then
             ModuleLog(SQLErrMsg & vbCrLf & "   SQL: " & strSQL, SeverityLvl.ErrorNotify, True, True)
         Else
             ModuleLog(SQLErrMsg & vbCrLf & "   SQL: " & strSQL, SeverityLvl.ErrorNotify, False, False)
@@ -1085,7 +1087,7 @@ L1:     ExecSQLDRCustom = -1
         SQLErrMsg = "ExecSQLDRCustom (DataSet) Err ErrNo/Msg: " & Err.Number & " / " & Err.Description
         If DoNotLogError Then Resume L0
 
-        If Err.Number = -2 Then
+        If TypeOf Err.GetException() Is SqlException AndAlso CType(Err.GetException(), SqlException).Number = -2 Then
             ModuleLog(SQLErrMsg & vbCrLf & "   SQL: " & strSQL, SeverityLvl.ErrorNotify, True, True)
         Else
             ModuleLog(SQLErrMsg & vbCrLf & "   SQL: " & strSQL, SeverityLvl.ErrorNotify, False, False)
@@ -1267,7 +1269,7 @@ L1:     ExecSQLDRCustom = -1
         End If
 
         If UBound(fieldComps) = 0 Or Not AllowFieldPrefix Then
-            Return "[" & fieldComps(0) & "]"
+            Return "[" & fieldComps(UBound(fieldComps)) & "]"
         Else
             Return "[" & fieldComps(0) & "].[" & fieldComps(1) & "]"
         End If

@@ -166,7 +166,7 @@ Module modFMCore
         End If
         If Len(s) > 0 Then
             s = s.TrimEnd("\")
-            HttpRuntime.Cache("FMTempDir") = s
+            If overrideTemp = "" Then HttpRuntime.Cache("FMTempDir") = s
         Else
             ModuleLog("Could not GetTempDir()", SeverityLvl.ErrorNotify, False, False)
             Return ""
@@ -755,7 +755,7 @@ L0:
             info = folderExistsInfo.DirExistsPhysically
             If checkForPermission = True Then
                 Dim ht As New haveDirectoryPermissionInfo
-                Dim bHavePermission As Boolean = haveDirectoryPermissions2(RootID, path, True, Permission, ht, errMsg)
+                Dim bHavePermission As Boolean = haveDirectoryPermissions2(RootID, path, isRelativeToRootDir, Permission, ht, errMsg)
                 Select Case ht
                     Case haveDirectoryPermissionInfo.DirDoesNotExistInDatabase
                         info = folderExistsInfo.DirExistsPhysicallyButNotInDatabase
@@ -825,7 +825,7 @@ L0:
         End If
 
         ' Check acl/db to determine if current user has permission to add a folder here, if it does create folder
-        If haveDirectoryPermissions2(RootID, DirectoryPath, True, 2, , errMsg) Or haveDirectoryPermissions2(RootID, DirectoryPath, True, 3, , errMsg) Then
+        If haveDirectoryPermissions2(RootID, DirectoryPath, isRelativeToRootDir, 2, , errMsg) Or haveDirectoryPermissions2(RootID, DirectoryPath, isRelativeToRootDir, 3, , errMsg) Then
             Try
                 Dim di As New IO.DirectoryInfo(sParentDirFullPath)
                 di.CreateSubdirectory(newFolderName)
@@ -886,7 +886,7 @@ L0:
         End If
 
         ' Check acl/db to determine if current user has permission to add a folder here, if it does create folder
-        If haveDirectoryPermissions2(RootID, DirectoryPath, True, 2, , errMsg) Or haveDirectoryPermissions2(RootID, DirectoryPath, True, 3, , errMsg) Then
+        If haveDirectoryPermissions2(RootID, DirectoryPath, isRelativeToRootDir, 2, , errMsg) Or haveDirectoryPermissions2(RootID, DirectoryPath, isRelativeToRootDir, 3, , errMsg) Then
             Try
                 Dim di As New IO.DirectoryInfo(sParentDirFullPath)
                 di.CreateSubdirectory(newFolderName)
@@ -944,7 +944,7 @@ L0:
             sPermSelSql = "SELECT Permission, Target FROM tblFMDirectoriesPermission WHERE RootID=" & RootID & " AND DirectoryPath=" & SQLQuotes(relativeDirectoryPath, DBType.DBStringN)
             If ExecSQLDR(sPermSelSql, dt, 240, False, "") > 0 Then
                 For Each dr In dt.Rows
-                    permissions(NZInt(dr("Permission"), 0)) = dr("Target")
+                    permissions(NZStr(dr("Permission"), "")) = dr("Target")
                 Next
             Else
                 ModuleLog("Err in insertFolderIntoDB" & vbCrLf & "SQL: " & sPermSelSql, SeverityLvl.ErrorNotify, False, False)
@@ -961,17 +961,31 @@ L0:
         sPermInsSql = "IF EXISTS (SELECT DirectoryPath FROM tblFMDirectoriesPermission WHERE RootID=" & RootID & " AND DirectoryPath=" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ")"
         sPermInsSql = sPermInsSql & " BEGIN SELECT COUNT(DISTINCT Permission) AS C FROM tblFMDirectoriesPermission WHERE RootID=" & RootID & " AND DirectoryPath=" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & " AND Permission=4 AND " & sRecipientString
         sPermInsSql = sPermInsSql & " END ELSE BEGIN"
-        sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ",1," & SQLQuotes(permissions(1), DBType.DBStringN) & "," & RootID & ")"
-        sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ",2," & SQLQuotes(permissions(2), DBType.DBStringN) & "," & RootID & ")"
-        sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ",3," & SQLQuotes(permissions(3), DBType.DBStringN) & "," & RootID & ")"
-        sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ",4," & SQLQuotes(permissions(4), DBType.DBStringN) & "," & RootID & ")"
-        sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ",5," & SQLQuotes(permissions(5), DBType.DBStringN) & "," & RootID & ")"
+        sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ",1," & SQLQuotes(permissions("1"), DBType.DBStringN) & "," & RootID & ")"
+        sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ",2," & SQLQuotes(permissions("2"), DBType.DBStringN) & "," & RootID & ")"
+        sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ",3," & SQLQuotes(permissions("3"), DBType.DBStringN) & "," & RootID & ")"
+        sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ",4," & SQLQuotes(permissions("4"), DBType.DBStringN) & "," & RootID & ")"
+        sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirectoriesPermission (DirectoryPath, Permission, Target, RootID) VALUES (" & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ",5," & SQLQuotes(permissions("5"), DBType.DBStringN) & "," & RootID & ")"
         sPermInsSql = sPermInsSql & " SELECT '-1'"
         sPermInsSql = sPermInsSql & " END"
         sTest = NZStr(ExecSQLScalar(sPermInsSql, 240, False, ""), "")
         If Not directoryExistsInDatabase2(RootID, sNewFolderDirRel) Then insertFolderIntoDB2(RootID, DirectoryPath, newFolderName, Nothing, isRelativeToRootDir)
 
-        Return True
+        Select Case sTest
+            Case "-1"
+                errType = insertFolderError.Success
+                Return True
+            Case "0"
+                errMsg = errMsg & "The folder you are trying to insert into the database already exist in the database, but you do not have permission to view it."
+                errType = insertFolderError.DirExistsInDatabaseNoPermissionToView
+            Case "1"
+                errMsg = errMsg & "The folder you are trying to insert into the database already exist in the database."
+                errType = insertFolderError.DirExistsInDatabaseHavePermissionToView
+            Case Else
+                errMsg = errMsg & "Unknown error, cannot insert folder into database."
+                errType = insertFolderError.Undefined
+        End Select
+        Return False
     End Function
 
     Friend Function insertFolderIntoDB2(ByVal RootID As Integer, ByVal DirectoryPath As String, ByVal newFolderName As String, Optional ByVal permissions As Hashtable = Nothing, Optional ByVal isRelativeToRootDir As Boolean = True, Optional ByRef errType As insertFolderError = insertFolderError.Undefined, Optional ByRef errMsg As String = "") As Boolean
@@ -1005,7 +1019,7 @@ L0:
         Dim sPermInsSql As String
         Dim iResult As Integer
 
-        sDirInsSql = "DECLARE @ParentDirID int; SELECT @ParentDirID = DirID FROM tblFMDirs WHERE DirectoryPath = " & SQLQuotes(relativeDirectoryPath, DBType.DBStringN) & " AND RootID = " & RootID & "; INSERT INTO tblFMDirs (RootID, DirectoryPath, ParentDirID) VALUES (" & RootID & ", " & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ", @ParentDirID); SELECT SCOPE_IDENTITY();"
+        sDirInsSql = "DECLARE @ParentDirID int; SELECT @ParentDirID = DirID FROM tblFMDirs WHERE DirectoryPath = " & SQLQuotes(relativeDirectoryPath, DBType.DBStringN) & " AND RootID = " & RootID & "; IF NOT EXISTS (SELECT DirID FROM tblFMDirs WHERE RootID = " & RootID & " AND DirectoryPath = " & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ") INSERT INTO tblFMDirs (RootID, DirectoryPath, ParentDirID) VALUES (" & RootID & ", " & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ", @ParentDirID); SELECT MIN(DirID) FROM tblFMDirs WHERE RootID = " & RootID & " AND DirectoryPath = " & SQLQuotes(sNewFolderDirRel, DBType.DBStringN) & ";"
         dirID = CInt(ExecSQLScalar(sDirInsSql, 240, False, ""))
 
         Dim dt As DataTable = Nothing
@@ -1017,10 +1031,10 @@ L0:
             sPermSelSql = "SELECT Permission, FMGroupIDOrLoginID, IsLoginID, FromAD FROM tblFMDirs FMD INNER JOIN tblFMDirPermissions FMDP ON FMD.DirID = FMDP.DirID WHERE RootID = " & RootID & " AND DirectoryPath = " & SQLQuotes(relativeDirectoryPath, DBType.DBStringN)
             If ExecSQLDR(sPermSelSql, dt, 240, False, "") > 0 Then
                 For Each dr In dt.Rows
-                    If String.IsNullOrEmpty(permissions(NZInt(dr("Permission"), 0))) Then
-                        permissions(NZInt(dr("Permission"), 0)) = dr("FMGroupIDOrLoginID") & "•" & dr("IsLoginID") & "•" & dr("FromAD")
+                    If String.IsNullOrEmpty(permissions(NZStr(dr("Permission"), ""))) Then
+                        permissions(NZStr(dr("Permission"), "")) = dr("FMGroupIDOrLoginID") & "•" & dr("IsLoginID") & "•" & dr("FromAD")
                     Else
-                        permissions(NZInt(dr("Permission"), 0)) = permissions(NZInt(dr("Permission"), 0)) & "|" & dr("FMGroupIDOrLoginID") & "•" & dr("IsLoginID") & "•" & dr("FromAD")
+                        permissions(NZStr(dr("Permission"), "")) = permissions(NZStr(dr("Permission"), "")) & "|" & dr("FMGroupIDOrLoginID") & "•" & dr("IsLoginID") & "•" & dr("FromAD")
                     End If
                 Next
             Else
@@ -1044,40 +1058,40 @@ L0:
         Dim arPerm4() As String
         Dim arPerm5() As String
 
-        If Not String.IsNullOrEmpty(permissions(1)) Then
-            For Each Perm As String In permissions(1).split("|")
+        If Not String.IsNullOrEmpty(permissions("1")) Then
+            For Each Perm As String In permissions("1").split("|")
                 arPerm1 = Perm.Split("•")
 
                 sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirPermissions (DirID, FMGroupIDOrLoginID, IsLoginID, Permission, FromAD) VALUES (" & dirID & ", " & SQLQuotes(arPerm1(0), DBType.DBStringN) & "," & SQLQuotes(arPerm1(1), DBType.DBStringN) & ", 1, " & SQLQuotes(arPerm1(2), DBType.DBStringN) & ");"
             Next
         End If
 
-        If Not String.IsNullOrEmpty(permissions(2)) Then
-            For Each Perm As String In permissions(2).split("|")
+        If Not String.IsNullOrEmpty(permissions("2")) Then
+            For Each Perm As String In permissions("2").split("|")
                 arPerm2 = Perm.Split("•")
 
                 sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirPermissions (DirID, FMGroupIDOrLoginID, IsLoginID, Permission, FromAD) VALUES (" & dirID & ", " & SQLQuotes(arPerm2(0), DBType.DBStringN) & "," & SQLQuotes(arPerm2(1), DBType.DBStringN) & ", 2, " & SQLQuotes(arPerm2(2), DBType.DBStringN) & ");"
             Next
         End If
 
-        If Not String.IsNullOrEmpty(permissions(3)) Then
-            For Each Perm As String In permissions(3).split("|")
+        If Not String.IsNullOrEmpty(permissions("3")) Then
+            For Each Perm As String In permissions("3").split("|")
                 arPerm3 = Perm.Split("•")
 
                 sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirPermissions (DirID, FMGroupIDOrLoginID, IsLoginID, Permission, FromAD) VALUES (" & dirID & ", " & SQLQuotes(arPerm3(0), DBType.DBStringN) & "," & SQLQuotes(arPerm3(1), DBType.DBStringN) & ", 3, " & SQLQuotes(arPerm3(2), DBType.DBStringN) & ");"
             Next
         End If
 
-        If Not String.IsNullOrEmpty(permissions(4)) Then
-            For Each Perm As String In permissions(4).split("|")
+        If Not String.IsNullOrEmpty(permissions("4")) Then
+            For Each Perm As String In permissions("4").split("|")
                 arPerm4 = Perm.Split("•")
 
                 sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirPermissions (DirID, FMGroupIDOrLoginID, IsLoginID, Permission, FromAD) VALUES (" & dirID & ", " & SQLQuotes(arPerm4(0), DBType.DBStringN) & "," & SQLQuotes(arPerm4(1), DBType.DBStringN) & ", 4, " & SQLQuotes(arPerm4(2), DBType.DBStringN) & ");"
             Next
         End If
 
-        If Not String.IsNullOrEmpty(permissions(5)) Then
-            For Each Perm As String In permissions(5).split("|")
+        If Not String.IsNullOrEmpty(permissions("5")) Then
+            For Each Perm As String In permissions("5").split("|")
                 arPerm5 = Perm.Split("•")
 
                 sPermInsSql = sPermInsSql & " INSERT INTO tblFMDirPermissions (DirID, FMGroupIDOrLoginID, IsLoginID, Permission, FromAD) VALUES (" & dirID & ", " & SQLQuotes(arPerm5(0), DBType.DBStringN) & "," & SQLQuotes(arPerm5(1), DBType.DBStringN) & ", 5, " & SQLQuotes(arPerm5(2), DBType.DBStringN) & ");"
@@ -1388,7 +1402,7 @@ L0:
         End Try
 
         'Move folder in database
-        If MoveDir_DB(srcRootID, DirID, destRootID, destDirID, errMsg) Then
+        If MoveDir_DB(srcRootID, DirID, destRootID, destDirID, errMsg, destFolderName) Then
             info = moveFolderInfo.Success
             Return True
         Else
@@ -1466,7 +1480,7 @@ L0:
 
     End Function
 
-    Friend Function MoveDir_DB(ByVal srcRootID As Integer, ByVal srcDirID As Integer, ByVal destRootID As Integer, ByVal destDirID As Integer, Optional ByRef errMsg As String = "") As Boolean
+    Friend Function MoveDir_DB(ByVal srcRootID As Integer, ByVal srcDirID As Integer, ByVal destRootID As Integer, ByVal destDirID As Integer, Optional ByRef errMsg As String = "", Optional ByVal destFolderName As String = "") As Boolean
 
         Dim srcFolderRelativePath As String = String.Empty
         Dim destFolderRelativePath As String = String.Empty
@@ -1481,14 +1495,14 @@ L0:
             destFolderRelativePath = NZStr(dt.Rows(0)("DirectoryPath"), "")
         End If
 
-        newFolderRelativePath = destParentDirectoryPath & Microsoft.VisualBasic.Right(destFolderRelativePath, destFolderRelativePath.Length - srcFolderRelativePath.Length)
-
         Dim sSelParendDirPath As String = "SELECT DirectoryPath FROM tblFMDirs WHERE DirID = " & destDirID & ";"
         destParentDirectoryPath = ExecSQLScalar(sSelParendDirPath, 240, False, "")
 
+        newFolderRelativePath = destParentDirectoryPath & "\" & destFolderName
+
         sSql = "UPDATE tblFMDirs SET ParentDirID = " & destDirID & " WHERE DirID = " & srcDirID & ";"
         If ExecSQLNonQuery(sSql, 240, False, "") > 0 Then
-            sSql = "UPDATE tblFMDirs SET DirectoryPath = " & SQLQuotes(destParentDirectoryPath, DBType.DBStringN) & " + RIGHT(DirectoryPath, LEN(DirectoryPath) - " & srcFolderRelativePath.Length & ") WHERE DirectoryPath LIKE " & SQLQuotes(destFolderRelativePath & "%", DBType.DBStringN) & ";"
+            sSql = "UPDATE tblFMDirs SET RootID = " & destRootID & ", DirectoryPath = " & SQLQuotes(newFolderRelativePath, DBType.DBStringN) & " + RIGHT(DirectoryPath, LEN(DirectoryPath) - " & destFolderRelativePath.Length & ") WHERE RootID = " & srcRootID & " AND (DirectoryPath = " & SQLQuotes(destFolderRelativePath, DBType.DBStringN) & " OR DirectoryPath LIKE " & SQLQuotes(destFolderRelativePath & "\%", DBType.DBStringN).Replace("[", "[[]") & ");"
             If ExecSQLNonQuery(sSql, 240, False, "") > 0 Then
                 Return True
             Else
@@ -1896,7 +1910,7 @@ L0:
         End If
 
         ' Check have permissions to delete file
-        If Not haveDirectoryPermissions2(RootID, DirectoryPath, , 2) Then
+        If Not haveDirectoryPermissions2(RootID, DirectoryPath, isRelativeToRootDir, 2) Then
             errMsg = errMsg & "You do not have permission to delete this file."
             info = deleteFileInfo.NotEnoughPermission
             Return False
@@ -1946,7 +1960,7 @@ L0:
         End If
 
         ' Check have permissions to delete file
-        If Not haveDirectoryPermissions2(RootID, DirectoryPath, , 2) Then
+        If Not haveDirectoryPermissions2(RootID, DirectoryPath, isRelativeToRootDir, 2) Then
             errMsg = errMsg & "You do not have permission to delete this file."
             info = deleteFileInfo.NotEnoughPermission
             Return False
@@ -1966,7 +1980,7 @@ L0:
 
     End Function
 
-    Friend Function GenFileSize(ByVal FilePath As String) As Integer
+    Friend Function GenFileSize(ByVal FilePath As String) As Long
         Try
             Dim fi As New System.IO.FileInfo(FilePath)
             GenFileSize = fi.Length

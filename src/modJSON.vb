@@ -243,7 +243,7 @@ NotHaveProperty:
     End Function
 
     ''' <summary>
-    ''' Reads the whole raw body as UTF-8 and URL-decodes it before parsing it as a query string.
+    ''' Reads the whole raw body as UTF-8 and parses it as a query string, which URL-decodes each value.
     ''' Any failure gives an empty collection.
     ''' </summary>
     Friend Function GetPOSTParams_IECrossDomain_BugFix(ByVal Req As HttpRequest) As System.Collections.Specialized.NameValueCollection
@@ -254,7 +254,7 @@ NotHaveProperty:
         Dim data(dataLength - 1) As Byte
         Req.InputStream.Read(data, 0, dataLength)
         Dim strRequest As String = System.Text.Encoding.UTF8.GetString(data)
-        Dim NVC As System.Collections.Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(System.Web.HttpUtility.UrlDecode(strRequest))
+        Dim NVC As System.Collections.Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(strRequest)
 
         Return NVC
 

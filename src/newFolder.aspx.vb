@@ -177,16 +177,16 @@ Public Class FM_NewFolder
             End Select
         Else
 
-            'try and delete tblFMDirectoriesPermission for the given rootID and DirectoryPath of the new folder (this will fail if it exists).
             Dim err As modFMCore.createFolderError
-
-            Dim delSQL As String = " DELETE FROM tblFMDirectoriesPermission WHERE RootID=" & CType(ViewState("RootID"), Integer) & " AND DirectoryPath=" & SQLQuotes(path, DBType.DBStringN)
-            'We don't really care about the return result here...
-            ExecSQLNonQuery(delSQL, 240, False, "")
 
             err = Nothing
             If createFolder(CType(ViewState("RootID"), Integer), CType(ViewState("DirectoryPath"), String), txtNewFolderName.Text, True, err, errMsg, False) Then
                 'folder created OK, 
+
+                'try and delete tblFMDirectoriesPermission for the given rootID and DirectoryPath of the new folder (this will fail if it exists).
+                Dim delSQL As String = " DELETE FROM tblFMDirectoriesPermission WHERE RootID=" & CType(ViewState("RootID"), Integer) & " AND DirectoryPath=" & SQLQuotes(path, DBType.DBStringN)
+                'We don't really care about the return result here...
+                ExecSQLNonQuery(delSQL, 240, False, "")
 
                 Dim insertError As insertFolderError = Nothing
                 'if folder exists already in the database, chances are that the specific user has created a folder with

@@ -32,6 +32,7 @@ Public Class renameFolder
             'root id:
             If IsNothing(Request.QueryString("RootID")) = True Then
                 Page.RegisterStartupScript("close", "<script type=""text/javascript"">alert('No RootID supplied.\n\nClosing...');closewindow();</script>")
+                Exit Sub
             Else
                 ViewState("RootID") = Request.QueryString("RootID")
             End If
@@ -39,6 +40,7 @@ Public Class renameFolder
             'folder:
             If IsNothing(Request.QueryString("Folder")) = True Then
                 Page.RegisterStartupScript("close", "<script type=""text/javascript"">alert('No folder name supplied.\n\nClosing...');closewindow();</script>")
+                Exit Sub
             Else
                 ViewState("OldName") = Request.QueryString("Folder")
             End If
@@ -46,6 +48,7 @@ Public Class renameFolder
             'directory path:
             If IsNothing(Request.QueryString("DirectoryPath")) = True Then
                 Page.RegisterStartupScript("close", "<script type=""text/javascript"">alert('No directory path supplied.\n\nClosing...');closewindow();</script>")
+                Exit Sub
             Else
                 viewstate("DirectoryPath") = Request.QueryString("DirectoryPath")
             End If

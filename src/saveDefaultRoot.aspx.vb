@@ -25,6 +25,7 @@ Public Class saveDefaultRoot
 
             If haveDirectoryPermissions2(rootId, "", True, 4, haveDirectoryPermissionInfo.Undefined, "") = True Then
                 Response.Cookies("defaultRootId").Value = CStr(rootId)
+                Response.Cookies("defaultRootId").Expires = Now.AddYears(1)
 
                 Me.hMsg.Value = "'" & rootCaption & "' saved as default root."
             Else

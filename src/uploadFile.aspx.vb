@@ -122,9 +122,11 @@ Public Class uploadFile
                         showLayer(dvRename)
                         init_Rename()
                     Else
+                        File.Delete(UploadedFilePath)
                         showLayer(dvNoPermission)
                     End If
                 Else
+                    File.Delete(UploadedFilePath)
                     showLayer(dvNoPermission)
                 End If
 
@@ -142,7 +144,9 @@ Public Class uploadFile
         Exit Sub
 
 ErrHandler:
+        lblErrorMsg.Text = "An error has occurred while uploading the file: " & Server.HtmlEncode(Err.Description)
         ModuleLog("uploadFile » uploadFile » Error » " & Err.Number & "/" & Err.Description, SeverityLvl.ErrorNotify, False, False)
+        showLayer(dvError)
         Exit Sub
     End Sub
 
@@ -165,11 +169,12 @@ ErrHandler:
         ' replace
 
         If File.Exists(ViewState("AbsPath")) Then
-            File.Delete(ViewState("AbsPath"))
+            File.Copy(ViewState("UploadedFilePath"), ViewState("AbsPath"), True)
             If LogDelete Then LogAction(ViewState("RootID"), partPath, partFileName, "XF", "Replaced by uploaded file with same name.")
+        Else
+            File.Copy(ViewState("UploadedFilePath"), ViewState("AbsPath"))
         End If
-
-        File.Copy(ViewState("UploadedFilePath"), ViewState("AbsPath"))
+        File.Delete(UploadedFilePath)
         If LogUpload Then LogAction(ViewState("RootID"), partPath, partFileName, "U", "Replaced existing file with same name.")
 
         lblOkFile.Text = ViewState("UploadedFileName")
@@ -244,6 +249,7 @@ ErrHandler:
                 ' rename
                 Try
                     File.Copy(UploadedFilePath, absPath)
+                    File.Delete(UploadedFilePath)
                     If LogUpload Then LogAction(ViewState("RootID"), ViewState("currDir"), txtNewnameOnConflict.Text & UploadedFileExt, "U", "")
                 Catch ex As Exception
                     lblErrorMsg.Text = "An error has occurred. The uploaded file may have been modified before we can rename it. Please contact you system administrator or try again later."

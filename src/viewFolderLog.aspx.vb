@@ -147,7 +147,7 @@ Public Class viewFolderLog
             Next
             rptResult.DataSource = dt
             rptResult.DataBind()
-            logline = strRoot & ":" & Me.ViewState("Path")
+            logline = Server.HtmlEncode(strRoot & ":" & Me.ViewState("Path"))
             If Len(Me.ViewState("RootID")) > 0 Then lblItem.Text = "Access Logs <br /><span class='grey'>For " & logline & "</span>"
         End If
         If dt.Rows.Count = 0 Then lblNoLogs.Visible = True Else lblNoLogs.Visible = False

@@ -115,7 +115,9 @@ Public Class viewResult_internal
             Me.rptResult.DataBind()
         End If
 
+        Me.rptResult.Visible = True
         If dtResults.Rows.Count = 0 Then
+            Me.lblNoFiles.Text = "No files were found."
             Me.lblNoFiles.Visible = True
         Else
             Me.lblNoFiles.Visible = False

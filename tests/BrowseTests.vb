@@ -56,6 +56,9 @@ Public Class BrowseTests
         Assert.Equal(4, CInt(Db.Scalar("SELECT COUNT(*) FROM tblFMDirectoriesPermission WHERE RootID = @p0 AND DirectoryPath = @p1 AND Target LIKE '%{jdoe};%'", root.RootID, "\Two\Three")))
         Assert.Equal("\Two\Three", page.Fields()("hDir"))
         Assert.Contains("loadFiles(true)", page.Body)
+        ' A folder named as its parent goes inside it.
+        Call New Browser("jdoe").Get("FM_viewFolder.aspx?BuildPath=1&RootID=" & root.RootID & "&path=" & Uri.EscapeDataString("\Two\Two"))
+        Assert.True(Directory.Exists(root.Disk("\Two\Two")))
     End Sub
 
     <Fact>

@@ -174,16 +174,17 @@ Public Class FolderOpsTests
     <Fact>
     Public Sub DeleteFolderMissingOnDiskDeletesItsRecord()
         Dim root As New TestRoot(Grants("jdoe", "24"))
-        root.AddFolder("\Gone", Grants("jdoe", "24"))
-        Directory.Delete(root.Disk("\Gone"))
+        root.AddFolder("\Gone&Co", Grants("jdoe", "24"))
+        Directory.Delete(root.Disk("\Gone&Co"))
         Dim browser As New Browser("jdoe")
 
-        Dim offer As WebPage = browser.PostBack(browser.Get(Url("FM_deleteFolder.aspx", root, "", "Gone")), Nothing, "btnDelete")
+        Dim offer As WebPage = browser.PostBack(browser.Get(Url("FM_deleteFolder.aspx", root, "", "Gone&Co")), Nothing, "btnDelete")
         Assert.Contains("no longer exists on disk", offer.Body)
+        Assert.Contains("Gone&amp;Co", offer.Body)
         Dim done As WebPage = browser.PostBack(offer, Nothing, "btnDelFromDB")
 
         Assert.Contains("The folder was deleted successfully.", done.Body)
-        Assert.Empty(OldRows(root, "\Gone"))
+        Assert.Empty(OldRows(root, "\Gone&Co"))
         Assert.Equal(5, OldRows(root, "").Count)
     End Sub
 

@@ -126,6 +126,17 @@ Public Class JsonFolderTests
         Directory.Delete(root.Disk(t & "\Pics"))
         AssertReply(jdoe.Json("GetDirItems", New With {.DirID = root.DirID(t & "\Pics")}, status), 10098, "Folder does not exists physically.")
         Assert.Equal(HttpStatusCode.Forbidden, status)
+        AssertReply(jdoe.Json("GetFolderItems", New With {.RootID = root.RootID, .DirectoryPath = t & "\Pics"}, status), 10099, "AJAX Error")
+        ' A folder the user may not view is not listed, files included.
+        root.WriteFile(t & "\Hidden", "h.txt", "h")
+        AssertReply(jdoe.Json("GetFolderItems", New With {.RootID = root.RootID, .DirectoryPath = t & "\Hidden"}, status), 1, "permission")
+
+        ' The raw-body form of the request (no form field) keeps an encoded "&" in the data.
+        root.AddFolder(t & "\Docs\Sub\R&D", Grants("jdoe", "4"))
+        root.WriteFile(t & "\Docs\Sub\R&D", "r.txt", "r")
+        Dim body As String = "data=" & Uri.EscapeDataString(Text.Json.JsonSerializer.Serialize(New With {.RootID = root.RootID, .DirectoryPath = t & "\Docs\Sub\R&D"}))
+        Dim raw As WebPage = jdoe.Send(New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Post, "JSON.ashx?Action=GetFolderItems") With {.Content = New Net.Http.StringContent(body)})
+        Assert.Equal({"r.txt"}, Col(Rows(JsonDocument.Parse(raw.Body).RootElement.GetProperty("d")), "Name"))
     End Sub
 
     <Fact>

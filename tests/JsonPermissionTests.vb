@@ -51,7 +51,7 @@ Public Class JsonPermissionTests
 
     <Fact>
     Public Sub UpdatePermissionGivesAndTakesViewInTheOldModel()
-        Dim root As New TestRoot(Grants("admin", "1245"))
+        Dim root As New TestRoot(Grants("admin", "1245", "jdoe", "4"))
         root.AddFolder("\Sub", Grants("admin", "1245"))
         Assert.DoesNotContain("Sub", OldModelFolders("jdoe", root))
         Dim admin As New Browser("admin")
@@ -91,6 +91,7 @@ Public Class JsonPermissionTests
         Dim root As New TestRoot(Grants("admin", "1245"))
         Dim subID As Integer = root.AddFolder("\Sub", Grants("admin", "1245"))
         Dim deepID As Integer = root.AddFolder("\Sub\Deep", Grants("admin", "1245"))
+        Dim siblingID As Integer = root.AddFolder("\Sub_2", Grants("admin", "1245"))
         Dim jdoe As Integer = Db.LoginID("jdoe")
         Assert.DoesNotContain("Sub", NewModelFolders("jdoe", root.DirID("")))
         Dim admin As New Browser("admin")
@@ -104,6 +105,7 @@ Public Class JsonPermissionTests
         Next
         Assert.Contains("Sub", NewModelFolders("jdoe", root.DirID("")))
         Assert.Contains("Deep", NewModelFolders("jdoe", subID))
+        Assert.Equal(0, CInt(Db.Scalar("SELECT COUNT(*) FROM tblFMDirPermissions WHERE DirID = @p0 AND FMGroupIDOrLoginID = @p1", siblingID, jdoe)))
 
         admin.Json("UpdDirPermissions", New With {.DirID = subID, .ApplyAll = False, .DirPermissions = New Object() {}})
         Assert.Equal(0, CInt(Db.Scalar("SELECT COUNT(*) FROM tblFMDirPermissions WHERE DirID = @p0 AND FMGroupIDOrLoginID = @p1", subID, jdoe)))
@@ -159,7 +161,7 @@ Public Class JsonPermissionTests
         Assert.Equal("3", size("MB"))
         Assert.Equal("0", size("gb"))
         Assert.Equal("2600000", size("bytes"))
-        Assert.Null(size(Nothing))
+        Assert.Equal("2600000", size(Nothing))
 
         Dim goneID As Integer = CInt(Db.Scalar("INSERT INTO tblFMRoots (RootName, RootPath, DispOrder) VALUES (@p0, @p0, 0); SELECT CAST(SCOPE_IDENTITY() AS int)", TestRoot.Base & "/gone" & Guid.NewGuid().ToString("N")))
         Try

@@ -109,6 +109,7 @@ Public Class LogTests
         Assert.Equal({jMF}, search(jdoe, "File=b2"))
         Assert.Equal({jD, jMF}, search(jdoe, "StartDate=" & Date.Now.AddDays(-2).ToString("yyyy-MM-dd")).OrderBy(Function(s) s))
         Assert.Equal({gD}, search(jdoe, "EndDate=" & Date.Now.AddDays(-2).ToString("yyyy-MM-dd")))
+        Assert.Equal({gD, jD, jMF}, search(jdoe, "EndDate=" & Date.Now.ToString("yyyy-MM-dd")).OrderBy(Function(s) s))
 
         Assert.Equal(jMF, search(jdoe, "OrderBy=f&Order=d").First())
         Assert.Equal(jMF, search(jdoe, "OrderBy=f&Order=a").Last())

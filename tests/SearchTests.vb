@@ -61,6 +61,10 @@ Public Class SearchTests
         Dim refused As WebPage = Search(jdoe, tag, "", CStr(root.RootID), "\Secret")
         Assert.Contains("You do not have permission to search in this directory.", refused.Body)
         Assert.Empty(Names(refused))
+        ' The next search from the same frame shows its own outcome.
+        Dim next1 As WebPage = jdoe.PostBack(refused, New Dictionary(Of String, String) From {{"hFileName", "none-" & tag}, {"hRootID", CStr(root.RootID)}, {"hPath", "\Open"}})
+        Assert.Contains("No files were found.", next1.Body)
+        Assert.DoesNotContain("You do not have permission", next1.Body)
     End Sub
 
 End Class

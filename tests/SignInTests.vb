@@ -76,6 +76,10 @@ Public Class SignInTests
         Assert.Equal("{jdoe};", Target(root, "", 1))
 
         Assert.Contains("You are not allowed to access this folder", New Browser("guest").Get(PermissionsUrl(root, "")).Body)
+        ' A refused visit writes no rows, and the path is shown as text.
+        Dim unknown As WebPage = New Browser("guest").Get(PermissionsUrl(root, "\R&D"))
+        Assert.Contains("\R&amp;D", unknown.Body)
+        Assert.Equal(0, CInt(Db.Scalar("SELECT COUNT(*) FROM tblFMDirectoriesPermission WHERE RootID = @p0 AND DirectoryPath = '\R&D'", root.RootID)))
         Assert.Contains("No RootID supplied", jdoe.Get("FM_editFolderPermissions.aspx").Body)
     End Sub
 
@@ -88,6 +92,7 @@ Public Class SignInTests
         Dim page As WebPage = jdoe.Get("saveDefaultRoot.aspx?RootID=" & root.RootID)
         Assert.Equal("'" & root.Name & ":' saved as default root.", page.Fields()("hMsg"))
         Assert.Equal(CStr(root.RootID), jdoe.Cookies.GetCookies(New Uri(Browser.BaseUrl))("defaultRootId").Value)
+        Assert.True(jdoe.Cookies.GetCookies(New Uri(Browser.BaseUrl))("defaultRootId").Expires > Date.Now.AddDays(30))
         ' FM_viewFolder.aspx without RootID opens the saved root, and the first one once it may no longer be viewed.
         Assert.Equal(CStr(root.RootID), jdoe.Get("FM_viewFolder.aspx").Fields()("hRoot"))
         Db.Exec("UPDATE tblFMDirectoriesPermission SET Target = '' WHERE RootID = @p0 AND Permission = 4", root.RootID)

@@ -35,6 +35,9 @@ Public Class UploadHandlerTests
         Assert.Equal(-1, d.GetProperty("RetVal").GetInt32())
         Assert.Equal("hello", File.ReadAllText(root.Disk("\A") & "/a.txt"))
         Assert.Equal({"U|\A|a.txt|" & Db.LoginID("jdoe")}, Actions(root))
+        ' A browser that sends the whole client path gets the file under its own name.
+        Assert.Equal(-1, Upload(New Browser("jdoe"), dirID, "C:\Users\jdoe\b.txt", "b").GetProperty("RetVal").GetInt32())
+        Assert.Equal("b", File.ReadAllText(root.Disk("\A") & "/b.txt"))
     End Sub
 
     <Fact>
@@ -53,6 +56,10 @@ Public Class UploadHandlerTests
         Assert.Empty(Actions(root))
 
         Dim status As HttpStatusCode
+        ' A temp copy that is gone leaves the file as it was.
+        jdoe.Json("ReplaceFile", New With {.AbsPath = parts(0), .RootID = root.RootID, .TempAbsPath = parts(2) & "x"}, status)
+        Assert.Equal(HttpStatusCode.Forbidden, status)
+        Assert.Equal("old", File.ReadAllText(root.Disk("\A") & "/a.txt"))
         Dim replaced As JsonElement = jdoe.Json("ReplaceFile", New With {.AbsPath = parts(0), .RootID = root.RootID, .TempAbsPath = parts(2)}, status)
         Assert.Equal((HttpStatusCode.OK, -1), (status, replaced.GetProperty("RetVal").GetInt32()))
         Assert.Equal("new", File.ReadAllText(root.Disk("\A") & "/a.txt"))
