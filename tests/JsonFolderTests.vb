@@ -134,7 +134,7 @@ Public Class JsonFolderTests
         ' The raw-body form of the request (no form field) keeps an encoded "&" in the data.
         root.AddFolder(t & "\Docs\Sub\R&D", Grants("jdoe", "4"))
         root.WriteFile(t & "\Docs\Sub\R&D", "r.txt", "r")
-        Dim body As String = "data=" & Uri.EscapeDataString(Text.Json.JsonSerializer.Serialize(New With {.RootID = root.RootID, .DirectoryPath = t & "\Docs\Sub\R&D"}))
+        Dim body As String = "data=" & Uri.EscapeDataString("{""RootID"":" & root.RootID & ",""DirectoryPath"":""" & (t & "\Docs\Sub\R&D").Replace("\", "\\") & """}")
         Dim raw As WebPage = jdoe.Send(New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Post, "JSON.ashx?Action=GetFolderItems") With {.Content = New Net.Http.StringContent(body)})
         Assert.Equal({"r.txt"}, Col(Rows(JsonDocument.Parse(raw.Body).RootElement.GetProperty("d")), "Name"))
     End Sub

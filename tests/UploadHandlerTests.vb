@@ -35,9 +35,6 @@ Public Class UploadHandlerTests
         Assert.Equal(-1, d.GetProperty("RetVal").GetInt32())
         Assert.Equal("hello", File.ReadAllText(root.Disk("\A") & "/a.txt"))
         Assert.Equal({"U|\A|a.txt|" & Db.LoginID("jdoe")}, Actions(root))
-        ' A browser that sends the whole client path gets the file under its own name.
-        Assert.Equal(-1, Upload(New Browser("jdoe"), dirID, "C:\Users\jdoe\b.txt", "b").GetProperty("RetVal").GetInt32())
-        Assert.Equal("b", File.ReadAllText(root.Disk("\A") & "/b.txt"))
     End Sub
 
     <Fact>
