@@ -1,7 +1,7 @@
 ' SQL Server stand-in: the T-SQL engine. It stands in for the database server's query processor:
 ' it parses each T-SQL batch (ScriptDom), runs the control flow itself (IF, BEGIN...END, DECLARE,
 ' SET, SELECT @x = ..., table variables) and runs every other statement on SQLite after
-' translating it (EngineTranslate.vb, EngineFunctions.vb, EngineSchema.vb, Engine_OpenQuery.vb).
+' translating it (EngineTranslate.vb, EngineFunctions.vb, EngineSchema.vb, EngineOpenQuery.vb).
 
 Imports System.Globalization
 Imports System.IO
