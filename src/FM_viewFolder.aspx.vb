@@ -78,7 +78,7 @@ Public Class FM_viewFolder
             For i As Integer = LBound(fRD) To UBound(fRD)
                 paths &= "\" & fRD(i)
                 fRDV = paths
-                If folderExists(Me.hRoot.Value, paths, True, 4, False, folderExistsInfo.Undefined, "") = False Then
+                If folderExists(Me.hRoot.Value, paths, True, FMPermissions.Read, False, folderExistsInfo.Undefined, "") = False Then
                     fRDV = fRDV.Substring(0, fRDV.Length - fRD(i).Length - 1)
                     CreateNFixFolder(Me.hRoot.Value, fRDV, fRD(i), errMsg)
                     If Len(errMsg) > 0 Then ModuleLog("viewFolder>Page_Load()>errMsg:" & errMsg & "|hRoot.Value:" & hRoot.Value & "|ParentDir:" & fRDV & "|dirPath(i):" & fRD(i), SeverityLvl.ErrorNotify, False, False)
@@ -89,7 +89,7 @@ Public Class FM_viewFolder
 
         End If
 
-        If folderExists(Me.hRoot.Value, Me.hDir.Value, True, 4, False, folderExistsInfo.Undefined, "") Then
+        If folderExists(Me.hRoot.Value, Me.hDir.Value, True, FMPermissions.Read, False, folderExistsInfo.Undefined, "") Then
             Dim gotPermissions As Boolean
             Dim thisDirectoryPermissionInfo As getDirectoryPermissionInfo = getDirectoryPermissionInfo.Undefined
             gotPermissions = getDirectoryPermissions2(Me.hRoot.Value, Me.hDir.Value, currRights, thisDirectoryPermissionInfo, errMsg)
@@ -223,7 +223,7 @@ Public Class FM_viewFolder
         End If
         Dim newDirPath As String = DirPath & "\" & NewFolderName
         Dim liteStatus As folderExistsInfo = Nothing
-        If Not folderExists(RootID, newDirPath, True, 4, True, liteStatus, ErrMsg) Then
+        If Not folderExists(RootID, newDirPath, True, FMPermissions.Read, True, liteStatus, ErrMsg) Then
             Dim ErrMode As createFolderError = Nothing
             Dim ErrMode2 As insertFolderError = Nothing
             If createFolder(RootID, DirPath, NewFolderName, True, ErrMode, ErrMsg, True) = True Then

@@ -73,7 +73,7 @@ Public Class viewLog_ajax
         End If
         Dim Permissions2 As haveDirectoryPermissionInfo
         If Len(rootID) > 0 Then
-            If haveDirectoryPermissions2(rootID, Path, True, 4, Permissions2, "") = True Then
+            If haveDirectoryPermissions2(rootID, Path, True, FMPermissions.Read, Permissions2, "") = True Then
                 WHERE = WHERE & " AND l.RootID = " & CInt(rootID).ToString & " AND l.DirPath=" & SQLQuotes(Path, DBType.DBStringN)
             Else
                 Me.rptResult.Visible = False

@@ -97,7 +97,7 @@ Public Class FileUpload : Implements System.Web.IHttpHandler, System.Web.Session
         Else
             uploadFile.SaveAs(FullFilePath)
             If SharedMain.LogUpload Then modFMCore.LogAction(RootID, DirPath, FileName, "U", "")
-            HttpContext.Current.Response.Write(GetJSONStr(-1, "File uploaded successfully.", ""))
+            HttpContext.Current.Response.Write(GetJSONStr(modJSON.ResultCodes.Success, "File uploaded successfully.", ""))
         End If
         Exit Sub
 

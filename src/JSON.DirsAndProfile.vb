@@ -303,7 +303,7 @@ Partial Public Class JSON
             pathIncrement = If(String.IsNullOrEmpty(pathIncrement), pathPart, pathIncrement & "\" & pathPart)
 
             Dim result As New modFMCore.folderExistsInfo
-            If Not (modFMCore.folderExists(rootID, "\" & pathIncrement, True, 4, True, result, errMsg)) Then
+            If Not (modFMCore.folderExists(rootID, "\" & pathIncrement, True, FMPermissions.Read, True, result, errMsg)) Then
                 SharedMain.ModuleLog("RootID: " & rootID & ", DirPath: " & pathRemoved & ", newDirectoryPath: " & pathIncrement & ", newFolderName: " & newFolderName, modLogging.SeverityLvl.DebugInfo)
 
                 'Delete

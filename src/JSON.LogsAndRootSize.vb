@@ -61,7 +61,7 @@ Partial Public Class JSON
             fn = NZStr(Data.FN, "")
             If (Len(fn) > 0 And Len(RootID) > 0) Then
                 ' Permission is checked on the folder in DirPath, not on the file itself.
-                If haveDirectoryPermissions2(RootID, RootPath, True, 4, DirInfo, "") Then
+                If haveDirectoryPermissions2(RootID, RootPath, True, FMPermissions.Read, DirInfo, "") Then
                     Dim myFN As String = NZStr(fn, "")
                     whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(RootPath, DBType.DBStringN)
                     whereClause += " AND l.FileName = " & SQLQuotes(myFN, DBType.DBStringN)
@@ -88,7 +88,7 @@ Partial Public Class JSON
             SendJSON_Dynamic(modJSON.ResultCodes.Success, "GetLog() for file: " & fn, JSONRet, False, True)
         Else
             If Len(RootID) > 0 Then
-                If haveDirectoryPermissions2(RootID, RootPath, True, 4, DirInfo, "") Then
+                If haveDirectoryPermissions2(RootID, RootPath, True, FMPermissions.Read, DirInfo, "") Then
                     whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(RootPath, DBType.DBStringN)
                 Else
                     SharedMain.ModuleLog("GetLog() 10004: You do not have permission to view this access log.", modLogging.SeverityLvl.DebugInfo, False, False)
@@ -143,7 +143,7 @@ Partial Public Class JSON
         If Not String.IsNullOrEmpty(fn) Then
             fn = NZStr(Data.FN, "")
             If (Len(fn) > 0 And Len(RootID) > 0) Then
-                If haveDirectoryPermissions2(RootID, DirPath, True, 4, DirInfo, "") Then
+                If haveDirectoryPermissions2(RootID, DirPath, True, FMPermissions.Read, DirInfo, "") Then
                     Dim myFN As String = NZStr(fn, "")
                     whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(DirPath, DBType.DBStringN)
                     whereClause += " AND l.FileName = " & SQLQuotes(myFN, DBType.DBStringN)
@@ -166,7 +166,7 @@ Partial Public Class JSON
             SendJSON_Dynamic(modJSON.ResultCodes.Success, "GetLog() for file: " & fn, JSONRet, False, True)
         Else
             If Len(RootID) > 0 Then
-                If haveDirectoryPermissions2(RootID, DirPath, True, 4, DirInfo, "") Then
+                If haveDirectoryPermissions2(RootID, DirPath, True, FMPermissions.Read, DirInfo, "") Then
                     whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(DirPath, DBType.DBStringN)
                 Else
                     SharedMain.ModuleLog("GetLog() 10004: You do not have permission to view this access log.", modLogging.SeverityLvl.DebugInfo, False, False)

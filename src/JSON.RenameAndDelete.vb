@@ -205,7 +205,7 @@ Partial Public Class JSON
                 SharedMain.ModuleLog("DeleteItem(): The file you are trying to delete does not exists. Path: " & NZStr(Data.DirectoryPath, ""), modLogging.SeverityLvl.DebugInfo, False, False)
                 ' Exits before fileDelete, so a missing file is reported here and not through the
                 ' FileDoesNotExist case below.
-                modJSON.SendJSON(CType(10002, ResultCodes), "The file you are trying to delete does not exists.", "", False, True)
+                modJSON.SendJSON(ResultCodes.FileDeleteFailed_FileDoesNotExists, "The file you are trying to delete does not exists.", "", False, True)
                 Exit Sub
             End If
 

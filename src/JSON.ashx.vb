@@ -93,10 +93,10 @@ Err:
 
             Case 76 ' 76 The path is not found,  Typically this is path longer than 256 ; OR the server network share connection was lost.
                 SharedMain.ModuleLog("Error in iFM.JSON.ashx.ProcessRequest() : " & Err.Number & ", Description: " & Err.Description & ", Error: " & Err.ToString, SeverityLvl.ErrorNotifyUrgent, False, False) 'This error could become a repeated error and blow up the log quickly
-                SendJSON(10098, "Server or network file storage is offline as of " & Format(Now, "d MMM yyyy HH:mm:ss") & " - please retry and if this occurs again please inform support", "", False, True)
+                SendJSON(ResultCodes.DirectoryNotFound, "Server or network file storage is offline as of " & Format(Now, "d MMM yyyy HH:mm:ss") & " - please retry and if this occurs again please inform support", "", False, True)
             Case Else
                 SharedMain.ModuleLog("Error in iFM.JSON.ashx.ProcessRequest() : " & Err.Number & ", Description: " & Err.Description & ", Error: " & Err.ToString, SeverityLvl.ErrorNotifyUrgent, False, False)
-                SendJSON(10099, "AJAX Error-Please retry. If this happens again, please inform support.", "", False, True)
+                SendJSON(ResultCodes.Err_GeneralError, "AJAX Error-Please retry. If this happens again, please inform support.", "", False, True)
         End Select
 
 
@@ -354,7 +354,7 @@ Err:
             Exit Sub
         End If
 
-        If folderExists(RootID, NewFolderPath, True, 4, True, retInfo, strMsg) = False Then
+        If folderExists(RootID, NewFolderPath, True, FMPermissions.Read, True, retInfo, strMsg) = False Then
             Dim createErr As New modFMCore.createFolderError
             Dim insertErr As New modFMCore.insertFolderError
             If createFolder(RootID, RelPath, NewFoldername, True, createErr, strMsg, True) = True Then

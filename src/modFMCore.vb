@@ -372,7 +372,7 @@ L0:
         Return " AND ((FMDP.FMGroupIDOrLoginID = " & GetCurrentLoginID() & " AND FMDP.IsLoginID = 1) OR (FMDP.FMGroupIDOrLoginID IN (SELECT FMGroupID FROM tblFMGroupPersons WHERE LoginID = " & GetCurrentLoginID() & ") AND FMDP.IsLoginID <> 1) OR (FMDP.FMGroupIDOrLoginID = -1 AND FMDP.IsLoginID = 0))"
     End Function
 
-    Friend Function HaveDirPermissions(ByVal RootID As Integer, ByVal DirID As Integer, Optional ByVal Permission As Integer = 4, Optional ByRef info As haveDirectoryPermissionInfo = haveDirectoryPermissionInfo.Undefined, Optional ByRef ErrMsg As String = "") As Boolean
+    Friend Function HaveDirPermissions(ByVal RootID As Integer, ByVal DirID As Integer, Optional ByVal Permission As Integer = FMPermissions.Read, Optional ByRef info As haveDirectoryPermissionInfo = haveDirectoryPermissionInfo.Undefined, Optional ByRef ErrMsg As String = "") As Boolean
         Dim sSQL As String = "IF EXISTS (SELECT DirectoryPath FROM tblFMDirs WHERE RootID = " _
             & RootID & " AND DirID = " & SQLQuotes(DirID, DBType.DBNumeric) _
             & ") BEGIN SELECT COUNT(DISTINCT Permission) FROM tblFMDirs FMD INNER JOIN tblFMDirPermissions FMDP ON FMD.DirID = FMDP.DirID WHERE Permission = " _
@@ -392,7 +392,7 @@ L0:
                     info = HaveDirectoryPermissionInfo.DirExistsInDatabaseHaveEditPermission
                 Case 3
                     info = HaveDirectoryPermissionInfo.DirExistsInDatabaseHaveAddOnlyPermission
-                Case 4
+                Case FMPermissions.Read
                     info = HaveDirectoryPermissionInfo.DirExistsInDatabaseHaveViewPermission
                 Case Else
                     info = HaveDirectoryPermissionInfo.DirExistsInDatabaseHavePermission
@@ -406,7 +406,7 @@ L0:
         Return False
     End Function
 
-    Friend Function haveDirectoryPermissions2(ByVal RootID As Integer, ByVal DirectoryPath As String, Optional ByVal isRelativeToRootDir As Boolean = True, Optional ByVal Permission As Integer = 4, Optional ByRef info As haveDirectoryPermissionInfo = haveDirectoryPermissionInfo.Undefined, Optional ByRef ErrMsg As String = "") As Boolean
+    Friend Function haveDirectoryPermissions2(ByVal RootID As Integer, ByVal DirectoryPath As String, Optional ByVal isRelativeToRootDir As Boolean = True, Optional ByVal Permission As Integer = FMPermissions.Read, Optional ByRef info As haveDirectoryPermissionInfo = haveDirectoryPermissionInfo.Undefined, Optional ByRef ErrMsg As String = "") As Boolean
 
         Dim sDirectoryPathRelative As String
         If isRelativeToRootDir Then
@@ -434,7 +434,7 @@ L0:
                     info = HaveDirectoryPermissionInfo.DirExistsInDatabaseHaveEditPermission
                 Case 3
                     info = HaveDirectoryPermissionInfo.DirExistsInDatabaseHaveAddOnlyPermission
-                Case 4
+                Case FMPermissions.Read
                     info = HaveDirectoryPermissionInfo.DirExistsInDatabaseHaveViewPermission
                 Case Else
                     info = HaveDirectoryPermissionInfo.DirExistsInDatabaseHavePermission
@@ -509,7 +509,7 @@ L0:
     Friend Function CanAccessFile(ByVal RootID As Integer,
                                   ByVal DirectoryPath As String,
                                   ByVal FileName As String,
-                                  Optional ByVal Permission As Integer = 4,
+                                  Optional ByVal Permission As Integer = FMPermissions.Read,
                                   Optional ByRef ErrMsg As String = "") As Boolean
 
         'Just an alias
@@ -621,7 +621,7 @@ L0:
 
     Friend Function zzzDownloadFile(ByVal RootID As Integer, ByVal DirectoryPath As String, ByVal FileName As String, Optional ByVal mbView As Boolean = False, Optional ByRef ErrMsg As String = "") As Boolean
 
-        If CanAccessFile(RootID, DirectoryPath, FileName, 4, ErrMsg) Then
+        If CanAccessFile(RootID, DirectoryPath, FileName, FMPermissions.Read, ErrMsg) Then
             If LogDownload Then LogAction(RootID, DirectoryPath, FileName, "D", "")
 
             If zzzDownloadFile_Internal(GetRootDir(RootID) & DirectoryPath, FileName, mbView, ErrMsg) Then
@@ -741,7 +741,7 @@ L0:
 
     End Function
 
-    Friend Function folderExists(ByVal RootID As Integer, ByVal path As String, Optional ByVal isRelativeToRootDir As Boolean = True, Optional ByVal Permission As Integer = 4, Optional ByVal checkForPermission As Boolean = False, Optional ByRef info As folderExistsInfo = folderExistsInfo.Undefined, Optional ByRef errMsg As String = "") As Boolean
+    Friend Function folderExists(ByVal RootID As Integer, ByVal path As String, Optional ByVal isRelativeToRootDir As Boolean = True, Optional ByVal Permission As Integer = FMPermissions.Read, Optional ByVal checkForPermission As Boolean = False, Optional ByRef info As folderExistsInfo = folderExistsInfo.Undefined, Optional ByRef errMsg As String = "") As Boolean
         Dim sFolderPath As String
 
 

@@ -46,7 +46,7 @@ Public Module modLogging
                 If ForceLogToTxtFile OrElse (_DebugLvl >= NotifySeverityLevel) Then _LogToTxt(LogData, fullLogPath)
         End Select
 
-        If NotifySeverityLevel <= 100 AndAlso Not ForceDoNotLogToDB Then
+        If NotifySeverityLevel <= SeverityLvl.ErrorLogOnly AndAlso Not ForceDoNotLogToDB Then
             Dim d As String = "INSERT INTO tblMainLogs (LogBy,LogModuleCategory,Details,NotifySeverityLvl) VALUES (" & Main.GetCurrentLoginID & "," & SQLQuotes(LogModuleCategory, DBType.DBStringN) & "," & SQLQuotes(LogData, DBType.DBStringN) & "," & NotifySeverityLevel & ")"
             Call ExecSQLNonQuery(d, 240, False, "")
         End If

@@ -50,7 +50,7 @@ Public Class FM_NewFolder
 
             Dim existsInfo As modFMCore.folderExistsInfo = Nothing
             Dim errMsg As String = ""
-            If Not folderExists(CType(ViewState("RootID"), Integer), ViewState("DirectoryPath"), True, 4, False, existsInfo, errMsg) Then
+            If Not folderExists(CType(ViewState("RootID"), Integer), ViewState("DirectoryPath"), True, FMPermissions.Read, False, existsInfo, errMsg) Then
                 lblErrMsg.Text = "The folder you are trying to create a sub-folder in does not exist."
                 dvCreate.Visible = False
                 dvInsertToDatabase.Visible = False
@@ -131,7 +131,7 @@ Public Class FM_NewFolder
         'since Administrator (who is only allowed to view this page) can see
         'all folders and files, we must check if the folder exists
         Dim existsInfo As modFMCore.folderExistsInfo = Nothing
-        If folderExists(CType(ViewState("RootID"), Integer), path, True, 4, True, existsInfo, errMsg) Then
+        If folderExists(CType(ViewState("RootID"), Integer), path, True, FMPermissions.Read, True, existsInfo, errMsg) Then
             Select Case existsInfo
                 Case modFMCore.folderExistsInfo.DirExistsPhysicallyButNotInDatabase
                     'if folder exists, but not in database try insert into database, from here, btnInsert_Click can handle

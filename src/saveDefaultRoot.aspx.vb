@@ -23,7 +23,7 @@ Public Class saveDefaultRoot
             Dim rootCaption As String = ModFMCore.GetRootCaption(rootId)
 
 
-            If haveDirectoryPermissions2(rootId, "", True, 4, haveDirectoryPermissionInfo.Undefined, "") = True Then
+            If haveDirectoryPermissions2(rootId, "", True, FMPermissions.Read, haveDirectoryPermissionInfo.Undefined, "") = True Then
                 Response.Cookies("defaultRootId").Value = CStr(rootId)
                 Response.Cookies("defaultRootId").Expires = Now.AddYears(1)
 

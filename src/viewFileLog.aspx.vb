@@ -39,7 +39,7 @@ Partial Public Class viewFileLog
         Dim objPermissionInfo As modFMCore.haveDirectoryPermissionInfo
         If Len(strFILE) > 0 And Len(strROOT) > 0 Then
 
-            If modFMCore.haveDirectoryPermissions2(CInt(strROOT), strPATH, True, 4, objPermissionInfo, "") Then
+            If modFMCore.haveDirectoryPermissions2(CInt(strROOT), strPATH, True, FMPermissions.Read, objPermissionInfo, "") Then
 
                 Dim strFILE2 As String = NZStr(strFILE, "")
                 strWHERE += " AND l.RootID = " & CInt(strROOT) & " AND l.DirPath = " & SQLQuotes(strPATH, modData.DBType.DBStringN) & " AND l.FileName = " & SQLQuotes(strFILE2, modData.DBType.DBStringN)

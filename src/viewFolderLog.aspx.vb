@@ -47,7 +47,7 @@ Public Class viewFolderLog
         Dim strPerm As String = ""
         Dim pRec As New haveDirectoryPermissionInfo
         If Len(RootID) > 0 Then
-            If haveDirectoryPermissions2(RootID, Path, True, 4, pRec, "") Then
+            If haveDirectoryPermissions2(RootID, Path, True, FMPermissions.Read, pRec, "") Then
                 'Only allow Modify and higher to see the access log
                 strPerm = strPerm & " AND l.RootID = " & CInt(RootID) & " AND l.DirPath=" & SQLQuotes(Path, DBType.DBStringN)
             Else

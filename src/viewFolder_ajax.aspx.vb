@@ -53,7 +53,7 @@ Public Class viewFolder_ajax
         '-- Check Permissions
         '--
         Dim pRec As New folderExistsInfo
-        If Not folderExists(RootID, DirectoryPath, True, 4, False, pRec, "") Then
+        If Not folderExists(RootID, DirectoryPath, True, FMPermissions.Read, False, pRec, "") Then
             Response.Redirect("viewFolderMissing.htm")
         Else
             viewFolder(RootID, DirectoryPath)

@@ -30,7 +30,7 @@ Public Class viewResult_internal
 
                 strActualPath = GetRootDir(intRootID) & strPath
                 Dim Permissions2 As haveDirectoryPermissionInfo
-                If haveDirectoryPermissions2(intRootID, strPath, True, 4, Permissions2, "") = True Then
+                If haveDirectoryPermissions2(intRootID, strPath, True, FMPermissions.Read, Permissions2, "") = True Then
                     sqlScope = " SCOPE('DEEP TRAVERSAL OF """ & strActualPath & """')"
                 Else
                     Me.rptResult.Visible = False

@@ -225,7 +225,7 @@ Friend Class TdsConnection
         Dim failed As Boolean = False
         For i As Integer = 0 To results.Count - 1
             Dim r As StatementResult = results(i)
-            Dim more As Integer = If(inProc OrElse i < results.Count - 1, TdsWriter.DoneMore, 0)
+            Dim more As Integer = If(inProc OrElse i < results.Count - 1, TdsWriter.DoneMore, TdsWriter.DoneFinal)
             If r.Error IsNot Nothing Then
                 w.Error(r.Error, ServerName, If(inProc, "sp_executesql", ""))
                 w.Done(token, TdsWriter.DoneError Or more, TdsWriter.CmdOther, 0)
@@ -242,7 +242,7 @@ Friend Class TdsConnection
         Next
         If inProc Then
             w.ReturnStatus(If(failed, 1, 0))
-            w.Done(&HFE, If(failed, TdsWriter.DoneError, 0), &HE0, 0)
+            w.Done(&HFE, If(failed, TdsWriter.DoneError, TdsWriter.DoneFinal), &HE0, 0)
         ElseIf results.Count = 0 Then
             w.Done(&HFD, TdsWriter.DoneFinal, 0, 0)
         End If
