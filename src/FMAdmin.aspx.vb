@@ -26,9 +26,9 @@ Partial Public Class FMAdmin
     End Sub
 
     Private Sub btnChangeRole_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnChangeRole.Click
-        If IsNothing(CType(Session("IsFMAdmin"), Object)) Then
+        If IsNothing(Session("IsFMAdmin")) Then
             Session("IsFMAdmin") = True
-        ElseIf CType(Session("IsFMAdmin"), Object) = True Then
+        ElseIf Session("IsFMAdmin") = True Then
             Session("IsFMAdmin") = False
         Else
             Session("IsFMAdmin") = True

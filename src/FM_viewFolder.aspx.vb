@@ -90,11 +90,9 @@ Public Class FM_viewFolder
         End If
 
         If folderExists(Me.hRoot.Value, Me.hDir.Value, True, FMPermissions.Read, False, folderExistsInfo.Undefined, "") Then
-            Dim gotPermissions As Boolean
             Dim thisDirectoryPermissionInfo As getDirectoryPermissionInfo = getDirectoryPermissionInfo.Undefined
-            gotPermissions = getDirectoryPermissions2(Me.hRoot.Value, Me.hDir.Value, currRights, thisDirectoryPermissionInfo, errMsg)
 
-            If gotPermissions Then
+            If getDirectoryPermissions2(Me.hRoot.Value, Me.hDir.Value, currRights, thisDirectoryPermissionInfo, errMsg) Then
                 If currRights("4") = "Y" Then
                     ViewDenied = True
                 End If
@@ -229,7 +227,7 @@ Public Class FM_viewFolder
             If createFolder(RootID, DirPath, NewFolderName, True, ErrMode, ErrMsg, True) = True Then
                 'wipe the folder in the database
                 Dim lSQLQuery As String = " DELETE FROM tblFMDirectoriesPermission " & _
-                    " WHERE RootID=" & CStr(RootID) & " AND DirectoryPath=" & SQLQuotes(newDirPath, DBType.DBStringN)
+                    " WHERE RootID=" & RootID & " AND DirectoryPath=" & SQLQuotes(newDirPath, DBType.DBStringN)
                 ExecSQLNonQuery(lSQLQuery, 240, False, "")
                 If directoryExistsInDatabase(RootID, newDirPath) = False Then
                     If insertFolderIntoDB(RootID, DirPath, NewFolderName, Nothing, True, ErrMode2, ErrMsg) = False Then

@@ -68,7 +68,7 @@ Public Class viewLog_ajax
             WHERE = WHERE & " AND DateTime < " & SQLQuotes(dtEndDate.AddDays(1).ToString("dd MMM yyy", Globalization.CultureInfo.InvariantCulture), DBType.DBStringN)
         End If
         If Len(FileName) > 0 Then
-            Dim strPattern As String = "%" & NZStr(FileName, "").Replace("*", "%") & "%"
+            Dim strPattern As String = "%" & FileName.Replace("*", "%") & "%"
             WHERE = WHERE & " AND l.FileName LIKE " & SQLQuotes(strPattern, DBType.DBStringN).Replace("[", "[[]")
         End If
         Dim Permissions2 As haveDirectoryPermissionInfo

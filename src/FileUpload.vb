@@ -85,7 +85,7 @@ Public Class FileUpload : Implements System.Web.IHttpHandler, System.Web.Session
                 uploadFile.SaveAs(TempOutputFilePath)
                 ModuleLog("FileUpload() Replace: This folder already contains a file named " & FileName, modLogging.SeverityLvl.DebugInfo, False, False)
 
-                HttpContext.Current.Response.Write(GetJSONStr(10002, "This folder already contains a file named " & FileName & ". Would you like to replace the existing file?", FullFilePath & modData.NZStr(Chr(149), "") & RootID & modData.NZStr(Chr(149), "") & TempOutputFilePath))
+                HttpContext.Current.Response.Write(GetJSONStr(10002, "This folder already contains a file named " & FileName & ". Would you like to replace the existing file?", FullFilePath & Chr(149) & RootID & Chr(149) & TempOutputFilePath))
             ElseIf FilePremissions("3") = "Y" Then
                 'Rename
                 uploadFile.SaveAs(TempOutputFilePath)
@@ -330,7 +330,7 @@ FileUploadError:
                     startByte = Convert.ToInt64(range(0))
                     ' if given, set the end file value  
                     Dim parse As Long = 0
-                    If range.Length > 1 AndAlso Long.TryParse(range(1).ToString(), parse) Then
+                    If range.Length > 1 AndAlso Long.TryParse(range(1), parse) Then
                         chunkSize = Convert.ToInt64(range(1))
                     Else
                         chunkSize = fileSize
@@ -347,7 +347,7 @@ FileUploadError:
                 startBytes = startByte
                 endByte = chunkSize
 
-                responseLength = CType(endByte - startBytes + 1, Long)
+                responseLength = endByte - startBytes + 1
                 ' set position of file reader based on start byte position specified  
                 readPosition = reader.BaseStream.Seek(startBytes, SeekOrigin.Begin)
                 ' set the response code to 206, partial content response being returned from server  

@@ -112,9 +112,7 @@ L0:
     ''' </summary>
     Function UpdatePersonContact2(PersonID As Integer, Optional Title As String = Nothing, Optional FirstName As String = Nothing, Optional MiddleName As String = Nothing, Optional LastName As String = Nothing, Optional Suffix As String = Nothing, Optional DisplayName As String = Nothing, Optional Sex As String = Nothing, Optional BirthdayDD As String = Nothing, Optional BirthdayMM As String = Nothing, Optional BirthdayYY As String = Nothing, Optional Remarks As String = Nothing, Optional LoginID As String = Nothing, Optional TemplateID As String = Nothing, Optional ByRef strError As String = Nothing) As Integer
 
-        Dim intRows As Integer = _
-        _UpdatePersonContact(PersonID, Title, FirstName, MiddleName, LastName, Suffix, DisplayName, Sex, BirthdayDD, BirthdayMM, BirthdayYY, Remarks, LoginID, TemplateID, strError)
-        Return intRows
+        Return _UpdatePersonContact(PersonID, Title, FirstName, MiddleName, LastName, Suffix, DisplayName, Sex, BirthdayDD, BirthdayMM, BirthdayYY, Remarks, LoginID, TemplateID, strError)
 
     End Function
 

@@ -115,7 +115,7 @@ Partial Public Class JSON
 
 
         'Build Kendo response
-        SendJSON(ResultCodes.Success, "", lstPermission.Item("4") & NZStr(Chr(149), "") & lstPermission.Item("3") & NZStr(Chr(149), "") & lstPermission.Item("2") & NZStr(Chr(149), "") & lstPermission.Item("1") & NZStr(Chr(149), "") & lstPermission.Item("5"), False, True)
+        SendJSON(ResultCodes.Success, "", lstPermission.Item("4") & Chr(149) & lstPermission.Item("3") & Chr(149) & lstPermission.Item("2") & Chr(149) & lstPermission.Item("1") & Chr(149) & lstPermission.Item("5"), False, True)
     End Sub
 
     Private Sub GetPermissionGroupsNPersons(ByVal Data As Object)

@@ -422,11 +422,9 @@ Partial Public Class JSON
     Friend Function GetLoginID(ByVal PersonID As Integer) As Integer
 
         Dim strSql As String
-        Dim loginID As Integer
         strSql = "SELECT TOP 1 LoginID FROM tblCtcPersons WHERE PersonID = " & PersonID
-        loginID = modData.NZInt(modData.ExecSQLScalar(strSql, 240), 0)
 
-        Return loginID
+        Return modData.NZInt(modData.ExecSQLScalar(strSql, 240), 0)
 
     End Function
 

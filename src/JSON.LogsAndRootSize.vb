@@ -62,9 +62,8 @@ Partial Public Class JSON
             If (Len(fn) > 0 And Len(RootID) > 0) Then
                 ' Permission is checked on the folder in DirPath, not on the file itself.
                 If haveDirectoryPermissions2(RootID, RootPath, True, FMPermissions.Read, DirInfo, "") Then
-                    Dim myFN As String = NZStr(fn, "")
                     whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(RootPath, DBType.DBStringN)
-                    whereClause += " AND l.FileName = " & SQLQuotes(myFN, DBType.DBStringN)
+                    whereClause += " AND l.FileName = " & SQLQuotes(fn, DBType.DBStringN)
                 Else
                     SharedMain.ModuleLog("GetLog() 10002: You do not have permission to view this access log.", modLogging.SeverityLvl.DebugInfo, False, False)
                     SendJSON(modJSON.ResultCodes.Error_Permissions, "You do not have permission to view this access log.", "", False, True)
@@ -144,9 +143,8 @@ Partial Public Class JSON
             fn = NZStr(Data.FN, "")
             If (Len(fn) > 0 And Len(RootID) > 0) Then
                 If haveDirectoryPermissions2(RootID, DirPath, True, FMPermissions.Read, DirInfo, "") Then
-                    Dim myFN As String = NZStr(fn, "")
                     whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(DirPath, DBType.DBStringN)
-                    whereClause += " AND l.FileName = " & SQLQuotes(myFN, DBType.DBStringN)
+                    whereClause += " AND l.FileName = " & SQLQuotes(fn, DBType.DBStringN)
                 Else
                     SharedMain.ModuleLog("GetLog() 10002: You do not have permission to view this access log.", modLogging.SeverityLvl.DebugInfo, False, False)
                     SendJSON(modJSON.ResultCodes.Error_Permissions, "You do not have permission to view this access log.", "", False, True)

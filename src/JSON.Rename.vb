@@ -22,16 +22,14 @@ Partial Public Class JSON
             'Rename folder
 
             Dim moveFolderRes As moveFolderInfo
-            Dim success As Boolean
 
             ' Source and destination get the same root and directory, so only the name changes.
             ' The move therefore acts as a rename within one folder.
-            success = modFMCore.folderMove(NZInt(Data.RootID, 0), NZStr(Data.DirectoryPath, ""),
-                                           NZStr(Data.OldName, ""), NZInt(Data.RootID, 0),
-                                           NZStr(Data.DirectoryPath, ""), NZStr(Data.NewName, ""),
-                                           True, moveFolderRes, errMsg)
             ' Every outcome below sends exactly one JSON reply and returns at once.
-            If success = True Then
+            If modFMCore.folderMove(NZInt(Data.RootID, 0), NZStr(Data.DirectoryPath, ""),
+                                    NZStr(Data.OldName, ""), NZInt(Data.RootID, 0),
+                                    NZStr(Data.DirectoryPath, ""), NZStr(Data.NewName, ""),
+                                    True, moveFolderRes, errMsg) Then
                 SendJSON(ResultCodes.Success, "The folder was renamed successfully.", "", False, True)
                 Return
             Else
@@ -86,14 +84,13 @@ Partial Public Class JSON
             'Rename file
 
             Dim moveFileRes As moveFileInfo
-            Dim success As Boolean
 
             ' Files are checked for existence before the move. The folder branch has no such check
             ' and relies on SourceFolderDoesNotExist instead.
-            If fileExists(NZInt(Data.RootID, 0), Path.Combine({CStr(NZStr(Data.DirectoryPath, "")), CStr(NZStr(Data.OldName, ""))}), True) = False Then
+            If fileExists(NZInt(Data.RootID, 0), Path.Combine({NZStr(Data.DirectoryPath, ""), NZStr(Data.OldName, "")}), True) = False Then
                 ' This failure is logged at ErrorNotify with the root and the combined path. The
                 ' failures returned by the move are logged only at DebugInfo.
-                SharedMain.ModuleLog("RenameItem(): RootID: " & NZInt(Data.RootID, 0) & ", Path: " & Path.Combine({CStr(NZStr(Data.DirectoryPath, "")), CStr(NZStr(Data.OldName, ""))}), SeverityLvl.ErrorNotify, False, False)
+                SharedMain.ModuleLog("RenameItem(): RootID: " & NZInt(Data.RootID, 0) & ", Path: " & Path.Combine({NZStr(Data.DirectoryPath, ""), NZStr(Data.OldName, "")}), SeverityLvl.ErrorNotify, False, False)
                 ' This reply sends the whole number 10002, with no suffix.
                 SendJSON(10002, "The file you are trying to rename does not exists.", "", False, True)
                 Return
@@ -101,11 +98,10 @@ Partial Public Class JSON
 
             ' As with folders, the same root and directory are passed on both sides, so only the
             ' file name changes.
-            success = modFMCore.fileMove(NZInt(Data.RootID, 0), NZStr(Data.DirectoryPath, ""),
-                                         NZStr(Data.OldName, ""), NZInt(Data.RootID, 0),
-                                         NZStr(Data.DirectoryPath, ""), NZStr(Data.NewName, ""),
-                                         True, moveFileRes, errMsg)
-            If success = True Then
+            If modFMCore.fileMove(NZInt(Data.RootID, 0), NZStr(Data.DirectoryPath, ""),
+                                  NZStr(Data.OldName, ""), NZInt(Data.RootID, 0),
+                                  NZStr(Data.DirectoryPath, ""), NZStr(Data.NewName, ""),
+                                  True, moveFileRes, errMsg) Then
                 SendJSON(ResultCodes.Success, "The file was renamed successfully.", "", False, True)
                 Return
             Else

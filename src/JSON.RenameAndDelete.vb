@@ -87,7 +87,7 @@ Partial Public Class JSON
                 SharedMain.ModuleLog("RenameItem(): RootID: " & NZInt(Data.RootID, 0) & ", Path: " & IO.Path.Combine({NZStr(Data.DirectoryPath, ""), NZStr(Data.OldName, "")}), modLogging.SeverityLvl.ErrorNotify, False, False)
                 ' Uses the same number, 10002, that the rounded "2.x" codes produce below. The
                 ' message is the only way to tell this case apart.
-                modJSON.SendJSON(CType(10002, ResultCodes), "The file you are trying to rename does not exists.", "", False, True)
+                modJSON.SendJSON(10002, "The file you are trying to rename does not exists.", "", False, True)
                 Exit Sub
             End If
 

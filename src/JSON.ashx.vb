@@ -226,7 +226,7 @@ Err:
 
         DirectoryPath = CStr(IIf(HasProperty(Data, "DirectoryPath"), NZStr(Data.DirectoryPath, ""), ""))
 
-        If IsWithinRoot(CStr(GetRootDir(RootID)), DirectoryPath) = False Then
+        If IsWithinRoot(GetRootDir(RootID), DirectoryPath) = False Then
             SendJSON(ResultCodes.NoAccess, "Directory path not found.", "", False, True)
             Exit Sub
         End If
@@ -237,17 +237,17 @@ Err:
         End If
 
         'Define JSON columns for files and folders
-        retTable.Columns.Add(New DataColumn("Type", GetType(System.[String])))
-        retTable.Columns.Add(New DataColumn("Name", GetType(System.[String])))
-        retTable.Columns.Add(New DataColumn("Size", GetType(System.[String])))
-        retTable.Columns.Add(New DataColumn("Desc", GetType(System.[String])))
-        retTable.Columns.Add(New DataColumn("Icon", GetType(System.[String])))
-        retTable.Columns.Add(New DataColumn("Modified", GetType(System.[String])))
-        retTable.Columns.Add(New DataColumn("RelPath", GetType(System.[String])))
-        retTable.Columns.Add(New DataColumn("DLink", GetType(System.[String])))
-        retTable.Columns.Add(New DataColumn("OLink", GetType(System.[String])))
-        retTable.Columns.Add(New DataColumn("NumOfChild", GetType(System.[String])))
-        retTable.Columns.Add(New DataColumn("Rights", GetType(System.[String])))
+        retTable.Columns.Add(New DataColumn("Type", GetType(String)))
+        retTable.Columns.Add(New DataColumn("Name", GetType(String)))
+        retTable.Columns.Add(New DataColumn("Size", GetType(String)))
+        retTable.Columns.Add(New DataColumn("Desc", GetType(String)))
+        retTable.Columns.Add(New DataColumn("Icon", GetType(String)))
+        retTable.Columns.Add(New DataColumn("Modified", GetType(String)))
+        retTable.Columns.Add(New DataColumn("RelPath", GetType(String)))
+        retTable.Columns.Add(New DataColumn("DLink", GetType(String)))
+        retTable.Columns.Add(New DataColumn("OLink", GetType(String)))
+        retTable.Columns.Add(New DataColumn("NumOfChild", GetType(String)))
+        retTable.Columns.Add(New DataColumn("Rights", GetType(String)))
 
         Dim strSQLMain As String
         Dim arrListRights As New ArrayList
@@ -265,8 +265,8 @@ Err:
              " JOIN tblFMDirectoriesPermission addp ON addp.DirectoryPath=viewp.DirectoryPath" & _
              " JOIN tblFMDirectoriesPermission secp ON secp.DirectoryPath=viewp.DirectoryPath" & _
              " LEFT JOIN tblFMDirectoriesPermission sharep ON sharep.DirectoryPath=viewp.DirectoryPath AND sharep.RootID=viewp.RootID AND sharep.Permission = 5" & _
-             " WHERE viewp.RootID=" & CStr(RootID) & " AND editp.RootID=" & CStr(RootID) & " AND addp.RootID=" & CStr(RootID) & _
-             " AND secp.RootID=" & CStr(RootID) & " AND viewp.DirectoryPath != '' AND viewp.ParentDir = " & SQLQuotes(DirectoryPath.TrimEnd(CChar("\")), DBType.DBStringN) & _
+             " WHERE viewp.RootID=" & RootID & " AND editp.RootID=" & RootID & " AND addp.RootID=" & RootID & _
+             " AND secp.RootID=" & RootID & " AND viewp.DirectoryPath != '' AND viewp.ParentDir = " & SQLQuotes(DirectoryPath.TrimEnd(CChar("\")), DBType.DBStringN) & _
              " AND viewp.Permission=4 AND " & sRecipientString.Replace("Target", "viewp.Target") & " AND editp.Permission=2 " & _
              " AND addp.Permission=3 AND secp.Permission=1 ORDER BY Name"
 
@@ -288,7 +288,7 @@ Err:
                 dr("DLink") = ""
                 dr("OLink") = ""
                 dr("NumOfChild") = NZInt(row("NumOfChild"), 0)
-                dr("Rights") = NZStr(row("e"), "") & NZStr(Chr(149), "") & NZStr(row("a"), "") & NZStr(Chr(149), "") & NZStr(row("s"), "")
+                dr("Rights") = NZStr(row("e"), "") & Chr(149) & NZStr(row("a"), "") & Chr(149) & NZStr(row("s"), "")
                 retTable.Rows.Add(dr)
             Next
         End If
@@ -308,7 +308,7 @@ Err:
             dr("DLink") = "FileUpload.ashx?Action=DownloadFile&RID=" & RootID & "&FID=" & HttpUtility.UrlEncode(DirectoryPath) & "&FN=" & HttpUtility.UrlEncode(file.Name)
             dr("OLink") = "FileUpload.ashx?Action=OpenFile&RID=" & RootID & "&FID=" & HttpUtility.UrlEncode(DirectoryPath) & "&FN=" & HttpUtility.UrlEncode(file.Name)
             dr("NumOfChild") = 0
-            dr("Rights") = NZStr("Y", "") & NZStr(Chr(149), "") & NZStr("N", "") & NZStr(Chr(149), "") & NZStr("N", "")
+            dr("Rights") = "Y" & Chr(149) & "N" & Chr(149) & "N"
             retTable.Rows.Add(dr)
         Next
 
@@ -349,7 +349,7 @@ Err:
         RelPath = DirectoryPath
         NewFolderPath = DirectoryPath & "\" & NewFoldername
 
-        If IsWithinRoot(CStr(GetRootDir(RootID)), NewFolderPath) = False Then
+        If IsWithinRoot(GetRootDir(RootID), NewFolderPath) = False Then
             SendJSON(ResultCodes.NoAccess, "Directory path not found.", "", False, True)
             Exit Sub
         End If
@@ -360,7 +360,7 @@ Err:
             If createFolder(RootID, RelPath, NewFoldername, True, createErr, strMsg, True) = True Then
                 'Delete temp folder used to create in database
                 Dim delSql As String = " DELETE FROM tblFMDirectoriesPermission" & _
-                                       " WHERE RootID=" & CStr(RootID) & " AND DirectoryPath=" & SQLQuotes(NewFolderPath, DBType.DBStringN)
+                                       " WHERE RootID=" & RootID & " AND DirectoryPath=" & SQLQuotes(NewFolderPath, DBType.DBStringN)
                 ExecSQLNonQuery(delSql, 240, False, "")
                 If directoryExistsInDatabase(RootID, NewFolderPath) = False Then
                     If insertFolderIntoDB(RootID, RelPath, NewFoldername, Nothing, True, insertErr, strMsg) = False Then

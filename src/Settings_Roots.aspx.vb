@@ -123,7 +123,7 @@ Public Class FMSettings_Roots
 
     Private Sub dgFileTypes_EditCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgRoots.EditCommand
         ' The grid is rebound after each command so the new edit index takes effect.
-        dgRoots.EditItemIndex = CInt(e.Item.ItemIndex)
+        dgRoots.EditItemIndex = e.Item.ItemIndex
         LoadRoots()
     End Sub
 
@@ -134,10 +134,8 @@ Public Class FMSettings_Roots
         Dim sRootName As String = txtRootName.Text
         Dim sRootPath As String = txtRootPath.Text
 
-        Dim b As Boolean = UpdateRoot(RootID, sRootPath, sRootName)
-
         ' On a failed update the row stays in edit mode with the entered values.
-        If b Then
+        If UpdateRoot(RootID, sRootPath, sRootName) Then
             dgRoots.EditItemIndex = -1
             LoadRoots()
         End If
@@ -173,7 +171,7 @@ Public Class FMSettings_Roots
     Private Sub dgRoots_ItemCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgRoots.ItemCommand
         ' Edit, update, cancel and delete have their own handlers. Only "resync" is handled here,
         ' in any letter case.
-        Select Case CStr(LCase(e.CommandName))
+        Select Case LCase(e.CommandName)
             Case "resync"
                 Dim RootID As Integer = modData.NZInt(e.CommandArgument, 0)
                 ' A missing or non-numeric argument yields 0 and skips the resync.

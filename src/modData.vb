@@ -684,7 +684,7 @@ L0:
                     Return "N'" & CType(Data, Guid).ToString("D") & "'"
                 Else
                     Data = Replace(Data, Chr(146), "'") ' typographic apostrophe to plain apostrophe
-                    Return "N'" & Replace(CStr(Data), "'", "''") & "'"
+                    Return "N'" & Replace(Data, "'", "''") & "'"
                 End If
             Case DBType.DBDate
                 If IsDate(Data) Then
@@ -706,8 +706,7 @@ L0:
                 End If
             Case DBType.DBNumeric
                 If IsNumeric(Data) Then
-                    strData = _FormatSQLNumber(Data)
-                    Return strData
+                    Return _FormatSQLNumber(Data)
                 Else
                     Return "NULL"
                 End If
@@ -1015,7 +1014,7 @@ L0:
             ExecSQLScalarCustom = cmd.ExecuteScalar()
         Catch sqlerr As SqlException
             ExecSQLScalarCustom = Nothing
-            SQLErrMsg = "ExecSQLScalarCustom Err LineNo: " & CStr(sqlerr.LineNumber) & " ErrNo/Msg: " & CStr(sqlerr.Number) & " / " & sqlerr.Message
+            SQLErrMsg = "ExecSQLScalarCustom Err LineNo: " & sqlerr.LineNumber & " ErrNo/Msg: " & sqlerr.Number & " / " & sqlerr.Message
             If Not DoNotLogError Then
                 If sqlerr.Number = -2 Then
                     ModuleLog(SQLErrMsg & vbCrLf & "   SQL: " & strSQL, SeverityLvl.ErrorNotify, True, True)
@@ -1116,7 +1115,7 @@ L1:     ExecSQLDRCustom = -1
 
         Catch sqlerr As SqlException
             ExecSQLSPNonQueryCustom = -1
-            SQLErrMsg = "ExecSQLSPNonQueryCustom Err LineNo: " & CStr(sqlerr.LineNumber) & " ErrNo/Msg: " & CStr(sqlerr.Number) & " / " & sqlerr.Message
+            SQLErrMsg = "ExecSQLSPNonQueryCustom Err LineNo: " & sqlerr.LineNumber & " ErrNo/Msg: " & sqlerr.Number & " / " & sqlerr.Message
             If Not DoNotLogError Then
                 If sqlerr.Number = -2 Then
                     ModuleLog(SQLErrMsg & vbCrLf & "   SPName: " & SPName, SeverityLvl.ErrorNotify, True, True)
@@ -1163,7 +1162,7 @@ L1:     ExecSQLDRCustom = -1
 
         Catch sqlerr As SqlException
             ExecSQLSPDRCustom = -1
-            SQLErrMsg = "ExecSQLSPDRCustom Err LineNo: " & CStr(sqlerr.LineNumber) & " ErrNo/Msg: " & CStr(sqlerr.Number) & " / " & sqlerr.Message
+            SQLErrMsg = "ExecSQLSPDRCustom Err LineNo: " & sqlerr.LineNumber & " ErrNo/Msg: " & sqlerr.Number & " / " & sqlerr.Message
             If Not DoNotLogError Then
                 If sqlerr.Number = -2 Then
                     ModuleLog(SQLErrMsg & vbCrLf & "   SPName: " & SPName, SeverityLvl.ErrorNotify, True, True)
@@ -1209,7 +1208,7 @@ L1:     ExecSQLDRCustom = -1
             ExecSQLBulkCopyCustom = SourceDT.Rows.Count
 
         Catch sqlerr As SqlException
-            SQLErrMsg = "ExecSQLBulkCopyCustom Err LineNo: " & CStr(sqlerr.LineNumber) & " ErrNo/Msg: " & CStr(sqlerr.Number) & " / " & sqlerr.Message
+            SQLErrMsg = "ExecSQLBulkCopyCustom Err LineNo: " & sqlerr.LineNumber & " ErrNo/Msg: " & sqlerr.Number & " / " & sqlerr.Message
             If Not DoNotLogError Then
                 If sqlerr.Number = -2 Then
                     ModuleLog(SQLErrMsg & vbCrLf & "   DestTableName: " & DestTableName, SeverityLvl.ErrorNotify, True, True)

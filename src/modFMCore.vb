@@ -179,8 +179,7 @@ Module modFMCore
 
         If path = "" Then Return ""
         path = path.TrimEnd("\")
-        Dim returnVal As String = Microsoft.VisualBasic.Right(path, Len(path) - InStrRev(path, "\"))
-        Return returnVal
+        Return Microsoft.VisualBasic.Right(path, Len(path) - InStrRev(path, "\"))
 
     End Function
 
@@ -189,8 +188,7 @@ Module modFMCore
         If path = "" Then Return ""
         If path = "\" Then Return "\"
         path = path.TrimEnd("\")
-        Dim returnVal As String = Microsoft.VisualBasic.Left(path, InStrRev(path, "\") - 1)
-        Return returnVal
+        Return Microsoft.VisualBasic.Left(path, InStrRev(path, "\") - 1)
 
     End Function
 
@@ -532,8 +530,7 @@ L0:
             dbc = New SqlClient.SqlConnection(ConnStr)
             dbs = New SqlClient.SqlCommand(sSQL, dbc)
             dbc.Open()
-            Dim ss As String = NZStr(dbs.ExecuteScalar, "")
-            s = s & vbCrLf & "   (SQL Server) " & ss
+            s = s & vbCrLf & "   (SQL Server) " & NZStr(dbs.ExecuteScalar, "")
         Catch ex As Exception
             s = s & vbCrLf & "   (SQL Server) ErNo/Msg: " & Err.Number & "/" & Err.Description
         Finally
@@ -754,9 +751,9 @@ L0:
         If IO.Directory.Exists(sFolderPath) Then
             info = folderExistsInfo.DirExistsPhysically
             If checkForPermission = True Then
-                Dim ht As New haveDirectoryPermissionInfo
-                Dim bHavePermission As Boolean = haveDirectoryPermissions2(RootID, path, isRelativeToRootDir, Permission, ht, errMsg)
-                Select Case ht
+                Dim permInfo As New haveDirectoryPermissionInfo
+                Dim bHavePermission As Boolean = haveDirectoryPermissions2(RootID, path, isRelativeToRootDir, Permission, permInfo, errMsg)
+                Select Case permInfo
                     Case haveDirectoryPermissionInfo.DirDoesNotExistInDatabase
                         info = folderExistsInfo.DirExistsPhysicallyButNotInDatabase
                     Case haveDirectoryPermissionInfo.DirExistsInDatabaseHavePermission
@@ -1222,7 +1219,7 @@ L0:
     Friend Function folderMove2(ByVal srcRootID As Integer, ByVal srcDirectoryPath As String, ByVal srcFolderName As String, ByVal destRootID As Integer, ByVal destDirectoryPath As String, ByVal destFolderName As String, Optional ByVal isRelativeToRootDir As Boolean = True, Optional ByRef info As moveFolderInfo = moveFolderInfo.Undefined, Optional ByRef errMsg As String = "") As Boolean
         'Moves (rename) a given folder from a give path to another path.
 
-        Dim sDirID As Integer
+        Dim destDirID As Integer
 
         'If folder name contains invalid characters return false
         If destFolderName.IndexOfAny("\/:*?""<>|") >= 0 Then
@@ -1253,7 +1250,7 @@ L0:
             destDirectoryPathRelative = destDirectoryPath.Replace(GetRootDir(destRootID), "")
         End If
 
-        sDirID = NZInt(ExecSQLScalar("SELECT DirID FROM tblFMDirs WHERE RootID = " & destRootID & " AND DirectoryPath = " & SQLQuotes(destDirectoryPathRelative, DBType.DBStringN) & ";", 240, False, ""), 0)
+        destDirID = NZInt(ExecSQLScalar("SELECT DirID FROM tblFMDirs WHERE RootID = " & destRootID & " AND DirectoryPath = " & SQLQuotes(destDirectoryPathRelative, DBType.DBStringN) & ";", 240, False, ""), 0)
 
         srcFolderFullPath = srcDirectoryPathFullPath & "\" & srcFolderName
         destFolderFullPath = destDirectoryPathFullPath & "\" & destFolderName
@@ -1308,7 +1305,7 @@ L0:
         End Try
 
         'Move folder in database
-        If folderMove_Database2(srcRootID, srcFolderRelativePath, destRootID, destFolderRelativePath, sDirID, True, errMsg) Then
+        If folderMove_Database2(srcRootID, srcFolderRelativePath, destRootID, destFolderRelativePath, destDirID, True, errMsg) Then
             info = moveFolderInfo.Success
             Return True
         Else
@@ -1482,8 +1479,8 @@ L0:
 
     Friend Function MoveDir_DB(ByVal srcRootID As Integer, ByVal srcDirID As Integer, ByVal destRootID As Integer, ByVal destDirID As Integer, Optional ByRef errMsg As String = "", Optional ByVal destFolderName As String = "") As Boolean
 
+        Dim srcParentDirectoryPath As String = String.Empty
         Dim srcFolderRelativePath As String = String.Empty
-        Dim destFolderRelativePath As String = String.Empty
         Dim destParentDirectoryPath As String = String.Empty
         Dim newFolderRelativePath As String
         Dim dt As DataTable = Nothing
@@ -1491,8 +1488,8 @@ L0:
         Dim sSelect As String = "SELECT D1.DirectoryPath AS ParentDirPath, D.DirectoryPath AS DirectoryPath FROM tblFMDirs D LEFT JOIN tblFMDirs D1 ON D.ParentDirID = D1.DirID WHERE D.DirID = " & srcDirID & ";"
         Dim sSql As String
         If ExecSQLDR(sSelect, dt, 240, False, "") > 0 Then
-            srcFolderRelativePath = NZStr(dt.Rows(0)("ParentDirPath"), "")
-            destFolderRelativePath = NZStr(dt.Rows(0)("DirectoryPath"), "")
+            srcParentDirectoryPath = NZStr(dt.Rows(0)("ParentDirPath"), "")
+            srcFolderRelativePath = NZStr(dt.Rows(0)("DirectoryPath"), "")
         End If
 
         Dim sSelParendDirPath As String = "SELECT DirectoryPath FROM tblFMDirs WHERE DirID = " & destDirID & ";"
@@ -1502,7 +1499,7 @@ L0:
 
         sSql = "UPDATE tblFMDirs SET ParentDirID = " & destDirID & " WHERE DirID = " & srcDirID & ";"
         If ExecSQLNonQuery(sSql, 240, False, "") > 0 Then
-            sSql = "UPDATE tblFMDirs SET RootID = " & destRootID & ", DirectoryPath = " & SQLQuotes(newFolderRelativePath, DBType.DBStringN) & " + RIGHT(DirectoryPath, LEN(DirectoryPath) - " & destFolderRelativePath.Length & ") WHERE RootID = " & srcRootID & " AND (DirectoryPath = " & SQLQuotes(destFolderRelativePath, DBType.DBStringN) & " OR DirectoryPath LIKE " & SQLQuotes(destFolderRelativePath & "\%", DBType.DBStringN).Replace("[", "[[]") & ");"
+            sSql = "UPDATE tblFMDirs SET RootID = " & destRootID & ", DirectoryPath = " & SQLQuotes(newFolderRelativePath, DBType.DBStringN) & " + RIGHT(DirectoryPath, LEN(DirectoryPath) - " & srcFolderRelativePath.Length & ") WHERE RootID = " & srcRootID & " AND (DirectoryPath = " & SQLQuotes(srcFolderRelativePath, DBType.DBStringN) & " OR DirectoryPath LIKE " & SQLQuotes(srcFolderRelativePath & "\%", DBType.DBStringN).Replace("[", "[[]") & ");"
             If ExecSQLNonQuery(sSql, 240, False, "") > 0 Then
                 Return True
             Else

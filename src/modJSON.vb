@@ -157,7 +157,7 @@ Module modJSON
     Friend Function IsValidJSONStr(ByVal Obj As Object) As Boolean
         On Error GoTo NotJSON
         Dim x As New JsonWriter
-        Dim s As String = x.Write(Obj)
+        x.Write(Obj)
         Return True
 
 NotJSON:
@@ -254,9 +254,7 @@ NotHaveProperty:
         Dim data(dataLength - 1) As Byte
         Req.InputStream.Read(data, 0, dataLength)
         Dim strRequest As String = System.Text.Encoding.UTF8.GetString(data)
-        Dim NVC As System.Collections.Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(strRequest)
-
-        Return NVC
+        Return System.Web.HttpUtility.ParseQueryString(strRequest)
 
 NoAccess:
         Return New System.Collections.Specialized.NameValueCollection

@@ -47,8 +47,7 @@ Public Module modLogging
         End Select
 
         If NotifySeverityLevel <= SeverityLvl.ErrorLogOnly AndAlso Not ForceDoNotLogToDB Then
-            Dim d As String = "INSERT INTO tblMainLogs (LogBy,LogModuleCategory,Details,NotifySeverityLvl) VALUES (" & Main.GetCurrentLoginID & "," & SQLQuotes(LogModuleCategory, DBType.DBStringN) & "," & SQLQuotes(LogData, DBType.DBStringN) & "," & NotifySeverityLevel & ")"
-            Call ExecSQLNonQuery(d, 240, False, "")
+            Call ExecSQLNonQuery("INSERT INTO tblMainLogs (LogBy,LogModuleCategory,Details,NotifySeverityLvl) VALUES (" & Main.GetCurrentLoginID & "," & SQLQuotes(LogModuleCategory, DBType.DBStringN) & "," & SQLQuotes(LogData, DBType.DBStringN) & "," & NotifySeverityLevel & ")", 240, False, "")
         End If
 
     End Sub

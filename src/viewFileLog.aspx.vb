@@ -41,8 +41,7 @@ Partial Public Class viewFileLog
 
             If modFMCore.haveDirectoryPermissions2(CInt(strROOT), strPATH, True, FMPermissions.Read, objPermissionInfo, "") Then
 
-                Dim strFILE2 As String = NZStr(strFILE, "")
-                strWHERE += " AND l.RootID = " & CInt(strROOT) & " AND l.DirPath = " & SQLQuotes(strPATH, modData.DBType.DBStringN) & " AND l.FileName = " & SQLQuotes(strFILE2, modData.DBType.DBStringN)
+                strWHERE += " AND l.RootID = " & CInt(strROOT) & " AND l.DirPath = " & SQLQuotes(strPATH, modData.DBType.DBStringN) & " AND l.FileName = " & SQLQuotes(strFILE, modData.DBType.DBStringN)
             Else
                 rptResult.Visible = False
                 lblNoLogs.Visible = True
