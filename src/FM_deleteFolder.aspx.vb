@@ -61,21 +61,21 @@ Public Class FM_deleteFolder
         dvError.Visible = False
         dvError2.Visible = False
 
-        Dim x As New deleteFolderInfo
+        Dim result As New deleteFolderInfo
 
-        If folderDelete(Me.ViewState("RootID"), Me.ViewState("DirectoryPath"), Me.ViewState("Folder"), True, x, errMsg) = True Then
+        If folderDelete(Me.ViewState("RootID"), Me.ViewState("DirectoryPath"), Me.ViewState("Folder"), True, result, errMsg) = True Then
 
             lblOkMsg.Text = "The folder was deleted successfully."
             dvOk.Visible = True
 
         Else
 
-            If x = deleteFolderInfo.FolderDoesNotExistInDatabase Then
+            If result = deleteFolderInfo.FolderDoesNotExistInDatabase Then
                 lblOkMsg.Text = "The folder was deleted successfully."
                 dvOk.Visible = True
             Else
                 dvError.Visible = True
-                Select Case x
+                Select Case result
 
                     Case deleteFolderInfo.FolderIsNotEmpty
                         lblErrMsg.Text = "Delete failed, the folder you are trying to delete is not empty. Please delete the folder contents before deleting the folder."
@@ -113,16 +113,16 @@ Public Class FM_deleteFolder
 
     Private Sub btnDelFromDB_Click(sender As Object, e As EventArgs) Handles btnDelFromDB.Click
 
-        Dim x As New deleteFolderDBInfo
+        Dim result As New deleteFolderDBInfo
 
         dvDelete.Visible = False
         dvOk.Visible = False
         dvError.Visible = False
         dvError2.Visible = False
 
-        folderDelete_Database(Me.ViewState("RootID"), Me.ViewState("DirectoryPath") & "\" & Me.ViewState("Folder"), True, x, errMsg)
+        folderDelete_Database(Me.ViewState("RootID"), Me.ViewState("DirectoryPath") & "\" & Me.ViewState("Folder"), True, result, errMsg)
 
-        If x = deleteFolderDBInfo.Success Then
+        If result = deleteFolderDBInfo.Success Then
             lblOkMsg.Text = "The folder was deleted successfully."
             dvOk.Visible = True
         Else

@@ -43,8 +43,8 @@ Public Class FM_viewFolder
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim ViewDenied As Boolean = False
-        Dim DeleteAccess As Boolean = False
+        Dim ViewAccess As Boolean = False
+        Dim AddAccess As Boolean = False
         Dim WriteAccess As Boolean = False
         Dim PermsAccess As Boolean = False
 
@@ -70,18 +70,18 @@ Public Class FM_viewFolder
         'BuildPath
         Dim currRights As Hashtable = Nothing
         If CDbl(Request.QueryString("BuildPath")) = 1 Then
-            Dim fRD As String() = Nothing
+            Dim dirParts As String() = Nothing
             Dim paths As String = String.Empty
-            Dim fRDV As String = String.Empty
+            Dim parentPath As String = String.Empty
 
-            fRD = Split(Me.hDir.Value.TrimStart("\"), "\")
-            For i As Integer = LBound(fRD) To UBound(fRD)
-                paths &= "\" & fRD(i)
-                fRDV = paths
+            dirParts = Split(Me.hDir.Value.TrimStart("\"), "\")
+            For i As Integer = LBound(dirParts) To UBound(dirParts)
+                paths &= "\" & dirParts(i)
+                parentPath = paths
                 If folderExists(Me.hRoot.Value, paths, True, FMPermissions.Read, False, folderExistsInfo.Undefined, "") = False Then
-                    fRDV = fRDV.Substring(0, fRDV.Length - fRD(i).Length - 1)
-                    CreateNFixFolder(Me.hRoot.Value, fRDV, fRD(i), errMsg)
-                    If Len(errMsg) > 0 Then ModuleLog("viewFolder>Page_Load()>errMsg:" & errMsg & "|hRoot.Value:" & hRoot.Value & "|ParentDir:" & fRDV & "|dirPath(i):" & fRD(i), SeverityLvl.ErrorNotify, False, False)
+                    parentPath = parentPath.Substring(0, parentPath.Length - dirParts(i).Length - 1)
+                    CreateNFixFolder(Me.hRoot.Value, parentPath, dirParts(i), errMsg)
+                    If Len(errMsg) > 0 Then ModuleLog("viewFolder>Page_Load()>errMsg:" & errMsg & "|hRoot.Value:" & hRoot.Value & "|ParentDir:" & parentPath & "|dirPath(i):" & dirParts(i), SeverityLvl.ErrorNotify, False, False)
 
                 End If
             Next
@@ -94,10 +94,10 @@ Public Class FM_viewFolder
 
             If getDirectoryPermissions2(Me.hRoot.Value, Me.hDir.Value, currRights, thisDirectoryPermissionInfo, errMsg) Then
                 If currRights("4") = "Y" Then
-                    ViewDenied = True
+                    ViewAccess = True
                 End If
                 If currRights("3") = "Y" Then
-                    DeleteAccess = True
+                    AddAccess = True
                 End If
                 If currRights("2") = "Y" Then
                     WriteAccess = True
@@ -107,7 +107,7 @@ Public Class FM_viewFolder
                 End If
             End If
 
-            If ViewDenied Then
+            If ViewAccess Then
                 viewFolder(Me.hRoot.Value, Me.hDir.Value)
             Else 'No view access
 
@@ -124,7 +124,7 @@ Public Class FM_viewFolder
         End If
 
         'Adjust the menu items
-        If WriteAccess = True Or DeleteAccess = True Then
+        If WriteAccess = True Or AddAccess = True Then
 
             dvCannotUpload.Visible = False
 
@@ -220,8 +220,8 @@ Public Class FM_viewFolder
             Return False
         End If
         Dim newDirPath As String = DirPath & "\" & NewFolderName
-        Dim liteStatus As folderExistsInfo = Nothing
-        If Not folderExists(RootID, newDirPath, True, FMPermissions.Read, True, liteStatus, ErrMsg) Then
+        Dim existsInfo As folderExistsInfo = Nothing
+        If Not folderExists(RootID, newDirPath, True, FMPermissions.Read, True, existsInfo, ErrMsg) Then
             Dim ErrMode As createFolderError = Nothing
             Dim ErrMode2 As insertFolderError = Nothing
             If createFolder(RootID, DirPath, NewFolderName, True, ErrMode, ErrMsg, True) = True Then

@@ -71,9 +71,9 @@ Public Class viewLog_ajax
             Dim strPattern As String = "%" & FileName.Replace("*", "%") & "%"
             WHERE = WHERE & " AND l.FileName LIKE " & SQLQuotes(strPattern, DBType.DBStringN).Replace("[", "[[]")
         End If
-        Dim Permissions2 As haveDirectoryPermissionInfo
+        Dim permissionInfo As haveDirectoryPermissionInfo
         If Len(rootID) > 0 Then
-            If haveDirectoryPermissions2(rootID, Path, True, FMPermissions.Read, Permissions2, "") = True Then
+            If haveDirectoryPermissions2(rootID, Path, True, FMPermissions.Read, permissionInfo, "") = True Then
                 WHERE = WHERE & " AND l.RootID = " & CInt(rootID).ToString & " AND l.DirPath=" & SQLQuotes(Path, DBType.DBStringN)
             Else
                 Me.rptResult.Visible = False
@@ -127,9 +127,9 @@ Public Class viewLog_ajax
         If (ExecSQLDR(strSQL, dt, 240, False, "") <> 0) Then
 
 
-            Dim strPath As String
+            Dim strDetails As String
             For Each rw In dt.Rows
-                strPath = NZStr(rw("Details"), "")
+                strDetails = NZStr(rw("Details"), "")
 
                 dtllRow = dtResults.NewRow
                 dtllRow("Icon") = iconsPath + hashIcons(rw("Action"))
@@ -137,8 +137,8 @@ Public Class viewLog_ajax
                 dtllRow("Action") = hashFriendlyActions(rw("Action"))
                 dtllRow("Datetime") = Date.Parse(rw("Datetime")).ToString("MMM dd, yy, HH:mm:ss tt")
                 dtllRow("Path") = NZStr(rw("RootName"), "") & NZStr(rw("DirPath"), "") & "\" & NZStr(rw("FileName"), "")
-                dtllRow("Details") = Server.HtmlEncode(strPath)
-                dtllRow("DetailsLen") = Len(strPath)
+                dtllRow("Details") = Server.HtmlEncode(strDetails)
+                dtllRow("DetailsLen") = Len(strDetails)
                 dtllRow("FileName") = NZStr(rw("FileName"), "")
                 dtllRow("Directory") = NZStr(rw("DirPath"), "") & "\"
                 dtResults.Rows.Add(dtllRow)

@@ -43,7 +43,7 @@ Public Class FileUpload : Implements System.Web.IHttpHandler, System.Web.Session
         Dim Email As String = String.Empty
         Dim RootID As Integer = 0
         Dim DT As DataTable = Nothing
-        Dim DirInfo As IO.FileInfo = Nothing
+        Dim fi As IO.FileInfo = Nothing
 
         If context.Request.Files.Count <= 0 Then
             ModuleLog("FileUpload(): Error no file uploaded.", modLogging.SeverityLvl.ErrorLogOnly, False, False)
@@ -79,7 +79,7 @@ Public Class FileUpload : Implements System.Web.IHttpHandler, System.Web.Session
         End If
 
         If File.Exists(FullFilePath) Then
-            DirInfo = New FileInfo(FullFilePath)
+            fi = New FileInfo(FullFilePath)
             If FilePremissions("2") = "Y" Then
                 'Overwrite
                 uploadFile.SaveAs(TempOutputFilePath)
@@ -113,7 +113,7 @@ FileUploadError:
         Dim FID = modData.NZStr(context.Request.Params("FID"), "")
         Dim FN = modData.NZStr(context.Request.Params("FN"), "")
 
-        Dim DirInfo As IO.FileInfo
+        Dim fi As IO.FileInfo
 
         'trim the backslashes off of both ends of the FID
         If Not String.IsNullOrEmpty(FID) Then
@@ -171,8 +171,8 @@ FileUploadError:
             HttpContext.Current.Response.AddHeader("Content-Disposition", "attachment; filename*=UTF-8''" + HttpUtility.UrlEncode(FN, System.Text.Encoding.UTF8)) 'Actually makes it show up...
         End If
 
-        DirInfo = New IO.FileInfo(Path.Combine(modFMCore.GetRootDir(RootID), FID, FN))
-        RangeDownload(DirInfo.FullName, context)
+        fi = New IO.FileInfo(Path.Combine(modFMCore.GetRootDir(RootID), FID, FN))
+        RangeDownload(fi.FullName, context)
     End Sub
 
 
@@ -281,10 +281,10 @@ FileUploadError:
     End Function
 
     Private Sub RangeDownload(ByVal fullpath As String, ByVal context As HttpContext)
-        Dim chunkSize, startBytes, fileSize, responseLength As Long
+        Dim requestedEnd, startBytes, fileSize, responseLength As Long
         Dim endByte As Long
         Dim readPosition As Long = 0
-        Dim startByte As Long
+        Dim requestedStart As Long
         ' read in the file we are working on from the file system  
         ' let the browser know we accept byte-range requests  
 
@@ -304,8 +304,8 @@ FileUploadError:
             'Content-Range: bytes 0-0/11667187
             If Not String.IsNullOrEmpty(context.Request.ServerVariables("HTTP_RANGE")) Then
                 ' set start and end based on range data passed from the HTTP header  
-                startByte = startBytes
-                chunkSize = endByte
+                requestedStart = startBytes
+                requestedEnd = endByte
                 ' split the range header to retrieve exact start and endbyte value  
                 ' header range data should be in such a form:  
                 ' [0] -> bytes  
@@ -322,30 +322,30 @@ FileUploadError:
                 ' check if the value is in the ending form of -n  
                 ' if so, then retrieve the final n bytes of the file  
                 If rangeValue.StartsWith("-") Then
-                    startByte = Math.Max(0, fileSize - Convert.ToInt64(rangeValue.Substring(1)))
+                    requestedStart = Math.Max(0, fileSize - Convert.ToInt64(rangeValue.Substring(1)))
                 Else
                     ' otherwise split the final range value based on the range divider (-)  
                     range = rangeValue.Split(Convert.ToChar("-"))
                     ' set start file value  
-                    startByte = Convert.ToInt64(range(0))
+                    requestedStart = Convert.ToInt64(range(0))
                     ' if given, set the end file value  
                     Dim parse As Long = 0
                     If range.Length > 1 AndAlso Long.TryParse(range(1), parse) Then
-                        chunkSize = Convert.ToInt64(range(1))
+                        requestedEnd = Convert.ToInt64(range(1))
                     Else
-                        chunkSize = fileSize
+                        requestedEnd = fileSize
                     End If
                 End If
                 ' make sure the end value is within the file bounds  
-                chunkSize = If(chunkSize > endByte, endByte, chunkSize)
+                requestedEnd = If(requestedEnd > endByte, endByte, requestedEnd)
                 ' check the start byte and end byte for proper sequence and lengths  
-                If startByte > chunkSize OrElse startByte > fileSize - 1 OrElse chunkSize >= fileSize Then
+                If requestedStart > requestedEnd OrElse requestedStart > fileSize - 1 OrElse requestedEnd >= fileSize Then
                     context.Response.AddHeader("Content-Range", "bytes " & startBytes & "-" & endByte & "/" & fileSize)
                     Throw New HttpException(416, "Requested Range Not Satisfiable")
                 End If
                 ' set start and end data values  
-                startBytes = startByte
-                endByte = chunkSize
+                startBytes = requestedStart
+                endByte = requestedEnd
 
                 responseLength = endByte - startBytes + 1
                 ' set position of file reader based on start byte position specified  

@@ -52,12 +52,12 @@ Partial Public Class JSON
         ' Otherwise the client gets 10005.
         If Not folderExists(intRootID, strFolderFullPath, True, permissions.FMPermissions.Read, True, finfo, strErrMessage) Then
 
-            Dim ret2 As createFolderError
+            Dim createError As createFolderError
             Dim insertError As insertFolderError
 
             ' The parent path and the new name go in separately, not the joined full path built
             ' above.
-            If createFolder2(intRootID, strRelative, strNewFolderName, True, ret2, strErrMessage, True) Then
+            If createFolder2(intRootID, strRelative, strNewFolderName, True, createError, strErrMessage, True) Then
                 'Generate SQL query for deleting a folder record from tblFMDirs table of given relative path
                 Dim strSQLDelete As String = "DELETE FROM tblFMDirs WHERE RootID = " & intRootID & " AND DirectoryPath = " & _
                                              modData.SQLQuotes(strFolderFullPath, modData.DBType.DBStringN) & ";"

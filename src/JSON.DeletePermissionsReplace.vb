@@ -92,11 +92,11 @@ Partial Public Class JSON
     End Sub
 
     Private Sub GetUserPermission(ByVal Data As Object)
-        Dim intEditRight As Boolean = False
-        Dim intAddRight As Boolean = False
-        Dim intSecRight As Boolean = False
-        Dim intViewRight As Boolean = False
-        Dim intShareRight As Boolean = False
+        Dim hasEditRight As Boolean = False
+        Dim hasSecurityRight As Boolean = False
+        Dim hasViewRight As Boolean = False
+        Dim hasShareRight As Boolean = False
+        Dim hasAddRight As Boolean = False
         Dim intDirPermission As modFMCore.getDirectoryPermissionInfo
         Dim lstPermission As Hashtable = Nothing
         Dim myDirectoryPath As String = String.Empty
@@ -106,11 +106,11 @@ Partial Public Class JSON
         intDirPermission = modFMCore.getDirectoryPermissionInfo.Undefined
         If getDirectoryPermissions2(NZInt(Data.RootID, 0), myDirectoryPath, lstPermission, intDirPermission, errMsg) = True Then
             'Get current permission for the selected folder
-            If lstPermission.Item("4") = "Y" Then intSecRight = True
-            If lstPermission.Item("3") = "Y" Then intShareRight = True
-            If lstPermission.Item("2") = "Y" Then intEditRight = True
-            If lstPermission.Item("1") = "Y" Then intAddRight = True
-            If lstPermission.Item("5") = "Y" Then intViewRight = True
+            If lstPermission.Item("4") = "Y" Then hasViewRight = True
+            If lstPermission.Item("3") = "Y" Then hasAddRight = True
+            If lstPermission.Item("2") = "Y" Then hasEditRight = True
+            If lstPermission.Item("1") = "Y" Then hasSecurityRight = True
+            If lstPermission.Item("5") = "Y" Then hasShareRight = True
         End If
 
 
@@ -253,10 +253,10 @@ Partial Public Class JSON
         '---------------------------------------------------
         'Sanitize abs path and file name:
         '---------------------------------------------------
-        Dim sTempsanitizeAbsPath = Replace(NZStr(Data.AbsPath, ""), modFMCore.GetRootDir(NZInt(Data.RootID, 0)), "", 1, 1)  '-- replace rootPath by empty
-        Dim intOldFFileChar As Integer = sTempsanitizeAbsPath.LastIndexOf("\")      '-- find old folder position
-        Dim sBeginPath = sTempsanitizeAbsPath.Substring(intOldFFileChar + 1) '-- The file name after the backslash (\)
-        Dim sFolder = sTempsanitizeAbsPath.Substring(0, intOldFFileChar)  '-- folder
+        Dim sRelPath = Replace(NZStr(Data.AbsPath, ""), modFMCore.GetRootDir(NZInt(Data.RootID, 0)), "", 1, 1)  '-- replace rootPath by empty
+        Dim intLastBackslash As Integer = sRelPath.LastIndexOf("\")      '-- find old folder position
+        Dim sFileName = sRelPath.Substring(intLastBackslash + 1) '-- The file name after the backslash (\)
+        Dim sFolder = sRelPath.Substring(0, intLastBackslash)  '-- folder
         If Not IsPathUnderRoot(modFMCore.GetRootDir(NZInt(Data.RootID, 0)), NZStr(Data.AbsPath, "")) Then
             Throw New UnauthorizedAccessException("The target file is outside of the root folder.")
         End If
@@ -266,13 +266,13 @@ Partial Public Class JSON
         If System.IO.File.Exists(NZStr(Data.AbsPath, "")) Then
             System.IO.File.Copy(NZStr(Data.TempAbsPath, ""), NZStr(Data.AbsPath, ""), True)
             If SharedMain.LogDelete Then
-                LogAction(NZInt(Data.RootID, 0), sFolder, sBeginPath, "XF", "Replaced by uploaded file with same name.")
+                LogAction(NZInt(Data.RootID, 0), sFolder, sFileName, "XF", "Replaced by uploaded file with same name.")
             End If
         Else
             System.IO.File.Copy(NZStr(Data.TempAbsPath, ""), NZStr(Data.AbsPath, ""))
         End If
         If SharedMain.LogUpload Then
-            LogAction(NZInt(Data.RootID, 0), sFolder, sBeginPath, "U", "Replaced existing file with same name.")
+            LogAction(NZInt(Data.RootID, 0), sFolder, sFileName, "U", "Replaced existing file with same name.")
         End If
         SendJSON(ResultCodes.Success, "Replaced existing file with same name.", "", False, True)
     End Sub

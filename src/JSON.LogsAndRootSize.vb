@@ -34,18 +34,18 @@ Partial Public Class JSON
     ''' </summary>
     Private Sub GetLog(Data As Object)
         Dim fn As String = String.Empty
-        Dim DirInfo As New modFMCore.haveDirectoryPermissionInfo
+        Dim permissionInfo As New modFMCore.haveDirectoryPermissionInfo
         Dim RootID As Integer
 
         ' A missing or null RootID becomes 0.
         RootID = NZInt(Data.RootID, 0)
         Dim whereClause As String
-        Dim RootPath As String = String.Empty
+        Dim DirPath As String = String.Empty
         whereClause = String.Empty
         Dim oDT As DataTable = Nothing
 
         If HasProperty(Data, "DirPath") Then
-            RootPath = NZStr(Data.DirPath, "")
+            DirPath = NZStr(Data.DirPath, "")
         End If
 
         If HasProperty(Data, "FN") Then
@@ -61,8 +61,8 @@ Partial Public Class JSON
             fn = NZStr(Data.FN, "")
             If (Len(fn) > 0 And Len(RootID) > 0) Then
                 ' Permission is checked on the folder in DirPath, not on the file itself.
-                If haveDirectoryPermissions2(RootID, RootPath, True, FMPermissions.Read, DirInfo, "") Then
-                    whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(RootPath, DBType.DBStringN)
+                If haveDirectoryPermissions2(RootID, DirPath, True, FMPermissions.Read, permissionInfo, "") Then
+                    whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(DirPath, DBType.DBStringN)
                     whereClause += " AND l.FileName = " & SQLQuotes(fn, DBType.DBStringN)
                 Else
                     SharedMain.ModuleLog("GetLog() 10002: You do not have permission to view this access log.", modLogging.SeverityLvl.DebugInfo, False, False)
@@ -87,8 +87,8 @@ Partial Public Class JSON
             SendJSON_Dynamic(modJSON.ResultCodes.Success, "GetLog() for file: " & fn, JSONRet, False, True)
         Else
             If Len(RootID) > 0 Then
-                If haveDirectoryPermissions2(RootID, RootPath, True, FMPermissions.Read, DirInfo, "") Then
-                    whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(RootPath, DBType.DBStringN)
+                If haveDirectoryPermissions2(RootID, DirPath, True, FMPermissions.Read, permissionInfo, "") Then
+                    whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(DirPath, DBType.DBStringN)
                 Else
                     SharedMain.ModuleLog("GetLog() 10004: You do not have permission to view this access log.", modLogging.SeverityLvl.DebugInfo, False, False)
                     SendJSON(modJSON.ResultCodes.Error_Permissions, "You do not have permission to view this access log.", "", False, True)
@@ -116,7 +116,7 @@ Partial Public Class JSON
     ''' </summary>
     Private Sub GetLog2(Data As Object)
         Dim fn As String = String.Empty
-        Dim DirInfo As New modFMCore.haveDirectoryPermissionInfo
+        Dim permissionInfo As New modFMCore.haveDirectoryPermissionInfo
         Dim DirPath As String = String.Empty
         Dim whereClause As String = String.Empty
         Dim oDT As DataTable = Nothing
@@ -142,7 +142,7 @@ Partial Public Class JSON
         If Not String.IsNullOrEmpty(fn) Then
             fn = NZStr(Data.FN, "")
             If (Len(fn) > 0 And Len(RootID) > 0) Then
-                If haveDirectoryPermissions2(RootID, DirPath, True, FMPermissions.Read, DirInfo, "") Then
+                If haveDirectoryPermissions2(RootID, DirPath, True, FMPermissions.Read, permissionInfo, "") Then
                     whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(DirPath, DBType.DBStringN)
                     whereClause += " AND l.FileName = " & SQLQuotes(fn, DBType.DBStringN)
                 Else
@@ -164,7 +164,7 @@ Partial Public Class JSON
             SendJSON_Dynamic(modJSON.ResultCodes.Success, "GetLog() for file: " & fn, JSONRet, False, True)
         Else
             If Len(RootID) > 0 Then
-                If haveDirectoryPermissions2(RootID, DirPath, True, FMPermissions.Read, DirInfo, "") Then
+                If haveDirectoryPermissions2(RootID, DirPath, True, FMPermissions.Read, permissionInfo, "") Then
                     whereClause += " AND l.RootID = " & RootID & " AND l.DirPath=" & SQLQuotes(DirPath, DBType.DBStringN)
                 Else
                     SharedMain.ModuleLog("GetLog() 10004: You do not have permission to view this access log.", modLogging.SeverityLvl.DebugInfo, False, False)

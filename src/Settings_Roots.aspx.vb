@@ -121,13 +121,13 @@ Public Class FMSettings_Roots
         modFMCore.initFileTypesLookup()
     End Sub
 
-    Private Sub dgFileTypes_EditCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgRoots.EditCommand
+    Private Sub dgRoots_EditCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgRoots.EditCommand
         ' The grid is rebound after each command so the new edit index takes effect.
         dgRoots.EditItemIndex = e.Item.ItemIndex
         LoadRoots()
     End Sub
 
-    Private Sub dgFileTypes_UpdateCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgRoots.UpdateCommand
+    Private Sub dgRoots_UpdateCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgRoots.UpdateCommand
         Dim RootID As Integer = CInt(dgRoots.DataKeys(dgRoots.EditItemIndex))
         Dim txtRootName As TextBox = CType(e.Item.Cells(0).FindControl("txtRootName"), TextBox)
         Dim txtRootPath As TextBox = CType(e.Item.Cells(1).FindControl("txtRootPath"), TextBox)
@@ -142,12 +142,12 @@ Public Class FMSettings_Roots
 
     End Sub
 
-    Private Sub dgFileTypes_CancelCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgRoots.CancelCommand
+    Private Sub dgRoots_CancelCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgRoots.CancelCommand
         dgRoots.EditItemIndex = -1
         LoadRoots()
     End Sub
 
-    Private Sub dgFileTypes_DeleteCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgRoots.DeleteCommand
+    Private Sub dgRoots_DeleteCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgRoots.DeleteCommand
         DeleteRoot(CInt(modData.NZStr(e.CommandArgument, "")))
 
         LoadRoots()

@@ -64,9 +64,9 @@ Public Class deleteFile
 
     Private Sub btnDelete_Click(sender As Object, e As EventArgs) Handles btnDelete.Click
 
-        Dim x As New deleteFileInfo
+        Dim result As New deleteFileInfo
 
-        If fileDelete(Me.ViewState("RootID"), Me.ViewState("DirectoryPath"), Me.ViewState("File"), True, x, errMsg) = True Then
+        If fileDelete(Me.ViewState("RootID"), Me.ViewState("DirectoryPath"), Me.ViewState("File"), True, result, errMsg) = True Then
 
             lblOkMsg.Text = "The file was deleted successfully."
             dvDelete.Visible = False
@@ -75,7 +75,7 @@ Public Class deleteFile
 
         Else
 
-            Select Case x
+            Select Case result
 
                 Case deleteFileInfo.FileDoesNotExist
                     lblErrMsg.Text = "The file you are trying to delete does not exists."

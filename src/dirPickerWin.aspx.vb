@@ -38,17 +38,17 @@ Partial Public Class dirPickerWin
                 If Not IsNothing(Request.QueryString("path")) Then Path = Request.QueryString("path")
 
             Else
-                Dim mystring As String = Request.QueryString("fullpath")
-                If mystring = "" Then
+                Dim fullPath As String = Request.QueryString("fullpath")
+                If fullPath = "" Then
                     RootID = 0
                     Path = ""
                 Else
                     ' fullpath must hold exactly one colon, as root and path; a path that itself
                     ' contains a colon is rejected.
-                    Dim myArr As Array = mystring.Split(":")
-                    If myArr.Length = 2 Then
-                        RootID = GetRootID(myArr(0)) 'root id
-                        Path = myArr(1)              'path
+                    Dim parts As Array = fullPath.Split(":")
+                    If parts.Length = 2 Then
+                        RootID = GetRootID(parts(0)) 'root id
+                        Path = parts(1)              'path
                     Else
                         ' Loading still continues after this, so the page renders with the default
                         ' root before the script closes it.

@@ -104,23 +104,23 @@ Partial Public Class viewFileLog
         dt = Nothing
         Dim rowOut As DataRow
         If ExecSQLDR(strSQL, dt, 240, False, "") Then
-            For Each i As DataRow In dt.Rows
-                details = NZStr(i("Details"), "")
+            For Each dr As DataRow In dt.Rows
+                details = NZStr(dr("Details"), "")
 
                 rowOut = tb.NewRow
 
-                rowOut("Icon") = skinPath + htIcons(i("Action"))
-                rowOut("User") = IGWebAppSecure.Main.GetUsername(CInt(i("LoginID")))
-                rowOut("Action") = htActions(i("Action"))
-                rowOut("Datetime") = Date.Parse(CStr(i("Datetime"))).ToString("MMM dd, yy, HH:mm:ss tt")
-                rowOut("Path") = NZStr(i("RootName"), "") & NZStr(i("DirPath"), "") & "\" & NZStr(i("FileName"), "")
+                rowOut("Icon") = skinPath + htIcons(dr("Action"))
+                rowOut("User") = IGWebAppSecure.Main.GetUsername(CInt(dr("LoginID")))
+                rowOut("Action") = htActions(dr("Action"))
+                rowOut("Datetime") = Date.Parse(CStr(dr("Datetime"))).ToString("MMM dd, yy, HH:mm:ss tt")
+                rowOut("Path") = NZStr(dr("RootName"), "") & NZStr(dr("DirPath"), "") & "\" & NZStr(dr("FileName"), "")
                 rowOut("Details") = Server.HtmlEncode(details)
                 rowOut("DetailsLen") = Len(details)
-                rowOut("FileName") = NZStr(i("FileName"), "")
-                rowOut("Directory") = NZStr(i("DirPath"), "") & "\"
+                rowOut("FileName") = NZStr(dr("FileName"), "")
+                rowOut("Directory") = NZStr(dr("DirPath"), "") & "\"
                 tb.Rows.Add(rowOut)
 
-                RootName = NZStr(i("RootName"), "")
+                RootName = NZStr(dr("RootName"), "")
             Next
 
             rptResult.DataSource = tb

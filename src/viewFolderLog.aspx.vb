@@ -45,9 +45,9 @@ Public Class viewFolderLog
                " LEFT JOIN tblFMRoots r ON r.RootID=l.RootID "
 
         Dim strPerm As String = ""
-        Dim pRec As New haveDirectoryPermissionInfo
+        Dim permissionInfo As New haveDirectoryPermissionInfo
         If Len(RootID) > 0 Then
-            If haveDirectoryPermissions2(RootID, Path, True, FMPermissions.Read, pRec, "") Then
+            If haveDirectoryPermissions2(RootID, Path, True, FMPermissions.Read, permissionInfo, "") Then
                 'Only allow Modify and higher to see the access log
                 strPerm = strPerm & " AND l.RootID = " & CInt(RootID) & " AND l.DirPath=" & SQLQuotes(Path, DBType.DBStringN)
             Else

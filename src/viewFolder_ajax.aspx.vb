@@ -52,8 +52,8 @@ Public Class viewFolder_ajax
         '--
         '-- Check Permissions
         '--
-        Dim pRec As New folderExistsInfo
-        If Not folderExists(RootID, DirectoryPath, True, FMPermissions.Read, False, pRec, "") Then
+        Dim existsInfo As New folderExistsInfo
+        If Not folderExists(RootID, DirectoryPath, True, FMPermissions.Read, False, existsInfo, "") Then
             Response.Redirect("viewFolderMissing.htm")
         Else
             viewFolder(RootID, DirectoryPath)
@@ -184,13 +184,13 @@ Public Class viewFolder_ajax
         '-- Directory Permissions
         '--
         Dim dPerm As Hashtable = Nothing
-        Dim HaveViewPermission As Boolean = False
-        Dim HaveModifyPermission As Boolean = False
         Dim HaveSecurityPermission As Boolean = False
+        Dim HaveAddPermission As Boolean = False
+        Dim HaveEditPermission As Boolean = False
         If getDirectoryPermissions2(RootID, currDir, dPerm, getDirectoryPermissionInfo.Undefined, "") Then
-            If dPerm("3") = "Y" Then HaveModifyPermission = True
-            If dPerm("2") = "Y" Then HaveSecurityPermission = True
-            If dPerm("1") = "Y" Then HaveViewPermission = True
+            If dPerm("3") = "Y" Then HaveAddPermission = True
+            If dPerm("2") = "Y" Then HaveEditPermission = True
+            If dPerm("1") = "Y" Then HaveSecurityPermission = True
         End If
 
         For Each File As System.IO.FileInfo In files
@@ -206,13 +206,13 @@ Public Class viewFolder_ajax
             r("RelPath") = currDir
 
             'links 
-            If HaveSecurityPermission Or HaveModifyPermission Then
+            If HaveEditPermission Or HaveAddPermission Then
                 r("RLink") = "renameFile.aspx?File=" & encodeForUrl(File.Name) & "&RootID=" & RootID & "&DirectoryPath=" & encodeForUrl(currDir)
             Else
                 r("RLink") = ""
             End If
 
-            If HaveSecurityPermission Then
+            If HaveEditPermission Then
                 r("MLink") = "moveFile.aspx?File=" & encodeForUrl(File.Name) & "&RootID=" & RootID & "&DirectoryPath=" & encodeForUrl(currDir)
                 r("DLink") = "deleteFile.aspx?File=" & encodeForUrl(File.Name) & "&RootID=" & RootID & "&DirectoryPath=" & encodeForUrl(currDir)
             Else
@@ -221,7 +221,7 @@ Public Class viewFolder_ajax
             End If
             r("SLink") = ""
             r("LLink") = ""
-            If HaveViewPermission Then
+            If HaveSecurityPermission Then
                 r("LLink") = "viewFileLog.aspx?File=" & encodeForUrl(File.Name) & "&RootID=" & RootID & "&Path=" & encodeForUrl(currDir)
             End If
 

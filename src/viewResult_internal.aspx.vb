@@ -13,7 +13,7 @@ Public Class viewResult_internal
         If Me.Page.IsPostBack = True Then
             Dim indexer As String = GetIndexerID(False)
 
-            Dim searchIn As String
+            Dim strSQL As String
             Dim sqlSelect As String = "SELECT Directory, FileName, Rank, Write, Size, Characterization FROM"
             Dim sqlWhere As String = ""
             Dim sqlScope As String
@@ -29,8 +29,8 @@ Public Class viewResult_internal
                 strPath = hPath.Value
 
                 strActualPath = GetRootDir(intRootID) & strPath
-                Dim Permissions2 As haveDirectoryPermissionInfo
-                If haveDirectoryPermissions2(intRootID, strPath, True, FMPermissions.Read, Permissions2, "") = True Then
+                Dim permissionInfo As haveDirectoryPermissionInfo
+                If haveDirectoryPermissions2(intRootID, strPath, True, FMPermissions.Read, permissionInfo, "") = True Then
                     sqlScope = " SCOPE('DEEP TRAVERSAL OF """ & strActualPath & """')"
                 Else
                     Me.rptResult.Visible = False
@@ -53,8 +53,8 @@ Public Class viewResult_internal
             If Len(sqlWhere) > 0 Then sqlWhere = " WHERE " & sqlWhere.Substring(5)
 
             sqlSelect = sqlSelect & sqlScope & sqlWhere
-            searchIn = "SELECT IDX.*, D.RootID, D.RootLen, D.RootName FROM OPENQUERY(" & indexer & "," & SQLQuotes(sqlSelect, DBType.DBString) & ") IDX INNER JOIN (SELECT D.RootID, LEN(R.RootPath) AS RootLen, R.RootName As RootName, R.RootPath + D.DirectoryPath AS p FROM tblFMDirectoriesPermission D INNER JOIN tblFMRoots R ON R.RootID=D.RootID WHERE D.Permission=4 AND " & strRecipient & ") D ON D.p = IDX.Directory ORDER BY IDX.Rank DESC"
-            displayResults(searchIn)
+            strSQL = "SELECT IDX.*, D.RootID, D.RootLen, D.RootName FROM OPENQUERY(" & indexer & "," & SQLQuotes(sqlSelect, DBType.DBString) & ") IDX INNER JOIN (SELECT D.RootID, LEN(R.RootPath) AS RootLen, R.RootName As RootName, R.RootPath + D.DirectoryPath AS p FROM tblFMDirectoriesPermission D INNER JOIN tblFMRoots R ON R.RootID=D.RootID WHERE D.Permission=4 AND " & strRecipient & ") D ON D.p = IDX.Directory ORDER BY IDX.Rank DESC"
+            displayResults(strSQL)
         Else
             Page.RegisterStartupScript("readyForSearch", "<script type=""text/javascript"">readyForSearch();</script>")
 
