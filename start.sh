@@ -21,7 +21,7 @@ stop() {
 }
 [ "${1:-}" = "--stop" ] && { stop; exit 0; }
 
-# Debian packages the site needs (see shared notes: Mono's FastCGI server, page compiler, nginx).
+# Debian packages the site needs: Mono's FastCGI server, page compiler, nginx.
 need=""
 command -v fastcgi-mono-server4 >/dev/null || need="$need mono-fastcgi-server4"
 command -v mcs >/dev/null || need="$need mono-mcs"

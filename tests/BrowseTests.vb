@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Folder browsing (W3 FM_viewFolder.aspx, W4 viewFolder_ajax.aspx) and the error page (W2).</summary>
+''' <summary>Folder browsing (FM_viewFolder.aspx, viewFolder_ajax.aspx) and the error page.</summary>
 Public Class BrowseTests
 
     Private Shared Function List(ByVal browser As Browser, ByVal root As TestRoot, ByVal path As String) As WebPage

@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>The directory picker (W14): root list, folder tree loaded on demand, requested path pre-selected.</summary>
+''' <summary>The directory picker (dirPickerWin.aspx): root list, folder tree loaded on demand, requested path pre-selected.</summary>
 Public Class DirPickerTests
 
     ''' <summary>A root with \A and \A\B that jdoe may view.</summary>

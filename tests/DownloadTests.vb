@@ -4,7 +4,7 @@ Imports System.Net.Http
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Download and open through FileUpload.ashx (W5/F2) and shared-file downloads (F3).</summary>
+''' <summary>Download and open through FileUpload.ashx and shared-file downloads.</summary>
 Public Class DownloadTests
 
     Private Shared Function Send(ByVal browser As Browser, ByVal url As String, Optional ByVal range As String = Nothing) As HttpResponseMessage

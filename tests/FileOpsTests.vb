@@ -2,7 +2,7 @@ Imports System.Data
 Imports System.IO
 Imports Xunit
 
-''' <summary>File rename (W11), move (W12) and delete (W13) through their popups.</summary>
+''' <summary>File rename, move and delete through their popups.</summary>
 Public Class FileOpsTests
 
     Private Shared Function LogRows(ByVal root As TestRoot) As DataTable

@@ -2,7 +2,7 @@ Imports System.Data
 Imports System.IO
 Imports Xunit
 
-''' <summary>New folder (W7), rename (W8), move (W9) and delete (W10) through their popups.</summary>
+''' <summary>New folder, rename, move and delete through their popups.</summary>
 Public Class FolderOpsTests
 
     Private Shared Function Url(ByVal page As String, ByVal root As TestRoot, ByVal dir As String, Optional ByVal folder As String = Nothing) As String

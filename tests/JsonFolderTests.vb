@@ -4,7 +4,7 @@ Imports System.Net
 Imports System.Text.Json
 Imports Xunit
 
-''' <summary>JSON.ashx: roots, folder tree, folder contents, create, move, rename, delete and resync (A1-A6, A10).</summary>
+''' <summary>JSON.ashx: roots, folder tree, folder contents, create, move, rename, delete and resync.</summary>
 Public Class JsonFolderTests
 
     Private Shared Sub AssertReply(ByVal d As JsonElement, ByVal retVal As Integer, ByVal msgPart As String)

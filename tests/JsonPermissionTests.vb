@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Text.Json
 Imports Xunit
 
-''' <summary>JSON.ashx: permissions (A7), access log (A8), root sizes (A9) and the profile (A11).</summary>
+''' <summary>JSON.ashx: permissions, access log, root sizes and the profile.</summary>
 Public Class JsonPermissionTests
 
     Private Shared ReadOnly Bullet As String = ChrW(&H2022)

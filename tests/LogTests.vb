@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Access logs: folder (W16), file (W17) and the log search (W18), on rows the operations wrote.</summary>
+''' <summary>Access logs: folder, file and the log search, on rows the operations wrote.</summary>
 Public Class LogTests
 
     Private Shared Sub Download(ByVal browser As Browser, ByVal root As TestRoot, ByVal dir As String, ByVal file As String)

@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>File search (W19): FM_viewResult's frame viewResult_internal, through the indexer's OPENQUERY.</summary>
+''' <summary>File search: FM_viewResult's frame viewResult_internal, through the indexer's OPENQUERY.</summary>
 Public Class SearchTests
 
     ''' <summary>Opens the search frame as the shell does and posts the search fields back.</summary>

@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-' W22 FMSettings.aspx and W23 FMSettings_icons.aspx.
+' FMSettings.aspx and FMSettings_icons.aspx.
 Public Class SettingsTests
 
     ''' <summary>The name of the button with this caption in the grid row that contains rowText.</summary>

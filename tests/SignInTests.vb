@@ -4,8 +4,8 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-' Signed-in jobs of the sign-in stand-in's issue: W21 FMAdmin.aspx, W24 Settings_Roots.aspx,
-' W15 FM_editFolderPermissions.aspx, W20 saveDefaultRoot.aspx.
+' Pages that need a signed-in user: FMAdmin.aspx, Settings_Roots.aspx,
+' FM_editFolderPermissions.aspx, saveDefaultRoot.aspx.
 Public Class SignInTests
 
     Private Shared Function Target(ByVal root As TestRoot, ByVal relPath As String, ByVal perm As Integer) As String
@@ -119,7 +119,7 @@ Public Class SignInTests
         Dim rootID As Integer = CInt(Db.Scalar("SELECT RootID FROM tblFMRoots WHERE RootName = @p0 AND RootPath = @p1", name, path))
         Assert.Equal("1,2,3,4", String.Join(",", Db.Rows("SELECT Permission FROM tblFMDirectoriesPermission WHERE RootID = @p0 AND DirectoryPath = N'' ORDER BY Permission", rootID).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0)))))
 
-        ' The root's permissions button leads to W15 for the root.
+        ' The root's permissions button leads to FM_editFolderPermissions.aspx for the root.
         Dim go As WebPage = admin.PostBack(page, Nothing, SettingsTests.RowButton(page, name, "Root Permissions"))
         Assert.Equal(HttpStatusCode.Found, go.Status)
         Assert.EndsWith("FM_editFolderPermissions.aspx?RootID=" & rootID & "&DirectoryPath=", go.Location)

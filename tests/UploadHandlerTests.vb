@@ -6,7 +6,7 @@ Imports System.Text
 Imports System.Text.Json
 Imports Xunit
 
-''' <summary>FileUpload.ashx Action=FileUpload (F1) and JSON.ashx ReplaceFile (A12) that follows a conflict.</summary>
+''' <summary>FileUpload.ashx Action=FileUpload and JSON.ashx ReplaceFile that follows a conflict.</summary>
 Public Class UploadHandlerTests
 
     ''' <summary>Posts one file as multipart form data, as the upload widget does, and returns the reply's "d".</summary>

@@ -5,7 +5,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>File upload (W6) through uploadFile.aspx: a multipart post of the form with the file.</summary>
+''' <summary>File upload through uploadFile.aspx: a multipart post of the form with the file.</summary>
 Public Class UploadPageTests
 
     Private Shared Function Open(ByVal browser As Browser, ByVal root As TestRoot, ByVal dir As String) As WebPage
