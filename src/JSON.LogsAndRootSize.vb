@@ -7,7 +7,7 @@ Imports System.Web.Services.Protocols
 Imports ValleRaFM
 Imports iFileManager.iFileManagerFunctions
 Imports iFileManager.modFMCore
-Imports SharedMain
+Imports iFileManager.SharedMain
 Imports System.Web.Caching
 Imports System.Web.SessionState
 Imports System.Data
