@@ -163,8 +163,8 @@ Partial Public Class JSON
                         Case modFMCore.deleteFolderInfo.FolderIsNotEmpty
                             SharedMain.ModuleLog("DeleteItem(): Delete failed, the folder you are trying to delete is not empty. Please delete the folder contents before deleting the folder.",
                                 modLogging.SeverityLvl.DebugInfo, False, False)
-                            ' "1.x" codes round to 10001, so every folder delete failure sends
-                            ' 10001 and only the message differs.
+                            ' "1.1" to "1.4" round to 10001 and "1.5" to 10002, so the folder
+                            ' delete failures differ mainly by the message.
                             modJSON.SendJSON(CType(10000 + Val("1.1"), ResultCodes), "Delete failed, the folder you are trying to delete is not empty. Please delete the folder contents before deleting the folder.", "", False, True)
 
 
